@@ -3,7 +3,6 @@ using System.ComponentModel.Design;
 using System.Web;
 using System.Web.Configuration;
 using System.Web.Services;
-using Cytenor.Framework.Basic;
 
 namespace EsfaServicio
 {

@@ -161,10 +161,10 @@ Namespace Data
             Select Case Me.DBManager.DatabaseEngine
 
                 Case DatabaseEngine.Oracle
-                    Return New OracleDataAdapter(selectQuery, connection)
+                    Return New OracleDataAdapter(selectQuery, CType(connection, OracleConnection))
 
                 Case DatabaseEngine.MSSQL
-                    Return New SqlDataAdapter(selectQuery, connection)
+                    Return New SqlDataAdapter(selectQuery, CType(connection, SqlConnection))
 
             End Select
         End Function

@@ -580,7 +580,7 @@ Namespace Data
                         esnuevo = dr_set.Length = 0
                         For Each dr In afields
                             If CType(dr("ColumnName"), String).ToUpper = "PASSWORD" Then
-                                fila.Cells.Item(ncolumn_campo).Data.Text = Cytenor.Helpers.cls_helper.Encrypt(fila.Cells.Item(ncolumn_campo).Data.Text, Cytenor.Helpers.cls_helper.encrypt_key)
+                                fila.Cells.Item(ncolumn_campo).Data.Text = Cytenor.cls_helper.Encrypt(fila.Cells.Item(ncolumn_campo).Data.Text, Cytenor.cls_helper.encrypt_key)
                             End If
                             If esnuevo Then
                                 If AutoInc(dr("ColumnName").ToString, strTableName) = "1" Then
