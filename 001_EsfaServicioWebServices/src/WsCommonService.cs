@@ -1,12 +1,9 @@
 using Cytenor.Application.eSFA.Bizz;
-using Cytenor.Framework.Basic;
-using Cytenor.Framework.Data;
 using System;
 using System.Web;
 using System.Web.Configuration;
 using System.Web.Security;
 using System.Web.Services;
-using eSFAtoERP;
 using System.Web.UI;
 
 namespace EsfaServicio.WebServices

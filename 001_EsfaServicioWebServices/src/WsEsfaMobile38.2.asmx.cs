@@ -12,9 +12,6 @@ using System.Threading;
 using Cytenor;
 using Cytenor.Application;
 using Cytenor.Data;
-using Cytenor.Invoicing.Common;
-using Cytenor.Invoicing.Common.BO;
-using Cytenor.Data.Helper;
 using C1.C1Zip;
 
 using EsfaServicio;
@@ -54,8 +51,8 @@ namespace EsfaServicio.WebServices
             objQuery.WhereFieldsEqual("tpm.property_id", "prt.property_id");
             objQuery.WhereFieldsEqual("prt.condo_id", "cdm.condo_id");
             objQuery.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
 
             DataTable dtbTablaTemp = DBManager.GetDatatable();
             dtbTablaTemp.TableName = "T_PROPERTY_METER";
@@ -100,8 +97,8 @@ namespace EsfaServicio.WebServices
             objQuery.WhereFieldsEqual("tpc.property_id", "prt.property_id");
             objQuery.WhereFieldsEqual("prt.condo_id", "cdm.condo_id");
             objQuery.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
 
             DataTable dtbTablaTemp = DBManager.GetDatatable();
             dtbTablaTemp.TableName = "T_PROPERTY_X_CUSTOMER";
@@ -132,8 +129,8 @@ namespace EsfaServicio.WebServices
             objQuery.WhereFieldsEqual("tpc.property_id", "prt.property_id");
             objQuery.WhereFieldsEqual("prt.condo_id", "cdm.condo_id");
             objQuery.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
 
             DataTable dtbTablaTemp = DBManager.GetDatatable();
             dtbTablaTemp.TableName = "T_PROPERTY_ITEM";
@@ -174,8 +171,8 @@ namespace EsfaServicio.WebServices
             objQuery.Select("tpr.deactivate_comment");
             objQuery.Select("tpr.condo_id");
             objQuery.From("T_PROPERTY_X_T_ROUTE", "tpr");            
-            objQuery.Where("tpr.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("tpr.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa); DataTable dtbTablaTemp = DBManager.GetDatatable();
+            objQuery.Where("tpr.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("tpr.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa); DataTable dtbTablaTemp = DBManager.GetDatatable();
             dtbTablaTemp.TableName = "T_PROPERTY_X_T_ROUTE";
 
 
@@ -189,7 +186,7 @@ namespace EsfaServicio.WebServices
             objQuery.Select("tms.description");
             objQuery.Select("tms.system_company_id");
             objQuery.From("T_METER_STATE", "tms");
-            objQuery.Where("tms.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa); 
+            objQuery.Where("tms.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa); 
             DataTable dtbTablaTemp = DBManager.GetDatatable();
             dtbTablaTemp.TableName = "T_METER_STATE";
 
@@ -209,8 +206,8 @@ namespace EsfaServicio.WebServices
             objQuery.From("T_ROUTE", "rte");            
             objQuery.WhereFieldsEqual("tct.condo_id", "cdm.condo_id");
             objQuery.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
             DataTable dtbTablaTemp = DBManager.GetDatatable();
             dtbTablaTemp.TableName = "t_observation";
 
@@ -226,7 +223,7 @@ namespace EsfaServicio.WebServices
             objQuery.Select("r.WATER_PIPE");
             objQuery.Select("r.PERCENTAGE");
             objQuery.Select("r.SYSTEM_COMPANY_ID");
-            objQuery.Where("r.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa); 
+            objQuery.Where("r.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa); 
             objQuery.From("T_ITEM_RULE", "r");
 
             DataTable dtbTablaTemp = DBManager.GetDatatable();
@@ -284,7 +281,7 @@ namespace EsfaServicio.WebServices
             Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture("es-GT");
             int intTransactionId = base.DBManager.Transaction.Begin();
 
-            base.DBManager.get_ActiveConnection(intTransactionId).CreateCommand().CommandTimeout = 10000;
+            base.DBManager[intTransactionId].CreateCommand().CommandTimeout = 10000;
             DatFechaRuta = DateTime.Now;
 
             DataSet objDataset = new DataSet();
@@ -469,8 +466,8 @@ namespace EsfaServicio.WebServices
                 objQuery.Select("rte.year");
                 objQuery.Select("rte.month");
                 objQuery.From("T_ROUTE", "rte");
-                objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-                objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, strIdEmpresa);
+                objQuery.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+                objQuery.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
                 DataTable dtbTablaTemp = DBManager.GetDatatable();
                 dtbTablaTemp.TableName = "T_ROUTE";              
                 string strCondominioId = dtbTablaTemp.Rows[0]["condominium_id"].ToString();
@@ -529,7 +526,7 @@ namespace EsfaServicio.WebServices
             Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture("es-GT");
             int intTransactionId = base.DBManager.Transaction.Begin();
 
-            base.DBManager.get_ActiveConnection(intTransactionId).CreateCommand().CommandTimeout = 1200;
+            base.DBManager[intTransactionId].CreateCommand().CommandTimeout = 1200;
             DatFechaRuta = DateTime.Now;
 
             DataSet objDataset = new DataSet();
@@ -704,7 +701,7 @@ namespace EsfaServicio.WebServices
             objQuery.Select("a.option_id");
             objQuery.Select("a.system_company_Id");
             objQuery.From("t_automatic_sync", "a");
-            objQuery.Where("a.system_company_Id", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("a.system_company_Id", QueryBuilder.RelOps.Equals, strIdEmpresa);
 
             string strTableName = "ds_tmp";
             string strUserDb = "esfaZendenor";
@@ -756,7 +753,7 @@ namespace EsfaServicio.WebServices
             objQuery.From("T_CUSTOMERS_X_T_ROUTE", "cxr");
             objQuery.WhereFieldsEqual("pxc.CUSTOMER_ID", "cxr.customer_id");
             objQuery.WhereFieldsEqual("pxc.system_company_Id", "cxr.system_company_Id");
-            objQuery.Where("cxr.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
+            objQuery.Where("cxr.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
             objQuery.WhereIn("cxr.system_company_Id", sb.ToString().Split(Convert.ToChar("$")));
 
             string strTableName = "ds_tmp";
@@ -786,8 +783,8 @@ namespace EsfaServicio.WebServices
             objQuery.From("T_CUSTOMERS_X_T_ROUTE", "cxr");
             objQuery.WhereFieldsEqual("cnt.system_company_Id", "cxr.system_company_Id");
             objQuery.WhereFieldsEqual("cnt.customer_id", "cxr.customer_id");
-            objQuery.Where("cxr.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("cxr.system_company_Id", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("cxr.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("cxr.system_company_Id", QueryBuilder.RelOps.Equals, strIdEmpresa);
 
             string strTableName = "ds_tmp";
             string strUserDb = "esfaZendenor";
@@ -813,8 +810,8 @@ namespace EsfaServicio.WebServices
             objQuery.WhereFieldsEqual("f.system_company_Id", "r.system_company_Id");
             objQuery.WhereFieldsEqual("f.SALE_GOAL_ID", "r.SALE_GOAL_ID");
             objQuery.WhereBetween(this.DatFechaRuta, "r.START_DATE", "r.END_DATE ");
-            objQuery.Where("f.ROUTE_ID", QueryBuilder.RelOps.Equal, strIdRuta);
-            objQuery.Where("f.system_company_Id", QueryBuilder.RelOps.Equal, strIdEmpresa);
+            objQuery.Where("f.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("f.system_company_Id", QueryBuilder.RelOps.Equals, strIdEmpresa);
 
             string strTableName = "ds_tmp";
             string strUserDb = "esfaZendenor";
@@ -853,7 +850,7 @@ namespace EsfaServicio.WebServices
             objQuery.Select("sxi.status");
             objQuery.WhereIn("sxi.system_company_Id", sbEmpresas.ToString().Split(System.Convert.ToChar("$")));
             objQuery.WhereIn("sxi.warehouse_id", sb.ToString().Split(System.Convert.ToChar("$")));
-            objQuery.Where("sxi.status", QueryBuilder.RelOps.Equal, "F");
+            objQuery.Where("sxi.status", QueryBuilder.RelOps.Equals, "F");
             objQuery.From(strUserDb + ".T_SERIES_X_ITEM", "sxi");
             return DBManager.GetDatatable();
         }

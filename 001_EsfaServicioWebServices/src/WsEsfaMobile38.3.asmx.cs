@@ -3,7 +3,6 @@ using System.Data;
 using System.Linq;
 using System.Text;
 using System.Web.Services;
-using WSData;
 using Cytenor.Data;
 using Cytenor;
 using System.ServiceModel;
@@ -284,7 +283,7 @@ namespace EsfaServicio.WebServices
             query.From(esquemaBd + ".gt_movbods");
             // Serials are matched only by request number, not by warehouse or document type. The
             // idBodega argument is not used in this query.
-            query.Where("no_doc", QueryBuilder.RelOps.EQ, numeroDeRequisicion);
+            query.Where("no_doc", QueryBuilder.RelOps.Equals, numeroDeRequisicion);
             query.Select("part_id", "item_id");
             query.Select("serie", "serie_num");
             // The company id and a fixed status F are added as literal columns, so each row has

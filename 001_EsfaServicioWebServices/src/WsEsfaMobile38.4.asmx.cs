@@ -4,6 +4,7 @@ using System.Data;
 using System.Linq;
 using System.Web;
 using System.Web.Services;
+using System.Web.Services.Protocols;
 using System.Text;
 using Cytenor.Data;
 using System.Configuration;
@@ -768,9 +769,9 @@ namespace EsfaServicio.WebServices
             {
                 var qb = DBManager.Query;
                 qb.Select("CANCELED");
-                qb.Where("DOC_NUM", QueryBuilder.RelOps.Eq, dr["doc_num"].ToString());
-                qb.Where("SERIES", QueryBuilder.RelOps.Eq, dr["SERIES"].ToString());
-                qb.Where("system_company_Id", QueryBuilder.RelOps.Eq, dr["system_company_Id"].ToString());
+                qb.Where("DOC_NUM", QueryBuilder.RelOps.Equals, dr["doc_num"].ToString());
+                qb.Where("SERIES", QueryBuilder.RelOps.Equals, dr["SERIES"].ToString());
+                qb.Where("system_company_Id", QueryBuilder.RelOps.Equals, dr["system_company_Id"].ToString());
                 qb.From("t_invoice");
                 dr["CANCELED"] = DBManager.GetString();
             }

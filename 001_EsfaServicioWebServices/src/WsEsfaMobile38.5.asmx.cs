@@ -9,7 +9,6 @@ using System.Web.Services;
 using System.Web.Services.Protocols;
 using System.Globalization;
 
-using Cytenor.Web.Services;
 
 using System.Text;
 
@@ -20,7 +19,7 @@ namespace EsfaServicio.WebServices
     /// <summary>
     /// Servicio Móvil eSFA
     /// </summary>
-    public partial class WsEsfaMobile38 : Cytenor.Web.Services.WsCommonService
+    public partial class WsEsfaMobile38 : WsCommonService
     {
         /// <summary>
         /// Envía paquete de la ruta
@@ -70,8 +69,8 @@ namespace EsfaServicio.WebServices
                 query11.Update("version", strVersionActual);
 
                 if (ds.Tables.Contains("t_route")) query11.Update("complete_day", Convert.ToDateTime(ds.Tables["t_route"].Rows[0]["day_ended"]));
-                query11.Where("route_id", QueryBuilder.RelOps.EQUAL, strRouteId);
-                query11.Where("system_company_Id", QueryBuilder.RelOps.EQUAL, strSystemCompanyId);
+                query11.Where("route_id", QueryBuilder.RelOps.Equals, strRouteId);
+                query11.Where("system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
 
                 query = ((DBManager)DBManager).Query.GetQueryString();
                 DBManager.ExecuteNonQuery(query);
@@ -249,12 +248,6 @@ namespace EsfaServicio.WebServices
             return "MSG|" + strFileName;
         }
 
-        private static bool EstaDentroDeCarpeta(string rutaCompleta, string carpeta)
-        {
-            string baseCarpeta = carpeta.EndsWith(Path.DirectorySeparatorChar.ToString()) ? carpeta : carpeta + Path.DirectorySeparatorChar;
-            return rutaCompleta.Length > baseCarpeta.Length &&
-                   rutaCompleta.StartsWith(baseCarpeta, StringComparison.OrdinalIgnoreCase);
-        }
 
         /// <summary>
         /// Obtiene información del esquema de la BD
@@ -551,8 +544,8 @@ namespace EsfaServicio.WebServices
             q.From("t_task_x_route", "b");
             q.WhereFieldsEqual("a.system_company_Id", "b.system_company_Id");
             q.WhereFieldsEqual("a.task_id", "b.task_id");
-            q.Where("b.route_id", QueryBuilder.RelOps.EQUAL, IdRuta);
-            q.Where("b.system_company_Id", QueryBuilder.RelOps.EQUAL, IdEmpresa);
+            q.Where("b.route_id", QueryBuilder.RelOps.Equals, IdRuta);
+            q.Where("b.system_company_Id", QueryBuilder.RelOps.Equals, IdEmpresa);
 
             DataTable dt = ((DBManager)DBManager).GetDatatable();
             dt.TableName = "t_todo_list";
@@ -571,8 +564,8 @@ namespace EsfaServicio.WebServices
             q.From("t_task_x_route", "b");
             q.WhereFieldsEqual("a.system_company_Id", "b.system_company_Id");
             q.WhereFieldsEqual("a.task_id", "b.task_id");
-            q.Where("b.route_id", QueryBuilder.RelOps.EQUAL, IdRuta);
-            q.Where("b.system_company_Id", QueryBuilder.RelOps.EQUAL, IdEmpresa);
+            q.Where("b.route_id", QueryBuilder.RelOps.Equals, IdRuta);
+            q.Where("b.system_company_Id", QueryBuilder.RelOps.Equals, IdEmpresa);
 
             DataTable dt = ((DBManager)DBManager).GetDatatable();
             dt.TableName = "t_task";
@@ -642,6 +635,19 @@ namespace EsfaServicio.WebServices
             ds.Tables.Add(get_vehicles(IdUsuarioRuta));
 
             GrabarBitacoraSync("obtenerPaqueteRuta", "Ruta", "D");
+        }
+
+        /// <summary>
+        /// Obtiene el paquete de facturas abiertas de los clientes de la ruta
+        /// </summary>
+        /// <param name="ds">dataset de datos de la sincronización</param>
+        protected virtual void ObtenerPaqueteFacturas(ref DataSet ds)
+        {
+            DataRow dr = CreateDtResult().NewRow();
+            get_invoices(IdRuta, ref ds, dr);
+            if (dr["result_type"].ToString() == "ERR")
+                throw new Exception(dr["description"].ToString());
+            GrabarBitacoraSync("obtenerPaqueteFacturas", "Facturas", "D");
         }
 
         protected virtual void ObtenerPaqueteEstadoFactura(DataSet dsData, ref DataSet ds)

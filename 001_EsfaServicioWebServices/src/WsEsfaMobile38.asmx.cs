@@ -27,8 +27,8 @@ namespace EsfaServicio.WebServices {
             // Joining on the company as well as the customer keeps data of a customer id shared
             // between companies from crossing over.
             db.WhereFieldsEqual("e.system_company_Id", "c.system_company_Id");
-            db.Where("c.route_id", QueryBuilder.RelOps.EQ, strIdRuta);
-            db.Where("c.system_company_Id", QueryBuilder.RelOps.EQ, strIdEmpresa);
+            db.Where("c.route_id", QueryBuilder.RelOps.Equals, strIdRuta);
+            db.Where("c.system_company_Id", QueryBuilder.RelOps.Equals, strIdEmpresa);
             string dbConnection = "eSFACarga";
             string dbUser = "Zendenor";
             string strTable = "t_epin_info_x_customer";
@@ -105,7 +105,7 @@ namespace EsfaServicio.WebServices {
             db.From("T_CUSTOMERS_X_T_ROUTE", "cxr");
             db.WhereFieldsEqual("c.customer_id", "cxr.customer_id");
             db.WhereFieldsEqual("cxr.system_company_Id", "c.system_company_Id");
-            db.Where("cxr.route_id", QueryBuilder.RelOps.EQ, strIdRuta);
+            db.Where("cxr.route_id", QueryBuilder.RelOps.Equals, strIdRuta);
             // Each distinct price_list of the route's customers is appended with its quotes
             // doubled. A null price_list becomes an empty string through Convert.ToString, so it
             // adds ''.
@@ -568,7 +568,7 @@ namespace EsfaServicio.WebServices {
 
         /// <summary>TestDos</summary>
         [WebMethod(EnableSession = false)]
-        [SoapDocumentMethod("http://tempuri.org/Test", RequestNamespace = "http://tempuri.org/", ResponseNamespace = "http://tempuri.org/", Use = SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
+        [SoapDocumentMethod("http://tempuri.org/TestDos", RequestNamespace = "http://tempuri.org/", ResponseNamespace = "http://tempuri.org/", Use = SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
         public DataTable TestDos() {
             // This calls the private reading query with fixed arguments and exposes the result as
             // a web method.
@@ -594,8 +594,8 @@ namespace EsfaServicio.WebServices {
             db.From("T_CONDOMINIUM", "cdm");
             db.From("T_ROUTE", "rte");
             db.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.EQ, strIdRuta);
-            db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.EQ, strIdEmpresa);
+            db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
             DataTable dtable = DBManager.GetDatatable();
             // The table is named after its source so the device can tell the route tables apart by
             // name.
@@ -619,8 +619,8 @@ namespace EsfaServicio.WebServices {
             // Meters are reached through the route's condominium, so only meters of that single
             // condominium are sent.
             db.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.EQ, strIdRuta);
-            db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.EQ, strIdEmpresa);
+            db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
             DataTable dtable = DBManager.GetDatatable();
             dtable.TableName = "T_CONDO_METER";
             return dtable;
@@ -643,11 +643,11 @@ namespace EsfaServicio.WebServices {
 		    db.From("T_ROUTE", "rte");
 		    db.WhereFieldsEqual("chm.condo_id", "cdm.condo_id");
 		    db.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-		    db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.EQ, strIdRuta);
-		    db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.EQ, strIdEmpresa);
+		    db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+		    db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
             db.OrderBy("chm.meter_id");
-            db.OrderBy("chm.year", QueryBuilder.SortDirection.Descending);
-            db.OrderBy("chm.month", QueryBuilder.SortDirection.Descending);
+            db.OrderBy("chm.year", QueryBuilder.SortDirection.Descendig);
+            db.OrderBy("chm.month", QueryBuilder.SortDirection.Descendig);
 		    DataTable dtable= DBManager.GetDatatable();
             // Copy followed by Rows.Clear yields an empty table with the same schema as the query
             // result, ready to receive the filtered rows.
@@ -701,8 +701,8 @@ namespace EsfaServicio.WebServices {
             // T_PROPERTY_X_T_ROUTE, not through the route id directly.
             db.WhereFieldsEqual("pxr.condo_id", "cdm.condo_id");
             db.WhereFieldsEqual("cdm.condo_id", "rte.condominium_id");
-            db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.EQ, strIdRuta);
-            db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.EQ, strIdEmpresa);
+            db.Where("rte.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            db.Where("rte.SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, strIdEmpresa);
             DataTable dtable = DBManager.GetDatatable();
             dtable.TableName = "T_PROPERTY";
             return dtable;

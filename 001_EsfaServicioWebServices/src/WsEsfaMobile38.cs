@@ -13,11 +13,7 @@ using System.Web.Services.Description;
 using System.Web.Services.Protocols;
 using System.ComponentModel;
 using Cytenor.Data;
-using Cytenor.Utils;
-using Cytenor.Security;
 using Cytenor.Application.eSFA.Data;
-using Cytenor.Application.eSFA.Data.Dbo;
-using Cytenor.Printing;
 using C1.C1Zip;
 using mdl_invoicing_bo;
 
@@ -315,7 +311,7 @@ namespace EsfaServicio.WebServices
             strSql.Append("')");
 
             int intIdTrans = ((Cytenor.Data.DBManager)DBManager).Transaction.Begin();
-            ((Cytenor.Data.DBManager)DBManager).get_ActiveConnection(intIdTrans).CreateCommand().CommandTimeout = 1000;
+            ((Cytenor.Data.DBManager)DBManager)[intIdTrans].CreateCommand().CommandTimeout = 1000;
             var dtbItem = DBManager.GetDatatable(strSql.ToString(), false, "t_item");
             if (DsData != null)
             {
@@ -389,9 +385,9 @@ namespace EsfaServicio.WebServices
                 objQb.From(DBManager.GetUserDB(empresa) + ".esfa_producto_x_ubicacion", "stock");
                 objQb.From(DBManager.GetUserDB(empresa) + ".esfa_discount_price_date", "ListaDePrecios");
                 objQb.WhereFieldsEqual("stock.part_id", "ListaDePrecios.part_id");
-                objQb.Where("ListaDePrecios.discount_code", QueryBuilder.RelOps.Equal, IdListaPrecios);
-                objQb.Where("stock.location_id", QueryBuilder.RelOps.Equal, ubicacion);
-                objQb.Where("stock.warehouse_id", QueryBuilder.RelOps.Equal, bodega);
+                objQb.Where("ListaDePrecios.discount_code", QueryBuilder.RelOps.Equals, IdListaPrecios);
+                objQb.Where("stock.location_id", QueryBuilder.RelOps.Equals, ubicacion);
+                objQb.Where("stock.warehouse_id", QueryBuilder.RelOps.Equals, bodega);
                 dt = ((Cytenor.Data.DBManager)objDbManager).GetDatatable();
                 dt.TableName = "t_item_x_warehouse";
             }

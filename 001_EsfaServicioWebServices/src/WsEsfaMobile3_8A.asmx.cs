@@ -172,7 +172,7 @@ namespace EsfaServicio.WebServices
             // split de sbBp y sbEmpresas
             q.WhereIn("sxi.system_company_id", sbEmpresas.ToString().Split(Convert.ToChar("$")));
             q.WhereIn("sxi.warehouse_id", sbBp.ToString().Split(Convert.ToChar("$")));
-            q.Where("sxi.status", QueryBuilder.RelOps.EQUAL, "F");
+            q.Where("sxi.status", QueryBuilder.RelOps.Equals, "F");
             q.From(strEsquemaBd + ".T_SERIES_X_ITEM", "sxi");
 
             return ((DBManager)DBManager).GetDatatable();
@@ -184,7 +184,7 @@ namespace EsfaServicio.WebServices
             var q = ((DBManager)DBManager).Query;
 
             q.From(esquemaBd + ".gt_movbods");
-            q.Where("no_doc", QueryBuilder.RelOps.EQUAL, numeroDeRequisicion);
+            q.Where("no_doc", QueryBuilder.RelOps.Equals, numeroDeRequisicion);
             q.Select("part_id", "item_id" );
 
             q.Select("serie", "serie_num");

@@ -3,7 +3,6 @@ namespace EsfaServicio.WebServices
     using System.Data;
     using System.Web.Services;
     using Cytenor.Data;
-    using Cytenor.DataAccess;
 
     [WebService(Namespace = "http://tempuri.org/")]
     [WebServiceBinding(ConformsTo = WsiProfiles.BasicProfile1_1)]
@@ -21,7 +20,7 @@ namespace EsfaServicio.WebServices
             q.Select("item_id");
             q.Select("system_company_id");
             q.From("t_tax_x_t_item");
-            q.Where("system_company_id", QueryBuilder.RelOps.Equal, IdEmpresa);
+            q.Where("system_company_id", QueryBuilder.RelOps.Equals, IdEmpresa);
 
             // The table is renamed so the device finds it as t_tax_x_t_item; -1 is passed as in
             // the other queries here.

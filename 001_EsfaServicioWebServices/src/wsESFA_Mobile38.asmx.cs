@@ -16,12 +16,6 @@ namespace EsfaServicio.WebServices
     public partial class WsEsfaMobile38 : WsCommonService
     {
         #region obtencion de la data
-        // duplica las comillas simples para usar el valor dentro de un literal sql
-        private static string EscaparComillas(string strValor)
-        {
-            return strValor == null ? null : strValor.Replace("'", "''");
-        }
-
         // obtiene los datos del sql de la tabla de pregunta
         private string get_question_sql(string strRouteId, string strSystemCompanyId)
         {
@@ -418,6 +412,23 @@ namespace EsfaServicio.WebServices
             }
         }
 
+        // valores de la ruta del usuario, con la ip de FactoryTalk y su puerto en lugar de la ubicacion
+        protected virtual void get_route_values(ref string strUserId, out string strRouteId, out string strSystemCompanyId, out string strDiscountCode, out string strWarehouseId, out string strIpFactoryTalk, out string strPuerto, out string strSupervisor)
+        {
+            DataTable myDataTable = DBManager.GetDatatable(" select route_id, system_company_Id, discount_code,warehouse_id,ip_factory_talk,puerto, supervisor ,sale_employee_id from t_route where upper(sale_employee_id) = '" + EscaparComillas(strUserId.ToUpper()) + "'", false, "t_route");
+            if (myDataTable.Rows.Count == 0)
+                throw new Exception(1676 + "ws_mobile:get_route_values" + "acceso denegado!");
+            DataRow dr = myDataTable.Rows[0];
+            strRouteId = dr["route_id"].ToString();
+            strSystemCompanyId = dr["system_company_Id"].ToString();
+            strDiscountCode = check_db_null(dr["discount_code"], string.Empty).ToString();
+            strWarehouseId = check_db_null(dr["warehouse_id"], string.Empty).ToString();
+            strIpFactoryTalk = check_db_null(dr["ip_factory_talk"], string.Empty).ToString();
+            strPuerto = check_db_null(dr["puerto"], string.Empty).ToString();
+            strSupervisor = check_db_null(dr["supervisor"], string.Empty).ToString();
+            strUserId = check_db_null(dr["sale_employee_id"], string.Empty).ToString();
+        }
+
         protected virtual DataTable get_groups()
         {
             StringBuilder strSql = new StringBuilder();
@@ -475,8 +486,8 @@ namespace EsfaServicio.WebServices
             objQuery.From("T_ROUTE", "m");
             objQuery.WhereFieldsEqual("d.calendar_id", "m.calendar_id");
             objQuery.WhereFieldsEqual("d.system_company_Id", "m.system_company_Id");
-            objQuery.Where("m.ROUTE_ID", QueryBuilder.RelOps.EqEqOp, strIdRuta);
-            objQuery.Where("m.system_company_Id", QueryBuilder.RelOps.EqEqOp, strIdEmpresa);
+            objQuery.Where("m.ROUTE_ID", QueryBuilder.RelOps.Equals, strIdRuta);
+            objQuery.Where("m.system_company_Id", QueryBuilder.RelOps.Equals, strIdEmpresa);
             string strDbName = "DSEsfa";
             string strSchema = "esfaII";
             string strTable = "t_max_cash_x_day";
@@ -525,8 +536,8 @@ namespace EsfaServicio.WebServices
             objQuery.Select("0", "curr_amount");
             objQuery.From("t_sale_goal_x_route_detail", "d");
             objQuery.From("T_SALE_GOAL_X_ROUTE", "r");
-            objQuery.Where("d.system_company_Id", QueryBuilder.RelOps.EqEqOp, strSystemCompanyId);
-            objQuery.Where("d.route_id", QueryBuilder.RelOps.EqEqOp, strRouteId);
+            objQuery.Where("d.system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
+            objQuery.Where("d.route_id", QueryBuilder.RelOps.Equals, strRouteId);
             if (DatFechaRuta.Year == 1)
                 DatFechaRuta = System.DateTime.Now;
             objQuery.WhereBetween(DatFechaRuta, "start_date", "end_date");
@@ -644,7 +655,7 @@ namespace EsfaServicio.WebServices
             QueryBuilder objQuery = DBManager.Query;
             objQuery.Select("empresa.system_company_Id", "system_company_Id");
             objQuery.From("t_system_company", "empresa");
-            objQuery.Where("empresa.system_company_Id", QueryBuilder.RelOps.EqEqOp, empresa);
+            objQuery.Where("empresa.system_company_Id", QueryBuilder.RelOps.Equals, empresa);
             return DBManager.GetDatatable();
         }
 

@@ -24,7 +24,7 @@ namespace EsfaServicio.WebServices.Esfa3
             //problemas de formato
             Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
             Int32 iTransaction = ((Cytenor.Data.DBManager)this.DBManager).Transaction.Begin();
-            ((Cytenor.Data.DBManager)this.DBManager).get_ActiveConnection(iTransaction).CreateCommand().CommandTimeout = 1200;
+            ((Cytenor.Data.DBManager)this.DBManager)[iTransaction].CreateCommand().CommandTimeout = 1200;
             this.DatFechaRuta = DateTime.Now;
 
             DataSet ds = new DataSet();

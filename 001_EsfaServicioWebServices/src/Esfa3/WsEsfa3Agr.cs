@@ -11,7 +11,6 @@ using System.Web.Services.Protocols;
 using Cytenor.Data;
 using System.Threading;
 using System.Globalization;
-using Obsequios;
 using EsfaServicio.Criptografia;
 
 namespace EsfaServicio.WebServices.Esfa3
@@ -34,7 +33,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
                 //Primero que nada iniciamos la transaccion de bd
                 int transProp = this.DBManager.Transaction.Begin();
-                this.DBManager.get_ActiveConnection(transProp).CreateCommand().CommandTimeout = 1200;
+                this.DBManager[transProp].CreateCommand().CommandTimeout = 1200;
                 DatFechaRuta = System.DateTime.Now;
                 DataSet ds = new DataSet();
                 string strRouteId;

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Web.Services;
-using Cytenor.Data.Wrappers;
 using System.Text;
 using System.Configuration;
 using System.Data;
@@ -33,7 +32,7 @@ namespace EsfaServicio.WebServices.Esfa3
             System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
 
             int transactionId = this.DBManager.Transaction.Begin();
-            this.DBManager.get_ActiveConnection(transactionId).CreateCommand().CommandTimeout = 1200;
+            this.DBManager[transactionId].CreateCommand().CommandTimeout = 1200;
 
             DatFechaRuta = DateTime.Now;
 

@@ -90,7 +90,7 @@ namespace EsfaServicio.WebServices.Esfa3
 			// both.
 			Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
 			int iTransaccionId = ((DBManager)DBManager).Transaction.Begin();
-			((DBManager)DBManager).get_ActiveConnection(iTransaccionId).CreateCommand().CommandTimeout = 1200;
+			((DBManager)DBManager)[iTransaccionId].CreateCommand().CommandTimeout = 1200;
 			DatFechaRuta = DateTime.Now;
 			//'se obtendrá la ruta
 			var dsData = new DataSet();
@@ -118,7 +118,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
 				strRouteErp = "";
 
-				string strDBUser = ((DBManager)DBManager).GetUserDB(strSystemCompanyId);
+				string strDBUser = DBManager.GetUserDB(strSystemCompanyId);
 
 				
 				// obtenemos los valores que pueden cambiar de ruta a ruta

@@ -45,11 +45,11 @@ namespace EsfaServicio.WebServices.Esfa3
                 qb.From(DBManager.GetUserDB(empresa, -1) + ".esfa_discount_price_date", "ListaDePrecios");                
                 qb.From("t_item_x_route_group", "grupo");
                 qb.WhereFieldsEqual("stock.part_id", "grupo.item_id");
-                qb.Where("grupo.route_id", QueryBuilder.RelOps.Eq, this.IdRuta);
+                qb.Where("grupo.route_id", QueryBuilder.RelOps.Equals, this.IdRuta);
                 qb.WhereFieldsEqual("stock.part_id", "ListaDePrecios.part_id");
-                qb.Where("ListaDePrecios.discount_code", QueryBuilder.RelOps.Eq, this.IdListaPrecios);
-                qb.Where("stock.location_id", QueryBuilder.RelOps.Eq, ubicacion);
-                qb.Where("stock.warehouse_id", QueryBuilder.RelOps.Eq, bodega);
+                qb.Where("ListaDePrecios.discount_code", QueryBuilder.RelOps.Equals, this.IdListaPrecios);
+                qb.Where("stock.location_id", QueryBuilder.RelOps.Equals, ubicacion);
+                qb.Where("stock.warehouse_id", QueryBuilder.RelOps.Equals, bodega);
 
                 dtResultado = dbmActual.GetDatatable(-1);
                 dtResultado.TableName = "t_item_x_warehouse";            
@@ -95,7 +95,7 @@ namespace EsfaServicio.WebServices.Esfa3
             sbQuery.Append("' ");
 
             int intTransacctionId = DBManager.Transaction.Begin();
-            DBManager.get_ActiveConnection(intTransacctionId).CreateCommand().CommandTimeout = 1000;
+            DBManager[intTransacctionId].CreateCommand().CommandTimeout = 1000;
             DataTable dataTblItem = DBManager.GetDatatable(sbQuery.ToString(), false, "t_item",-1);
             DBManager.Transaction.Commit(intTransacctionId);
             return dataTblItem;

@@ -8,7 +8,6 @@ using System.Web.Security;
 using System.Web;
 using System.Configuration;
 using System.IO;
-using Msg = Cytenor.Messages;
 using System.Drawing.Drawing2D;
 using System.Web.UI.WebControls;
 using C1.C1Zip;
@@ -17,7 +16,6 @@ using System.Threading;
 using System.Globalization;
 using EsfaServicio.Criptografia;
 using System.IO.Compression;
-using EsfaServicio.WebServices.Esfa.Cliente;
 using Cytenor.Application.eSFA.Data;
 
 namespace EsfaServicio.WebServices.Esfa3
@@ -25,7 +23,7 @@ namespace EsfaServicio.WebServices.Esfa3
     [WebService(Namespace = "http://tempuri.org/")]
     [WebServiceBinding(ConformsTo = WsiProfiles.BasicProfile1_1)]
     [System.ComponentModel.ToolboxItem(false)]
-    public class WsEsfa3Cr : EsfaServicio.WebServices.Esfa3.WsEsfaMobile4_1Cr
+    public class WsEsfa3Cr : EsfaServicio.WebServices.WsEsfaMobile4_1Cr
     {
         string _packageId;
 
@@ -77,7 +75,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 .Select("sxi.status")
                 .WhereIn("sxi.system_company_id", scb.ToString().Split('$'))
                 .WhereIn("sxi.warehouse_id", sbWarehouse.ToString().Split('$'))
-                .Where("sxi.status", QueryBuilder.RelOps.Equal, "F")
+                .Where("sxi.status", QueryBuilder.RelOps.Equals, "F")
                 .From(userDb + ".T_SERIES_X_ITEM", "sxi");
 
             return DBManager.GetDatatable();
@@ -126,9 +124,9 @@ namespace EsfaServicio.WebServices.Esfa3
                     query.From(DBManager.GetUserDB(empresa) + ".esfa_producto_x_ubicacion", "stock")
                         .From(DBManager.GetUserDB(empresa) + ".esfa_discount_price_date", "ListaDePrecios")
                         .WhereFieldsEqual("stock.part_id", "ListaDePrecios.part_id")
-                        .Where("ListaDePrecios.discount_code", QueryBuilder.RelOps.Equal, IdListaPrecios)
-                        .Where("stock.location_id", QueryBuilder.RelOps.Equal, ubicacion)
-                        .Where("stock.warehouse_id", QueryBuilder.RelOps.Equal, bodega);
+                        .Where("ListaDePrecios.discount_code", QueryBuilder.RelOps.Equals, IdListaPrecios)
+                        .Where("stock.location_id", QueryBuilder.RelOps.Equals, ubicacion)
+                        .Where("stock.warehouse_id", QueryBuilder.RelOps.Equals, bodega);
 
                     toReturn = dba.GetDatatable();
                     toReturn.TableName = "t_item_x_warehouse";
@@ -214,7 +212,7 @@ namespace EsfaServicio.WebServices.Esfa3
             queryReturn.Select("{0}")
                 .WhereIn("sxi.system_company_id", sbScb.ToString().Split(Convert.ToChar("$")))
                 .WhereIn("sxi.warehouse_id", sbWarehouse.ToString().Split(Convert.ToChar("$")))
-                .Where("sxi.status", QueryBuilder.RelOps.Equal, "F")
+                .Where("sxi.status", QueryBuilder.RelOps.Equals, "F")
                 .WhereFieldsEqual("sxi.ITEM_ID", "c.producto_id")
                 .From(userDb + ".T_SERIES_X_ITEM", "sxi");
 
@@ -278,7 +276,7 @@ namespace EsfaServicio.WebServices.Esfa3
         {
             QueryBuilder query2 = DBManager.Query
                 .From(esquemaBd + ".gt_movbods")
-                .Where("no_doc", QueryBuilder.RelOps.Equal, numeroDeRequisicion)
+                .Where("no_doc", QueryBuilder.RelOps.Equals, numeroDeRequisicion)
                 .Select("part_id", "item_id")
                 .Select("serie", "serie_num")
                 .SelectLiteral(strIdEmpresa, "system_company_id")
@@ -899,7 +897,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 .Select("SYSTEM_COMPANY_ID")
                 .Select("CONTENT")
                 .From("T_PRINT_FORMAT")
-                .Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equal, IdEmpresa);
+                .Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, IdEmpresa);
             return DBManager.GetDatatable(q_format.GetQueryString(), false, "t_print_format");
         }
         protected DataTable ObtenerValidacionesFinDeDia()

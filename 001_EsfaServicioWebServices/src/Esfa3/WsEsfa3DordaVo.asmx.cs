@@ -8,8 +8,6 @@ using Cytenor.Data;
 using System.Text;
 using System.Threading;
 using System.Globalization;
-using sc1zip = C1.CF.C1Zip;
-using sc1zipent = C1.CF.C1Zip.Entries;
 using EsfaServicio.Criptografia;
 using EsfaServicio.WebServices;
 using System.ComponentModel;
@@ -28,7 +26,7 @@ namespace EsfaServicio.WebServices.Esfa3
         {
             Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
             int intTrans = DBManager.Transaction.Begin();
-            DBManager.get_ActiveConnection(intTrans).CreateCommand().CommandTimeout = 1200;
+            DBManager[intTrans].CreateCommand().CommandTimeout = 1200;
 
             DatFechaRuta = DateTime.Now;
             DataSet dsRute = new DataSet();
@@ -168,7 +166,7 @@ namespace EsfaServicio.WebServices.Esfa3
             string strDsId, string strUserId, string strPassword, string strHhId, string strRouteId, string strSystemCompanyId, DateTime dtFechaRuta)
         {
             int intTrans = DBManager.Transaction.Begin();
-            DBManager.get_ActiveConnection(intTrans).CreateCommand().CommandTimeout = 1200;
+            DBManager[intTrans].CreateCommand().CommandTimeout = 1200;
             try
             {
 

@@ -5,9 +5,7 @@ using System.Web;
 using System.Text;
 using System.Data;
 using System.Web.Services;
-using Servicio.Utils;
 using Cytenor.Data;
-using EsfaServicio.Procesos;
 
 namespace EsfaServicio.WebServices.Esfa3
 {
@@ -58,7 +56,7 @@ namespace EsfaServicio.WebServices.Esfa3
             System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
 
             int txId = DBManager.Transaction.Begin();
-            DBManager.get_ActiveConnection(txId).CreateCommand().CommandTimeout = 1200;
+            DBManager[txId].CreateCommand().CommandTimeout = 1200;
             DatFechaRuta = DateTime.Now;
 
             DataSet dsResult = new DataSet();
@@ -212,7 +210,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 DateTime dtFechaRuta)
         {
             int intTransactionId = DBManager.Transaction.Begin();
-            DBManager.get_ActiveConnection(intTransactionId).CreateCommand().CommandTimeout = 1200;  
+            DBManager[intTransactionId].CreateCommand().CommandTimeout = 1200;  
             try
             {
                 update_hh_id(strSystemCompanyId, strRouteId, strHhId);
@@ -641,8 +639,8 @@ namespace EsfaServicio.WebServices.Esfa3
                 {
                     _query.Update("complete_day", Convert.ToDateTime(dsSalidaRutina.Tables["t_route"].Rows[0]["day_ended"]));
                 }
-                _query.Where("route_id", QueryBuilder.RelOps.Equal, strRouteId);
-                _query.Where("system_company_Id", QueryBuilder.RelOps.Equal, strSystemCompanyId);
+                _query.Where("route_id", QueryBuilder.RelOps.Equals, strRouteId);
+                _query.Where("system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
                 
                 sql = DBManager.Query.GetQueryString();
                 DBManager.ExecuteNonQuery(sql);

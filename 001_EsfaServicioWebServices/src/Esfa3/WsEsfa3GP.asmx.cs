@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using System.Web;
 using System.Web.Services;
-using Cytenor.Biz;
 using System.Data;
 using System.Globalization;
 using System.Threading;
@@ -10,9 +9,7 @@ using System.Text;
 using EsfaServicio.WebServices.Esfa3;
 using System.Data.OleDb;
 using C1.C1Zip;
-using CytenorPushNotifications;
 using System.Timers;
-using EsfaServicio.PushNotification;
 using EsfaServicio.Criptografia;
 
 
@@ -83,7 +80,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
             // This command only gets a timeout set and is never executed; the queries below run
             // through DBManager.
-            IDbCommand cmd = this.DBManager.get_ActiveConnection(trId).CreateCommand();
+            IDbCommand cmd = this.DBManager[trId].CreateCommand();
             cmd.CommandTimeout = 1200;
 
 

@@ -37,7 +37,7 @@ namespace EsfaServicio.WebServices.Esfa3
             System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
 
             int intTransactionId = this.DBManager.Transaction.Begin();
-            this.DBManager.get_ActiveConnection(intTransactionId).CreateCommand().CommandTimeout = 1200;
+            this.DBManager[intTransactionId].CreateCommand().CommandTimeout = 1200;
 
             DatFechaRuta = DateTime.Now;
 

@@ -24,7 +24,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 // date column in the ERR row and anything that zip_ds serialises.
                 Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
                 int intTransactionId = this.DBManager.Transaction.Begin();
-                this.DBManager.get_ActiveConnection(intTransactionId).CreateCommand().CommandTimeout = 1200;
+                this.DBManager[intTransactionId].CreateCommand().CommandTimeout = 1200;
                 this.DatFechaRuta = DateTime.Now;
                 DataSet dsData = new DataSet();
                 string strRouteId;

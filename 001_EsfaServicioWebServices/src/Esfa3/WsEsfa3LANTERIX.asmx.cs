@@ -7,9 +7,7 @@ using System.Globalization;
 using System.Threading;
 using Cytenor.Data;
 using System.Text;
-using RDImportEsfa;
 
-using Account = EsfaServicio.Entidad.Account;
 
 namespace EsfaServicio.WebServices.Esfa3
 {
@@ -39,7 +37,7 @@ namespace EsfaServicio.WebServices.Esfa3
             // starts.
             Int32 transaccion_id = ((Cytenor.Data.DBManager)DBManager).Transaction.Begin();
 
-            ((Cytenor.Data.DBManager)DBManager).get_ActiveConnection(transaccion_id).CreateCommand().CommandTimeout = 1200;
+            ((Cytenor.Data.DBManager)DBManager)[transaccion_id].CreateCommand().CommandTimeout = 1200;
 
             // Timestamp used for this route download.
             DatFechaRuta = System.DateTime.Now;

@@ -1,6 +1,3 @@
-using EsfaServicio.PushNotification;
-using Cytenor.Biz;
-using CytenorPushNotifications;
 using System;
 using System.Data;
 using System.Linq;

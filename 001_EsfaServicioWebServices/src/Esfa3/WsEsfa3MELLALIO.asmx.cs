@@ -7,9 +7,6 @@ using System.Web;
 using System.Web.Services;
 using System.Text;
 using Cytenor.Data;
-using Cytenor.Esfa.Processes;
-using Cytenor.Esfa.Processes.Sales;
-using Cytenor.Esfa.Utilities;
 using System.IO.Compression;
 
 namespace EsfaServicio.WebServices.Esfa3
@@ -52,7 +49,7 @@ namespace EsfaServicio.WebServices.Esfa3
             trans = DBManager.Transaction.Begin();
             // The timeout is set on a fresh command object, not on the command GetDatatable runs,
             // so the query is not shown to use it.
-            DBManager.get_ActiveConnection(trans).CreateCommand().CommandTimeout = 1000;
+            DBManager[trans].CreateCommand().CommandTimeout = 1000;
             DataTable dtTablaDevuelta = DBManager.GetDatatable(strBuilder.ToString(), false, "t_item", -1);
 
             if (DsData != null && DsData.Tables.Count > 0)

@@ -1,4 +1,3 @@
-using Cytenor.Biz;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -55,7 +54,7 @@ namespace EsfaServicio.WebServices.Esfa3
             // The command only gets a timeout; GetDatatable below does not use this transaction
             // id.
             int trId = this.DBManager.Transaction.Begin();
-            System.Data.IDbCommand cmd = this.DBManager.get_ActiveConnection(trId).CreateCommand();
+            System.Data.IDbCommand cmd = this.DBManager[trId].CreateCommand();
             cmd.CommandTimeout = 1000;
 
 

@@ -1,4 +1,3 @@
-using Cytenor.Biz;
 using Cytenor.Data;
 using System;
 using System.Data;

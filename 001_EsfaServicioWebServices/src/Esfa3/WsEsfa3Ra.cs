@@ -26,7 +26,7 @@ namespace EsfaServicio.WebServices.Esfa3
             // The first transaction covers only the reads that build the packages. It is committed
             // before the device is bound to the route.
             int iTransaccionId = ((DBManager)DBManager).Transaction.Begin();
-            ((DBManager)DBManager).get_ActiveConnection(iTransaccionId).CreateCommand().CommandTimeout = 100000;
+            ((DBManager)DBManager)[iTransaccionId].CreateCommand().CommandTimeout = 100000;
 			DatFechaRuta = DateTime.Now;
 			//'se obtendrá la ruta
 			var dsData = new DataSet();

@@ -76,7 +76,7 @@ namespace EsfaServicio.WebServices.Esfa3
             int transactionId = base.DBManager.Transaction.Begin();
             //consultas de solo lectura
             IDbCommand cmd;
-            cmd = base.DBManager.get_ActiveConnection(transactionId).CreateCommand();
+            cmd = base.DBManager[transactionId].CreateCommand();
             cmd.CommandTimeout = 1200;
             DatFechaRuta = DateTime.Now;
 

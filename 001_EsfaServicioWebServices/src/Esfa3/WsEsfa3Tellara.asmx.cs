@@ -1,5 +1,4 @@
 using EsfaServicio.WebServices;
-using EsfaServicio.Helpers;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -11,7 +10,6 @@ using System.Web.Services.Protocols;
 using System.Globalization;
 using System.Linq;
 using System.Threading;
-using Cytenor.Security;
 using Cytenor.Data;
 using EsfaServicio;
 
@@ -58,7 +56,7 @@ namespace EsfaServicio.WebServices.Esfa3
             Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
             int i_trans = this.DBManager.Transaction.Begin();
             //setear el timeout de comando
-            this.DBManager.get_ActiveConnection(i_trans).CreateCommand().CommandTimeout = 1200;
+            this.DBManager[i_trans].CreateCommand().CommandTimeout = 1200;
             DatFechaRuta = DateTime.Now;
             DataSet dtPaquetes = new DataSet();
 
@@ -529,8 +527,8 @@ namespace EsfaServicio.WebServices.Esfa3
                 {
                     q.Update("complete_day", Convert.ToDateTime(ds.Tables["t_route"].Rows[0]["day_ended"]));
                 }
-                q.Where("route_id", QueryBuilder.RelOps.Eq, strRouteId);
-                q.Where("system_company_Id", QueryBuilder.RelOps.Eq, strSystemCompanyId);
+                q.Where("route_id", QueryBuilder.RelOps.Equals, strRouteId);
+                q.Where("system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
                 errorMessage = DBManager.Query.GetQueryString();
                 DBManager.ExecuteNonQuery(errorMessage, -1);
 

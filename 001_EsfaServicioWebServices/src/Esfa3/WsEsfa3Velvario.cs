@@ -121,7 +121,7 @@ namespace EsfaServicio.WebServices.Esfa3
             System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
             // Iniciamos la transacción.
             int iConnectionId = this.DBManager.Transaction.Begin();
-            this.DBManager.get_ActiveConnection(iConnectionId).CreateCommand().CommandTimeout = 1200; // 20 minutos
+            this.DBManager[iConnectionId].CreateCommand().CommandTimeout = 1200; // 20 minutos
             
             DatFechaRuta = DateTime.Now;
 

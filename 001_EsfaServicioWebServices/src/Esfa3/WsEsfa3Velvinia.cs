@@ -7,7 +7,6 @@ using System.Web;
 using System.Web.Services;
 using System.Web.Services.Protocols;
 using System.Xml.Linq;
-using cytenor.application;
 using System.CodeDom.Compiler;
 using Cytenor.Data;
 using System.Text;
@@ -28,7 +27,7 @@ namespace EsfaServicio.WebServices.Esfa3
 		{
 			System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
 			int trx_log_id = DBManager.Transaction.Begin();
-			DBManager.get_ActiveConnection(trx_log_id).CreateCommand().CommandTimeout = 1200;
+			DBManager[trx_log_id].CreateCommand().CommandTimeout = 1200;
 			DatFechaRuta = DateTime.Now;
 
 			DataSet dsData = new DataSet();
@@ -148,7 +147,7 @@ namespace EsfaServicio.WebServices.Esfa3
 		protected override byte[] ObtenerPaquete(byte[] zipppedFile, string strDsId, string strUserId, string strPassword, string strHhId, string strRouteId, string strSystemCompanyId, DateTime dtFechaRuta)
 		{
 			int trx_log_id = DBManager.Transaction.Begin();
-			DBManager.get_ActiveConnection(trx_log_id).CreateCommand().CommandTimeout = 1200;
+			DBManager[trx_log_id].CreateCommand().CommandTimeout = 1200;
 
 			try
 			{

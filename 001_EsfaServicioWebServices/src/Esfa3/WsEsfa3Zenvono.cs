@@ -93,7 +93,7 @@ namespace EsfaServicio.WebServices.Esfa3
             }
 
             int iTransactionKardex = this.DBManager.Transaction.Begin();
-            this.DBManager.get_ActiveConnection(iTransactionKardex).CreateCommand().CommandTimeout = 1000;
+            this.DBManager[iTransactionKardex].CreateCommand().CommandTimeout = 1000;
             DataTable dttItem = this.DBManager.GetDatatable(sbSql.ToString(), false, "t_item");
 
             if (DsData != null)

@@ -122,7 +122,7 @@ namespace EsfaServicio.WebServices.Esfa3 {
         protected virtual DataTable ObtenerSeriesPorProductoParaSolicitudDeInventario(string esquemaBd, string numeroDeRequisicion, string strIdEmpresa, string idBodega, string docEntry) {
             var query = ((Cytenor.Data.DBManager)DBManager).Query;
             query.From(esquemaBd + ".gt_movbods");
-            query.Where("no_doc", QueryBuilder.RelOps.EqualTo, numeroDeRequisicion);
+            query.Where("no_doc", QueryBuilder.RelOps.Equals, numeroDeRequisicion);
             query.Select("part_id", "item_id");
             query.Select("serie", "serie_num");
             query.SelectLiteral(strIdEmpresa, "system_company_id");
@@ -781,7 +781,7 @@ namespace EsfaServicio.WebServices.Esfa3 {
             query.Select("ITEM_ID");
             query.Select("VALUE");
             query.From("T_CONFIG");
-            query.Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.EqualTo, IdEmpresa);
+            query.Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, IdEmpresa);
             return DBManager.GetDatatable(query.GetQueryString(), false, "t_config");
         }
 
@@ -791,7 +791,7 @@ namespace EsfaServicio.WebServices.Esfa3 {
             query.Select("SYSTEM_COMPANY_ID");
             query.Select("CONTENT");
             query.From("T_PRINT_FORMAT");
-            query.Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.EqualTo, IdEmpresa);
+            query.Where("SYSTEM_COMPANY_ID", QueryBuilder.RelOps.Equals, IdEmpresa);
             return DBManager.GetDatatable(query.GetQueryString(), false, "t_print_format");
         }
 
@@ -1116,7 +1116,7 @@ namespace EsfaServicio.WebServices.Esfa3 {
             string docActual = string.Empty;
             long cambios = 0;
             try {
-                ((Cytenor.Data.DBManager)DBManager).get_ActiveConnection(strTrans).CreateCommand().CommandTimeout = 120;
+                ((Cytenor.Data.DBManager)DBManager)[strTrans].CreateCommand().CommandTimeout = 120;
                 foreach (string d in docs) {
                     string[] doc = d.Split('|');
                     docActual = d;
@@ -1141,7 +1141,7 @@ namespace EsfaServicio.WebServices.Esfa3 {
             StringBuilder strSql = new StringBuilder();
             int strTrans = ((Cytenor.Data.DBManager)this.DBManager).Transaction.Begin();
             try {
-                ((Cytenor.Data.DBManager)DBManager).get_ActiveConnection(strTrans).CreateCommand().CommandTimeout = 120;
+                ((Cytenor.Data.DBManager)DBManager)[strTrans].CreateCommand().CommandTimeout = 120;
                 strSql.Append(" IF EXISTS (select 1 from T_ENDDAY_X_ROUTE ");
                 strSql.Append(" where route_id = '" + EscaparSql(ruta) + "' and ");
                 strSql.Append(" date_ended = #STRING_TO_DATE#('" + Convert.ToString(fechaDia).PadLeft(2, Convert.ToChar("0")) + "-" + Convert.ToString(fechaMes).PadLeft(2, Convert.ToChar("0")) + "-" + fechaAnio.ToString() + "',#string_to_date_format#) ) ");

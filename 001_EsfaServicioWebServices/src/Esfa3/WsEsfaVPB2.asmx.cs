@@ -31,7 +31,7 @@ namespace EsfaServicio.WebServices.Esfa3
         {
             Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
             int intTransactionId = DBManager.Transaction.Begin();
-            DBManager.get_ActiveConnection(intTransactionId).CreateCommand().CommandTimeout = 1200;
+            DBManager[intTransactionId].CreateCommand().CommandTimeout = 1200;
             DatFechaRuta = DateTime.Now;
             DataSet returnDs = new DataSet();
 
@@ -569,8 +569,8 @@ namespace EsfaServicio.WebServices.Esfa3
                     query.Update("complete_day", Convert.ToDateTime(ds.Tables["t_route"].Rows[0]["day_ended"]));
                 }
 
-                query.Where("route_id", QueryBuilder.RelOps.Eql, strRouteId);
-                query.Where("system_company_Id", QueryBuilder.RelOps.Eql, strSystemCompanyId);
+                query.Where("route_id", QueryBuilder.RelOps.Equals, strRouteId);
+                query.Where("system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
 
                 strSql = DBManager.Query.GetQueryString();
                 DBManager.ExecuteNonQuery(strSql, -1);
@@ -1412,7 +1412,7 @@ namespace EsfaServicio.WebServices.Esfa3
             int intTransactionIdF = DBManager.Transaction.Begin();
             try
             {
-                DBManager.get_ActiveConnection(intTransactionIdF).CreateCommand().CommandTimeout = 120;
+                DBManager[intTransactionIdF].CreateCommand().CommandTimeout = 120;
 
                 strSqlF.Append(" IF EXISTS (select 1 from T_ENDDAY_X_ROUTE ");
                 strSqlF.Append(" where route_id = '" + EscaparSql(ruta) + "' and ");

@@ -6,7 +6,6 @@ using System.Globalization;
 using System.Threading;
 using System.ComponentModel;
 using Cytenor.Data;
-using CytenorSFA.ApplicationBlocks.Data;
 
 namespace EsfaServicio.WebServices.Esfa3
 {
@@ -21,7 +20,7 @@ namespace EsfaServicio.WebServices.Esfa3
         {
             Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
             int trans = this.DBManager.Transaction.Begin();
-            this.DBManager.get_ActiveConnection(trans).CreateCommand().CommandTimeout = 1200;
+            this.DBManager[trans].CreateCommand().CommandTimeout = 1200;
             DatFechaRuta = System.DateTime.Now;
             DataSet ds = new DataSet();
             string strRouteId;
@@ -131,7 +130,7 @@ namespace EsfaServicio.WebServices.Esfa3
             string strHhId, string strRouteId, string strSystemCompanyId, DateTime dtFechaRuta)
         {
             int trans = this.DBManager.Transaction.Begin();
-            this.DBManager.get_ActiveConnection(trans).CreateCommand().CommandTimeout = 1200;
+            this.DBManager[trans].CreateCommand().CommandTimeout = 1200;
             try
             {
                 update_hh_id(strSystemCompanyId, strRouteId, strHhId);

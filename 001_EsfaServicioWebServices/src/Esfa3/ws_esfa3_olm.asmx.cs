@@ -11,7 +11,6 @@ using System.Globalization;
 using System.Linq;
 using System.Text;
 using System.Configuration;
-using cytenor.application.esfa;
 using C1.C1Zip;
 using mdl_invoicing_bo;
 using Cytenor.Data;
@@ -671,7 +670,7 @@ namespace EsfaServicio.WebServices.Esfa3
             {
                 Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
                 int connid = ((Cytenor.Data.DBManager)base.DBManager).Transaction.Begin();
-                ((Cytenor.Data.DBManager)base.DBManager).get_ActiveConnection(connid).CreateCommand().CommandTimeout = 1200;
+                ((Cytenor.Data.DBManager)base.DBManager)[connid].CreateCommand().CommandTimeout = 1200;
 
                 DatFechaRuta = DateTime.Now;
 
