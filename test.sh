@@ -10,7 +10,7 @@ runner=$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9
 passed=0; failed=0; status=0
 for dll in 001_EsfaServicioWebServices/tests/bin/Debug/net48/EsfaServicio.Tests.dll \
            002_Cytenor/tests/bin/Debug/net48/Cytenor.Tests.dll; do
-  out=$(mono "$runner" "$dll" -noappdomain 2>&1); rc=$?
+  out=$(mono "$runner" "$dll" 2>&1); rc=$?
   echo "$out"
   [ $rc -eq 0 ] || status=1
   line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)

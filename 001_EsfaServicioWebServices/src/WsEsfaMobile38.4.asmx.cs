@@ -450,8 +450,8 @@ namespace EsfaServicio.WebServices
                 string strSupervisor;
                 string strBodega;
                 string strUbicacion;
-                get_route_values(ref strUserId, out strRouteIdi, out strEmpresa, out strListaPrecio, out strSupervisor,
-                                 out strBodega, out strUbicacion);
+                get_route_values(ref strUserId, out strRouteIdi, out strEmpresa, out strListaPrecio, out strBodega,
+                                 out strUbicacion, out strSupervisor);
 
                 string strUserDB = DBManager.GetUserDB(strSystemCompanyId);
 

@@ -240,7 +240,7 @@ namespace EsfaServicio.WebServices
         {
             Thread.CurrentThread.CurrentCulture = new CultureInfo(strNameCultureInfo);
 
-            return string.Format(DateTime.Now.ToString(CultureInfo.InvariantCulture), "yyyy-MM-dd HH:mm:ss");
+            return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
         }
 
         protected DataTable get_units(string strDbUser)
@@ -640,7 +640,7 @@ namespace EsfaServicio.WebServices
             strSql.Append(" and a.system_company_Id  = b.system_company_Id");
             strSql.Append(" and a.system_company_Id = c.system_company_Id");
             strSql.Append(" and  " + DarFechaActual() + " between a.start_date and a.end_date ");
-            strSql.Append(" and b.channel_id = b.channel_id");
+            strSql.Append(" and b.channel_id = c.channel_id");
             strSql.Append(" and c.route_id = '");
             strSql.Append(EscaparValorSql(strRouteId));
             strSql.Append("'");

@@ -283,7 +283,7 @@ namespace EsfaServicio.WebServices
         [WebMethod]
         public void get_sale_orderstest(string strRouteId)
         {
-            DatFechaRuta = Convert.ToDateTime("#6/27/2011 12:00:05 AM#");
+            DatFechaRuta = new DateTime(2011, 6, 27, 0, 0, 5);
 
             try
             {
