@@ -9,7 +9,9 @@ export MONO_IOMAP=all
 runner=$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48" -name xunit.console.exe | head -1)
 passed=0; failed=0; status=0
 for dll in 001_EsfaServicioWebServices/tests/bin/Debug/net48/EsfaServicio.Tests.dll \
-           002_Cytenor/tests/bin/Debug/net48/Cytenor.Tests.dll; do
+           002_Cytenor/tests/bin/Debug/net48/Cytenor.Tests.dll \
+           003_CytenorApplicationData/tests/bin/Debug/net48/CytenorApplicationData.Tests.dll \
+           004_mdlinvoicingbo/tests/bin/Debug/net48/mdlinvoicingbo.Tests.dll; do
   out=$(mono "$runner" "$dll" 2>&1); rc=$?
   echo "$out"
   [ $rc -eq 0 ] || status=1
