@@ -385,7 +385,8 @@ CREATE TABLE dbo.owhs (
     country varchar(255),
     location varchar(255),
     street varchar(255),
-    taxoffice varchar(255)
+    taxoffice varchar(255),
+    whscode varchar(100)
 );
 
 CREATE TABLE dbo.part_units_conv (
@@ -428,9 +429,7 @@ CREATE TABLE dbo.t_action_group (
     action_group_id varchar(100),
     condition_group_id varchar(100),
     description text,
-    end_date timestamp(3),
     promo_id varchar(100),
-    start_date timestamp(3),
     system_company_id varchar(100)
 );
 
@@ -439,7 +438,6 @@ CREATE TABLE dbo.t_action_group_detail (
     action_type_id varchar(100),
     brand_description text,
     brand_id varchar(100),
-    end_date timestamp(3),
     family_description text,
     family_id varchar(100),
     flavor_description text,
@@ -453,7 +451,6 @@ CREATE TABLE dbo.t_action_group_detail (
     min_value numeric,
     plus_value numeric,
     promo_id varchar(100),
-    start_date timestamp(3),
     system_company_id varchar(100),
     value varchar(255)
 );
@@ -533,10 +530,8 @@ CREATE TABLE dbo.t_calendar_detail (
 CREATE TABLE dbo.t_condition_group (
     condition_group_id varchar(100),
     description text,
-    end_date timestamp(3),
     group_type varchar(100),
     promo_id varchar(100),
-    start_date timestamp(3),
     system_company_id varchar(100)
 );
 
@@ -545,7 +540,6 @@ CREATE TABLE dbo.t_condition_group_detail (
     brand_id varchar(100),
     condition_group_id varchar(100),
     condition_type_id varchar(100),
-    end_date timestamp(3),
     family_description text,
     family_id varchar(100),
     flavor_description text,
@@ -558,7 +552,6 @@ CREATE TABLE dbo.t_condition_group_detail (
     max_value numeric,
     min_value numeric,
     promo_id varchar(100),
-    start_date timestamp(3),
     system_company_id varchar(100),
     value varchar(255)
 );
@@ -690,6 +683,7 @@ CREATE TABLE dbo.t_credit_messages_x_customer (
 );
 
 CREATE TABLE dbo.t_credit_note (
+    system_company_id varchar(100),
     series varchar(100),
     doc_num numeric,
     canceled varchar(10),
@@ -725,6 +719,8 @@ CREATE TABLE dbo.t_currency (
     currency_id varchar(100),
     decimals numeric,
     locked varchar(10),
+    name varchar(255),
+    printed_code varchar(100),
     rounding numeric,
     user_id varchar(100),
     user_id2 varchar(255),
@@ -773,7 +769,7 @@ CREATE TABLE dbo.t_customer (
     nit varchar(255),
     ordersbal varchar(255),
     phones varchar(255),
-    price_list numeric,
+    price_list varchar(100),
     selected varchar(255),
     show_sale_history varchar(255),
     small_village varchar(255),
@@ -1004,7 +1000,9 @@ CREATE TABLE dbo.t_historical_measurement (
     invoiced varchar(10),
     measurement_type numeric,
     meter_id varchar(100),
-    property_id varchar(100)
+    month numeric,
+    property_id varchar(100),
+    year numeric
 );
 
 CREATE TABLE dbo.t_image_x_customer (
@@ -1013,7 +1011,8 @@ CREATE TABLE dbo.t_image_x_customer (
 );
 
 CREATE TABLE dbo.t_image_x_item (
-    create_date timestamp(3),
+    create_date timestamp(3) DEFAULT dbo.getdate(),
+    company varchar(100),
     doc_entry numeric,
     imagen varchar(255),
     item_id varchar(100),
@@ -1131,7 +1130,7 @@ CREATE TABLE dbo.t_invoice_erp (
     printed varchar(10),
     ref1 varchar(255),
     route_id varchar(100),
-    series varchar(100),
+    series numeric,
     slp_code varchar(100),
     system_company_id varchar(100),
     tax_date timestamp(3),
@@ -1457,6 +1456,7 @@ CREATE TABLE dbo.t_password_change_req (
 
 CREATE TABLE dbo.t_password_log (
     date_time timestamp(3),
+    doc_entry numeric,
     login_user_id varchar(100),
     new_password varchar(255),
     old_password varchar(255),
@@ -1568,7 +1568,12 @@ CREATE TABLE dbo.t_priv_x_role (
 );
 
 CREATE TABLE dbo.t_privilege (
+    class varchar(10),
     control_id varchar(100),
+    description text,
+    item_seq numeric,
+    name varchar(255),
+    navegate varchar(255),
     parent_id varchar(100),
     privilege_id varchar(100),
     type varchar(100)
@@ -2144,33 +2149,35 @@ CREATE TABLE dbo.t_sequence (
     PRIMARY KEY (name)
 );
 
+-- Columns in the order cls_invoicing (004) writes them by position (add_new, update_data).
 CREATE TABLE dbo.t_serie (
-    system_company_id varchar(255),
     serie_id varchar(255),
     serie_type varchar(255),
-    address text,
+    system_company_id varchar(255),
+    name varchar(255),
+    initial_number numeric,
+    next_number numeric,
+    last_number numeric,
+    prefix_string varchar(255),
+    suffix_string varchar(255),
+    remark text,
+    locked varchar(10),
+    year_end_closing varchar(255),
     company_name1 varchar(255),
     company_name2 varchar(255),
-    cost_center varchar(255),
-    create_date timestamp(3),
-    glaccount_payment varchar(255),
-    initial_number numeric,
-    last_number numeric,
-    locked varchar(10),
-    name varchar(255),
-    next_number numeric,
-    nit varchar(255),
-    patente varchar(255),
+    address text,
     phones varchar(255),
-    prefix_string varchar(255),
-    remark text,
-    resolution_date timestamp(3),
+    nit varchar(255),
     resolution_number numeric,
+    resolution_date timestamp(3),
+    patente varchar(255),
+    create_date timestamp(3),
     serie varchar(255),
     serie_sap_id varchar(100),
-    suffix_string varchar(255),
     warehouse_sap_id varchar(100),
-    year_end_closing varchar(255),
+    glaccount_payment varchar(255),
+    cost_center varchar(255),
+    due_date timestamp(3),
     PRIMARY KEY (system_company_id, serie_id, serie_type)
 );
 
@@ -2540,6 +2547,13 @@ CREATE TABLE dbo.v_inventory_list_erp (
     warehouse_user varchar(255)
 );
 
+CREATE TABLE dbo.v_lots_x_item (
+    item_id varchar(100),
+    lot_number varchar(100),
+    quantity numeric,
+    whscode varchar(100)
+);
+
 CREATE TABLE dbo.v_order_service_call (
     assignee varchar(255),
     call_id varchar(100),
@@ -2632,7 +2646,8 @@ CREATE TABLE dbo.v_sale_order_row (
     vat_prcnt numeric,
     vat_sum numeric,
     vat_sum_frgn numeric,
-    whs_code varchar(100)
+    whs_code varchar(100),
+    PRIMARY KEY (system_company_id, doc_entry, line_num)
 );
 
 CREATE TABLE dbo.v_sale_order_row_erp (
@@ -2967,4 +2982,35 @@ LANGUAGE sql STABLE AS $$
                     (SELECT 1 / nullif(c.conversion_factor, 0) FROM dbo.part_units_conv c
                       WHERE c.part_id = p_part_id AND c.from_um = p_to_um AND c.to_um = p_from_um LIMIT 1),
                     1::numeric) END
+$$;
+
+-- The ERP's collections report behind the linked server of WsEsfa3Braretia consultar_cuentas
+-- (openquery([srv], 'EXEC [base2010].dbo.SP_Detalle_Cobros ''inicio'', ''fin'', slpCode'); the
+-- stand-in runs it in this database): the receipts of a salesperson between two dates, from the
+-- ERP's rows in t_detalle_cobros.
+CREATE TABLE dbo.t_detalle_cobros (
+    cardname varchar(255),
+    cardcode varchar(100),
+    docdate timestamp(3),
+    no_fact1 varchar(100),
+    no_fact2 varchar(100),
+    "valor de fact" numeric,
+    "cod vendedor" numeric,
+    vendedor varchar(255),
+    "#abono" varchar(100),
+    "desc" numeric,
+    devol numeric,
+    "imp.nc" numeric,
+    "cheque post" numeric,
+    "cheque fech" numeric,
+    efectivo numeric
+);
+
+CREATE OR REPLACE FUNCTION dbo.sp_detalle_cobros(p_fecha_inicio text, p_fecha_fin text, p_slp_code numeric)
+RETURNS SETOF dbo.t_detalle_cobros LANGUAGE sql STABLE AS $$
+    SELECT * FROM dbo.t_detalle_cobros
+     WHERE "cod vendedor" = p_slp_code
+       AND docdate >= dbo.tsql_todatetime(p_fecha_inicio, -1)
+       AND docdate < dbo.tsql_todatetime(p_fecha_fin, -1) + interval '1 day'
+     ORDER BY docdate, "#abono"
 $$;

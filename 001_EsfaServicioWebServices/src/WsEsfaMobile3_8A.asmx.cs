@@ -145,7 +145,7 @@ namespace EsfaServicio.WebServices
             string strEsquemaBd = base.DBManager.GetUserDB(strIdEmpresa);
 
             //ObtenerBodegasDeLaRuta
-            foreach (DataRow dr in base.DBManager.GetDatatable(ObtenerBodegasDeLaRuta(IdRuta, strIdBodega), true, "my_table").Rows)
+            foreach (DataRow dr in base.DBManager.GetDatatable(ObtenerBodegasDeLaRuta(IdRuta, strIdBodega), false, "my_table").Rows)
             {
                 sbBp.Append(dr["whs_code"]);
                 sbBp.Append("$");

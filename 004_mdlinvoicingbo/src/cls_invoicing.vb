@@ -307,7 +307,7 @@ Public Class cls_invoicing
         q.Append("AND SXR.SYSTEM_COMPANY_ID= '")
         q.Append(sql_text(SYSTEM_COMPANY_ID))
         q.Append("' ")
-        Return CBool(dbManager.GetString(q.ToString()))
+        Return dbManager.GetString(q.ToString()) = "1"
     End Function
 
     ''' <summary>
@@ -381,7 +381,9 @@ Public Class cls_invoicing
             If Not RESOLUTION_DATE.Trim.Equals("") Then
                 RESOLUTION_DATE = Format(CDate(RESOLUTION_DATE), "dd-MM-yyyy")
             End If
-            str_msg = MyBase.update_record(SERIE_ID & "|" & SERIE_TYPE & "|" & SYSTEM_COMPANY_ID & "|" & NAME & "|" & INITIAL_NUMBER & "|" & NEXT_NUMBER & "|" & LAST_NUMBER & "|" & PREFIX_STRING & "|" & SUFFIX_STRING & "|" & REMARK & "|" & LOCKED & "|" & YEAR_END_CLOSING & "|" & COMPANY_NAME1 & "|" & COMPANY_NAME2 & "|" & ADDRESS & "|" & PHONES & "|" & NIT & "|" & RESOLUTION_NUMBER.Trim & "|" & RESOLUTION_DATE & "|" & PATENTE & "|" & SERIE_SAP_ID & "|" & WAREHOUSE_SAP_ID & "|" & GLACCOUNT_PAYMENT & "|" & COST_CENTER, "SERIE_ID|SERIE_TYPE|SYSTEM_COMPANY_ID", SERIE_ID & "|" & SERIE_TYPE & "|" & SYSTEM_COMPANY_ID & "|" & DUE_DATE, "T_SERIE")
+            ' Values go by column position: CREATE_DATE and SERIE are left empty (kept as stored,
+            ' both NotNull in the schema file), DUE_DATE is the last column.
+            str_msg = MyBase.update_record(SERIE_ID & "|" & SERIE_TYPE & "|" & SYSTEM_COMPANY_ID & "|" & NAME & "|" & INITIAL_NUMBER & "|" & NEXT_NUMBER & "|" & LAST_NUMBER & "|" & PREFIX_STRING & "|" & SUFFIX_STRING & "|" & REMARK & "|" & LOCKED & "|" & YEAR_END_CLOSING & "|" & COMPANY_NAME1 & "|" & COMPANY_NAME2 & "|" & ADDRESS & "|" & PHONES & "|" & NIT & "|" & RESOLUTION_NUMBER.Trim & "|" & RESOLUTION_DATE & "|" & PATENTE & "|||" & SERIE_SAP_ID & "|" & WAREHOUSE_SAP_ID & "|" & GLACCOUNT_PAYMENT & "|" & COST_CENTER & "|" & DUE_DATE, "SERIE_ID|SERIE_TYPE|SYSTEM_COMPANY_ID", SERIE_ID & "|" & SERIE_TYPE & "|" & SYSTEM_COMPANY_ID, "T_SERIE")
 
             ' An "ERR|" reply from the base is raised as an error. Any other reply is returned
             ' as it is.
@@ -396,11 +398,12 @@ Public Class cls_invoicing
     Public Function delete_rows(ByVal str_records As String) As String
         ' The key expression joins the three key columns with '$', for example "F01$IN$1".
         ' Each record key passed in must follow that shape.
-        Return MyBase.delete_records(str_records, "T_SERIE", "SERIE_ID || '$' || SERIE_TYPE || '$' || SYSTEM_COMPANY_ID ")
+        Return MyBase.delete_records(str_records, "T_SERIE", "SERIE_ID #||# '$' #||# SERIE_TYPE #||# '$' #||# SYSTEM_COMPANY_ID ")
     End Function
 
 
     Public Sub New(ByVal str_schema_path As String)
+        Me.str_schema_path = str_schema_path
     End Sub
 
 
@@ -500,6 +503,8 @@ Public Class cls_invoicing
         q.Append(SERIE_ID)
         q.Append(" and fac.route_id ")
         q.Append(ROUTE_ID)
+        q.Append(" and fac.system_company_id ")
+        q.Append(SYSTEM_COMPANY_ID)
         ' The START_DATE and END_DATE fragments complete this "between ... and ..." clause.
         q.Append(" and #trunc_to_date#(fac.doc_date)   ")
         q.Append(START_DATE)
@@ -560,6 +565,8 @@ Public Class cls_invoicing
         q.Append(SERIE_ID)
         q.Append(" and fac.route_id ")
         q.Append(ROUTE_ID)
+        q.Append(" and fac.system_company_id ")
+        q.Append(SYSTEM_COMPANY_ID)
         q.Append(" and #trunc_to_date#(fac.doc_date)   ")
         q.Append(START_DATE)
         q.Append(END_DATE)

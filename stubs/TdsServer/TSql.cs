@@ -91,7 +91,11 @@ namespace TdsServer
                 else
                 {
                     string two = i + 1 < n ? s.Substring(i, 2) : "";
+                    int sp = i + 1; while (sp < n && (s[sp] == ' ' || s[sp] == '\t')) sp++;
                     if (two == "<=" || two == ">=" || two == "<>" || two == "!=" || two == "||" || two == "::") { i += 2; r.Add(new Token(TK.Op, two)); }
+                    // T-SQL takes a comparison written with blanks inside ("< =", "> =", "! =", "< >")
+                    else if ((c == '<' || c == '>' || c == '!') && sp < n && (s[sp] == '=' || (c == '<' && s[sp] == '>')))
+                    { r.Add(new Token(TK.Op, c.ToString() + s[sp])); i = sp + 1; }
                     else { i++; r.Add(new Token(TK.Op, c.ToString())); }
                 }
             }
@@ -292,10 +296,44 @@ namespace TdsServer
             for (int i = 0; i < t.Count; i++)
             {
                 var k = t[i];
+                // A linked server is this database: OPENQUERY(srv, 'sql') -> (sql) AS openquery, run here
+                // (EXEC proc args -> SELECT * FROM proc(args)); srv.db.dbo.t -> dbo.t.
+                if (k.Is("OPENQUERY") && NextIs(t, i, TK.LParen))
+                {
+                    int lp = NextSigIn(t, i), e = MatchParen(t, lp);
+                    var args = SplitArgs(t, lp + 1, e);
+                    var lit = args.Count == 2 ? args[1].FirstOrDefault(x => x.K == TK.Str) : null;
+                    if (lit != null)
+                    {
+                        var inner = Tokenize(lit.T.Substring(1, lit.T.Length - 2).Replace("''", "'"));
+                        var sig = inner.Where(x => !x.Trivia).ToList();
+                        if (sig.Count > 0 && (sig[0].Is("EXEC") || sig[0].Is("EXECUTE")))
+                        {
+                            int p = 1; string name = "";
+                            while (p < sig.Count && (sig[p].K == TK.Ident || sig[p].K == TK.QIdent || sig[p].K == TK.Dot)) name += sig[p++].Name;
+                            var call = Tokenize("SELECT * FROM " + name + "(");
+                            if (p < sig.Count) call.AddRange(inner.SkipWhile(x => x != sig[p]));
+                            call.Add(new Token(TK.RParen, ")"));
+                            inner = call;
+                        }
+                        o.Add(new Token(TK.Raw, "(" + Rewrite(inner) + ") AS openquery"));
+                        i = e; continue;
+                    }
+                }
+                if (k.K == TK.Ident || k.K == TK.QIdent)
+                {
+                    int d1 = NextSigIn(t, i), d2 = NextSigIn(t, d1), d3 = NextSigIn(t, d2), d4 = NextSigIn(t, d3), d5 = NextSigIn(t, d4);
+                    if (d5 < t.Count && t[d1].K == TK.Dot && (t[d2].K == TK.Ident || t[d2].K == TK.QIdent) && t[d3].K == TK.Dot
+                        && (t[d4].K == TK.Ident || t[d4].K == TK.QIdent) && t[d4].Name.Equals("dbo", StringComparison.OrdinalIgnoreCase) && t[d5].K == TK.Dot)
+                    { i = d3; continue; } // drop "srv.db."
+                }
                 if (k.K == TK.QIdent)
                 {
                     string nm = k.Name;
+                    // T-SQL takes "JOIN[t]" or "[a]AS": keep the words apart once the brackets go
+                    if (o.Count > 0 && (o[o.Count - 1].K == TK.Ident || o[o.Count - 1].K == TK.Num)) o.Add(new Token(TK.Ws, " "));
                     o.Add(new Token(TK.Ident, IsSimpleName(nm) && !PgReserved.Contains(nm) ? nm : "\"" + nm.ToLowerInvariant().Replace("\"", "\"\"") + "\""));
+                    if (i + 1 < t.Count && (t[i + 1].K == TK.Ident || t[i + 1].K == TK.Num)) o.Add(new Token(TK.Ws, " "));
                     continue;
                 }
                 if (k.K == TK.Str)
@@ -337,6 +375,22 @@ namespace TdsServer
                     // CROSS APPLY x -> CROSS JOIN LATERAL x
                     if (k.Is("APPLY") && o.Count > 0 && o[PrevSig(o, o.Count)].Is("CROSS"))
                     { o.Add(new Token(TK.Ident, "JOIN LATERAL")); continue; }
+                    // src UNPIVOT (v FOR n IN (c1, c2)) AS o -> src CROSS JOIN LATERAL (SELECT * FROM
+                    // (VALUES ('c1', c1), ('c2', c2)) AS u(n, v) WHERE v IS NOT NULL) AS o (NULLs drop, as there)
+                    if (k.Is("UNPIVOT") && NextIs(t, i, TK.LParen))
+                    {
+                        int lp = NextSigIn(t, i), e = MatchParen(t, lp);
+                        var sig = t.Skip(lp + 1).Take(e - lp - 1).Where(x => !x.Trivia).ToList();
+                        if (sig.Count > 5 && sig[1].Is("FOR") && sig[3].Is("IN") && sig[4].K == TK.LParen)
+                        {
+                            var cols = sig.Skip(5).Where(x => x.K == TK.Ident || x.K == TK.QIdent).Select(x => x.Name).ToList();
+                            string v = sig[0].Name, n = sig[2].Name;
+                            o.Add(new Token(TK.Raw, "CROSS JOIN LATERAL (SELECT * FROM (VALUES " +
+                                string.Join(", ", cols.Select(c => "('" + c + "', " + c + ")")) + ") AS unpivot_(" + n + ", " + v +
+                                ") WHERE " + v + " IS NOT NULL)"));
+                            i = e; continue;
+                        }
+                    }
                     // WITH (NOLOCK) / (NOLOCK)
                     if (k.Is("WITH") && NextIs(t, i, TK.LParen) && IsHintList(t, NextSigIn(t, i), out int endH)) { i = endH; continue; }
                 }
@@ -421,9 +475,23 @@ namespace TdsServer
         {
             var o = new List<Token>();
             string limitText = null; // SELECT TOP n: becomes LIMIT n at the end of this (sub)query
+            bool afterUnion = false, unionSelectList = false; // select list of a UNION branch after the first
             for (int i = from; i < to; i++)
             {
                 var k = t[i];
+                if (k.Is("UNION")) afterUnion = true;
+                else if (k.Is("SELECT")) unionSelectList = afterUnion;
+                else if (k.Is("FROM") || k.Is("WHERE") || k.Is("ORDER") || k.Is("GROUP")) unionSelectList = false;
+                // a bare integer column in a later UNION branch (SELECT ..., 0 LOCKED, ...): SQL Server converts
+                // the other branch's strings to int; PostgreSQL can't match varchar and int, so the literal is left
+                // untyped and takes the other branches' type
+                if (unionSelectList && k.K == TK.Num && k.T.All(char.IsDigit))
+                {
+                    int p = PrevSig(o, o.Count), n = NextSigIn(t, i);
+                    if (p >= 0 && (o[p].Is("SELECT") || o[p].Is("DISTINCT") || o[p].K == TK.Comma)
+                        && (n >= to || t[n].K == TK.Comma || t[n].K == TK.Ident || t[n].K == TK.QIdent))
+                    { o.Add(new Token(TK.Str, "'" + k.T + "'")); continue; }
+                }
                 if (k.K == TK.LParen)
                 {
                     // recurse into parenthesised groups so TOP inside subqueries gets its own LIMIT
@@ -439,7 +507,9 @@ namespace TdsServer
                     int j = NextSigIn(t, i);
                     bool call = j < to && t[j].K == TK.LParen;
                     string u = k.U;
-                    if (call && u == "CONVERT")
+                    // CONVERT(type, x[, style]); a qualified name (db.dbo.CONVERT(...)) is a function of the product's
+                    bool qualified = PrevSig(o, o.Count) >= 0 && o[PrevSig(o, o.Count)].K == TK.Dot;
+                    if (call && u == "CONVERT" && !qualified)
                     {
                         int e = MatchParen(t, j);
                         var args = SplitArgs(t, j + 1, e);

@@ -51,6 +51,15 @@ CREATE FUNCTION dbo.tsql_subdays(timestamp, numeric) RETURNS timestamp LANGUAGE 
 $$ SELECT $1 - $2 * interval '1 day' $$;
 CREATE OPERATOR dbo.+ (LEFTARG = timestamp, RIGHTARG = numeric, FUNCTION = dbo.tsql_addays);
 CREATE OPERATOR dbo.- (LEFTARG = timestamp, RIGHTARG = numeric, FUNCTION = dbo.tsql_subdays);
+-- string <> number: SQL Server converts the string to a number (and fails on a non-number, as there)
+CREATE FUNCTION dbo.tsql_ne_strnum(text, numeric) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS
+$$ SELECT $1::numeric <> $2 $$;
+CREATE OPERATOR dbo.<> (LEFTARG = text, RIGHTARG = numeric, FUNCTION = dbo.tsql_ne_strnum);
+-- string = number: SQL Server converts the string to a number; a string that is no number is
+-- taken as unequal here (there the whole statement fails on it)
+CREATE FUNCTION dbo.tsql_eq_strnum(text, numeric) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS
+$$ SELECT CASE WHEN $1 ~ '^\s*[-+]?[0-9]+(\.[0-9]*)?\s*$' THEN $1::numeric = $2 ELSE false END $$;
+CREATE OPERATOR dbo.= (LEFTARG = text, RIGHTARG = numeric, FUNCTION = dbo.tsql_eq_strnum);
 
 -- Date parts. Units as SQL Server spells them (and their abbreviations).
 CREATE FUNCTION dbo.tsql_unit(text) RETURNS text LANGUAGE sql IMMUTABLE AS $$

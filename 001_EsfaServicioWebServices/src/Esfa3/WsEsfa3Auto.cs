@@ -860,7 +860,7 @@ namespace EsfaServicio.WebServices.Esfa3
             sql.Append(" and a.system_company_Id  = b.system_company_Id");
             sql.Append(" and a.system_company_Id = c.system_company_Id");
             sql.Append(" and  " + DarFechaActual() + " between a.start_date and a.end_date ");
-            sql.Append(" and b.channel_id = b.channel_id");
+            sql.Append(" and b.channel_id = c.channel_id");
             sql.Append(" and c.route_id = '" + EscaparValorSql(strRouteId) + "'");
             sql.Append(" union ");
             sql.Append(" select distinct #trim#(a.survey_id) survey_id, #trim#(a.system_company_Id) system_company_Id, a.description, a.questions, a.name, a.title, a.start_date, a.end_date");

@@ -589,7 +589,7 @@ Namespace Data
                                     drNuevo(dr("ColumnName").ToString) = Me.convert_dbvalue(fila.Cells.Item(ncolumn_campo).Data.Text)
                                 End If
                             Else
-                                If fila.Cells.Item(ncolumnas - 1).Data.Text = "0" Then
+                                If fila.Cells.Item(ncolumnas).Data.Text = "0" Then
                                     dr_set(0).Item(dr("ColumnName").ToString) = Me.convert_dbvalue(fila.Cells.Item(ncolumn_campo).Data.Text)
                                 Else
                                     dr_set(0).Delete()
