@@ -346,6 +346,12 @@ CREATE TABLE dbo.i_prc_adjustmentrange (
     value numeric
 );
 
+CREATE TABLE dbo.i_prc_pricelistdetail (
+    price numeric,
+    pricelistcode numeric,
+    productcode varchar(100)
+);
+
 CREATE TABLE dbo.i_prc_pricelistdetailanalysisacount (
     codeline varchar(255),
     customercode varchar(100),
@@ -353,6 +359,7 @@ CREATE TABLE dbo.i_prc_pricelistdetailanalysisacount (
 );
 
 CREATE TABLE dbo.i_rutasgeneradas (
+    modalidadruta varchar(100),
     routecode varchar(255)
 );
 
@@ -1255,6 +1262,7 @@ CREATE TABLE dbo.t_item_group (
 );
 
 CREATE TABLE dbo.t_item_group_detail (
+    group_id varchar(100),
     item_id varchar(100)
 );
 
@@ -2709,11 +2717,19 @@ CREATE TABLE dbo.v_user_x_system_company (
 );
 
 CREATE TABLE dbo.veldara_innovaciones (
-    custumer_id varchar(100)
+    custumer_id varchar(100),
+    default_unit_price numeric,
+    description text,
+    sku varchar(100)
 );
 
 CREATE TABLE dbo.veldara_ofertas (
-    custumer_id varchar(100)
+    custumer_id varchar(100),
+    default_unit_price numeric,
+    descuento numeric,
+    description text,
+    precio_normal numeric,
+    sku varchar(100)
 );
 
 CREATE TABLE dbo.vw_lista_precios_articulos (

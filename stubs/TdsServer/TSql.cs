@@ -372,9 +372,14 @@ namespace TdsServer
                     if (k.Is("LIKE")) { o.Add(new Token(TK.Ident, "ILIKE")); continue; }
                     // COLLATE Latin1_General_CI_AS: dropped (comparisons are made case-insensitive elsewhere or not at all)
                     if (k.Is("COLLATE")) { int j = NextSigIn(t, i); if (j < t.Count) { i = j; continue; } }
-                    // CROSS APPLY x -> CROSS JOIN LATERAL x
+                    // CROSS APPLY x -> CROSS JOIN LATERAL x (a plain table: CROSS JOIN table)
                     if (k.Is("APPLY") && o.Count > 0 && o[PrevSig(o, o.Count)].Is("CROSS"))
-                    { o.Add(new Token(TK.Ident, "JOIN LATERAL")); continue; }
+                    {
+                        int q = NextSigIn(t, i);
+                        while (q < t.Count && (t[q].K == TK.Ident || t[q].K == TK.QIdent) && NextIs(t, q, TK.Dot)) q = NextSigIn(t, NextSigIn(t, q));
+                        bool table = q < t.Count && (t[q].K == TK.Ident || t[q].K == TK.QIdent) && !NextIs(t, q, TK.LParen);
+                        o.Add(new Token(TK.Ident, table ? "JOIN" : "JOIN LATERAL")); continue;
+                    }
                     // src UNPIVOT (v FOR n IN (c1, c2)) AS o -> src CROSS JOIN LATERAL (SELECT * FROM
                     // (VALUES ('c1', c1), ('c2', c2)) AS u(n, v) WHERE v IS NOT NULL) AS o (NULLs drop, as there)
                     if (k.Is("UNPIVOT") && NextIs(t, i, TK.LParen))

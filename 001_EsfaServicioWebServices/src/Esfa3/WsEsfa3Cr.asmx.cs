@@ -55,7 +55,7 @@ namespace EsfaServicio.WebServices.Esfa3
             StringBuilder sbWarehouse = new StringBuilder();
 
             string userDb = DBManager.GetUserDB(strIdEmpresa);
-            foreach (DataRow row in DBManager.GetDatatable(ObtenerBodegasDeLaRuta(IdRuta, strIdEmpresa), true, "my_table").Rows)
+            foreach (DataRow row in DBManager.GetDatatable(ObtenerBodegasDeLaRuta(IdRuta, strIdEmpresa), false, "my_table").Rows)
             {
                 sbWarehouse.Append(row["whs_code"]);
                 sbWarehouse.Append("$");

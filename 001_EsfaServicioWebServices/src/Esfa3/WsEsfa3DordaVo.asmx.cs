@@ -644,7 +644,7 @@ namespace EsfaServicio.WebServices.Esfa3
         protected override DataTable get_user_x_company(String strUserId, String strSupervisorId, String strSystemCompanyId)
         {
             string strQuery = "";
-            strQuery += "select #trim#(system_company_Id) system_company_Id, #trim#(user_id) user_id, role_type, '{IdRol}' role_id ";
+            strQuery += "select #trim#(system_company_Id) system_company_Id, #trim#(user_id) user_id, role_type, '" + IdRol + "' role_id ";
             strQuery += "from v_user_x_system_company";
 
             return DBManager.GetDatatable(strQuery, false, "t_user_x_t_system_company");

@@ -247,7 +247,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 strSQL.Append(" and   b.canceled= 'N' ");
                 strSQL.Append(" and  b.doc_status ='O' ");
                 strSQL.Append(" AND b.SLP_CODE = c.vendedor_id ");
-                strSQL.Append(" and ROUTE_ID = '" + IdRuta + "' ");
+                strSQL.Append(" and d.ROUTE_ID = '" + IdRuta + "' ");
                 dsData.Tables.Add(this.DBManager.GetDatatable(strSQL.ToString(), false, "t_invoice"));
 
                 if (dr != null)
