@@ -2418,12 +2418,12 @@ CREATE TABLE dbo.t_volume_discount (
 );
 
 CREATE TABLE dbo.t_volume_x_list (
-    list_num numeric
+    list_num varchar(100)
 );
 
 CREATE TABLE dbo.t_vw_bodega (
-    contingencia_al timestamp(3),
-    contingencia_del timestamp(3),
+    contingencia_al numeric,
+    contingencia_del numeric,
     vendedor varchar(255)
 );
 
@@ -2439,7 +2439,7 @@ CREATE TABLE dbo.tbl_esfa_fac_det (
 );
 
 CREATE TABLE dbo.tbl_esfa_fac_enc (
-    eddt varchar(255),
+    eddt timestamp(3),
     ev01 varchar(255),
     vr02 varchar(255)
 );

@@ -752,7 +752,7 @@ namespace EsfaServicio.WebServices.Esfa3
             sqlCmd.Append(" , deactivate");
             sqlCmd.Append(" , deactivate_comment");
             sqlCmd.Append(",'N' attended  ");
-            sqlCmd.Append(" , '" + string.Format(DateTime.Now.ToString(CultureInfo.InvariantCulture), "yyyy-MM-dd") + "'  date_created ");
+            sqlCmd.Append(" , '" + DateTime.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) + "'  date_created ");
             sqlCmd.Append(" from t_customers_x_t_route");
             sqlCmd.Append(" where CUSTOMER_ID ='");
             sqlCmd.Append(EscaparSql(strRouteId));
@@ -805,7 +805,7 @@ namespace EsfaServicio.WebServices.Esfa3
             sqlCmd.Append("   '0' new ,");
             sqlCmd.Append("   0 selected , ");
             sqlCmd.Append("   barcode, ");
-            sqlCmd.Append("'" + String.Format(DateTime.Now.ToString(CultureInfo.InvariantCulture), "yyyy-MM-dd") + "' date_created ");
+            sqlCmd.Append("'" + DateTime.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) + "' date_created ");
             sqlCmd.Append("   from  t_customers_x_t_route a, t_customer b");
             sqlCmd.Append("   where a.customer_id = '" + EscaparSql(strRouteId) + "'");
             sqlCmd.Append("   and a.system_company_Id ");
