@@ -1305,7 +1305,7 @@ namespace EsfaServicio.WebServices.Esfa3
             strSql.Append(" and a.system_company_Id  = b.system_company_Id");
             strSql.Append(" and a.system_company_Id = c.system_company_Id");
             strSql.Append(" and  " + DarFechaActual() + " between a.start_date and a.end_date ");
-            strSql.Append(" and b.channel_id = b.channel_id");
+            strSql.Append(" and b.channel_id = c.channel_id");
             strSql.Append(" and c.route_id = '");
             strSql.Append(strRouteId);
             strSql.Append("'");
