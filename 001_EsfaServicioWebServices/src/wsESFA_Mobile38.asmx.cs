@@ -415,18 +415,27 @@ namespace EsfaServicio.WebServices
         // valores de la ruta del usuario, con la ip de FactoryTalk y su puerto en lugar de la ubicacion
         protected virtual void get_route_values(ref string strUserId, out string strRouteId, out string strSystemCompanyId, out string strDiscountCode, out string strWarehouseId, out string strIpFactoryTalk, out string strPuerto, out string strSupervisor)
         {
-            DataTable myDataTable = DBManager.GetDatatable(" select route_id, system_company_Id, discount_code,warehouse_id,ip_factory_talk,puerto, supervisor ,sale_employee_id from t_route where upper(sale_employee_id) = '" + EscaparComillas(strUserId.ToUpper()) + "'", false, "t_route");
-            if (myDataTable.Rows.Count == 0)
-                throw new Exception(1676 + "ws_mobile:get_route_values" + "acceso denegado!");
-            DataRow dr = myDataTable.Rows[0];
-            strRouteId = dr["route_id"].ToString();
-            strSystemCompanyId = dr["system_company_Id"].ToString();
-            strDiscountCode = check_db_null(dr["discount_code"], string.Empty).ToString();
-            strWarehouseId = check_db_null(dr["warehouse_id"], string.Empty).ToString();
-            strIpFactoryTalk = check_db_null(dr["ip_factory_talk"], string.Empty).ToString();
-            strPuerto = check_db_null(dr["puerto"], string.Empty).ToString();
-            strSupervisor = check_db_null(dr["supervisor"], string.Empty).ToString();
-            strUserId = check_db_null(dr["sale_employee_id"], string.Empty).ToString();
+            string strLocationId;
+            get_route_values(ref strUserId, out strRouteId, out strSystemCompanyId, out strDiscountCode, out strWarehouseId, out strLocationId, out strSupervisor);
+
+            using (IDbConnection cn = DBManager.Factory.GetConnection())
+            {
+                IDbCommand cmd = DBManager.Factory.GetCommand("select ip_factory_talk, puerto from t_route where route_id = @route and system_company_Id = @company", cn);
+                foreach (var p in new[] { new[] { "@route", strRouteId }, new[] { "@company", strSystemCompanyId } })
+                {
+                    IDataParameter parameter = DBManager.Factory.GetParameter();
+                    parameter.ParameterName = p[0];
+                    parameter.Value = p[1];
+                    cmd.Parameters.Add(parameter);
+                }
+                cn.Open();
+                using (IDataReader dr = cmd.ExecuteReader())
+                {
+                    dr.Read();
+                    strIpFactoryTalk = check_db_null(dr["ip_factory_talk"], string.Empty).ToString();
+                    strPuerto = check_db_null(dr["puerto"], string.Empty).ToString();
+                }
+            }
         }
 
         protected virtual DataTable get_groups()

@@ -1,7 +1,5 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.Reflection;
 using System.Linq;
 using EsfaServicio.WebServices;
 using Xunit;
@@ -34,15 +32,6 @@ namespace EsfaServicio.Tests
             }
         }
 
-        /// <summary>InProcess.Context(), then app.config's appSettings again: under Mono a request context turns
-        /// ConfigurationManager over to the web configuration, which has no host outside the site.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var system = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, system);
-        }
-
         [Fact]
         public void The_initial_route_builders_put_every_set_in_one_package_and_log_each_download()
         {
@@ -50,7 +39,7 @@ namespace EsfaServicio.Tests
             SyncRoute.Sql("insert into t_user (user_id, first_name) values ('" + r.User + "', 'Vendedor'), ('" + r.Supervisor + "', 'Supervisor')",
                 "insert into t_user_x_t_system_company (system_company_id, user_id, role_type) values ('" + r.Company + "', '" + r.User + "', 'H'), ('" +
                     r.Company + "', '" + r.Supervisor + "', 'H')");
-            Context();
+            InProcess.Context();
 
             var ds = new Behind(r).InitialRoute();
 

@@ -1,8 +1,6 @@
 using System;
 using System.Data;
 using System.IO;
-using GZipStream = System.IO.Compression.GZipStream;
-using CompressionMode = System.IO.Compression.CompressionMode;
 using System.Linq;
 using Ionic.Zip;
 using Xunit;
@@ -23,15 +21,6 @@ namespace EsfaServicio.Tests
         static long Num() => 100000000 + BitConverter.ToUInt32(Guid.NewGuid().ToByteArray(), 0) % 800000000;
         static string Enc(string s) => Cytenor.cls_helper.Encrypt(s, Cytenor.cls_helper.encrypt_key);
         static string Today(int offset = 0) => DateTime.Today.AddDays(offset).ToString("yyyy-MM-dd");
-
-        /// <summary>WsEsfa3's zip_ds: the DataSet's XML (no schema), gzipped.</summary>
-        static DataSet Gz(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress))
-                ds.ReadXml(gz);
-            return ds;
-        }
 
         /// <summary>The Result element's text, or null when the method returned null.</summary>
         static string ResultOrNull(string endpoint, string method, params object[] nameValues) =>
@@ -63,7 +52,7 @@ namespace EsfaServicio.Tests
             Db.Exec($"insert into t_invoice_erp (doc_entry, doc_num, series, system_company_id, card_code, card_name, doc_total, doc_status) values ({entry},{num},7,'C1','K1','Cliente',150,'O'),({entry + 1},{num},8,'C1','K2','Otro',9,'O')");
             Db.Exec($"insert into t_invoice_erp_row (doc_entry, line_num, item_code, quantity, price, line_total) values ({entry},0,'I1',2,50,100),({entry},1,'I2',1,50,50),({entry + 1},0,'I3',1,9,9)");
 
-            var ds = Gz(Soap.Result(Ws, "get_erp_invoice_info", "serieId", num, "serieType", 7, "routeId", "R1", "userId", "U1"));
+            var ds = Zip.ReadGzip(Soap.Result(Ws, "get_erp_invoice_info", "serieId", num, "serieType", 7, "routeId", "R1", "userId", "U1"));
 
             var inv = ds.Tables["t_invoice"].Rows.Cast<DataRow>().Single();
             Assert.Equal(entry + ":Cliente:150", string.Join(":", inv["doc_entry"], inv["card_name"], inv["doc_total"]));
@@ -76,7 +65,7 @@ namespace EsfaServicio.Tests
             string co = Db.NewId("C");
             Db.Exec($"insert into t_invoice (system_company_id, doc_entry, doc_num, series, serie_type) values ('{co}',1,501,'A','IN'),('{co}',2,502,'A','IN')");
 
-            var ds = Gz(Soap.Result(Ws, "get_validation_document_info", "dt",
+            var ds = Zip.ReadGzip(Soap.Result(Ws, "get_validation_document_info", "dt",
                 new[] { 501, 502, 503 }.Select(n => new System.Xml.Linq.XElement((System.Xml.Linq.XNamespace)"http://tempuri.org/" + "string", $"t_invoice|{co}|{n}|A|IN|?|Y")),
                 "routeId", "R1", "userId", "U1"));
 
@@ -159,7 +148,7 @@ namespace EsfaServicio.Tests
             Db.Exec($"insert into t_detalle_cobros (cardname, cardcode, docdate, no_fact1, \"valor de fact\", \"cod vendedor\", \"#abono\", efectivo) values " +
                     $"('Uno','K1','2026-01-10','F1',500,{slp},'A1',290),('Dos','K2','2026-01-31','F2',300,{slp},'A2',200),('Tres','K3','2026-02-01','F3',100,{slp},'A3',100),('Otro','K4','2026-01-10','F4',100,{slp + 1},'A4',100)");
 
-            var ds = Gz(Soap.Result("WsEsfa3Braretia", "consultar_cuentas", "fechaInicio", "2026-01-01", "fechaFin", "2026-01-31", "slpCode", slp, "routeId", "R1", "userId", "U1"));
+            var ds = Zip.ReadGzip(Soap.Result("WsEsfa3Braretia", "consultar_cuentas", "fechaInicio", "2026-01-01", "fechaFin", "2026-01-31", "slpCode", slp, "routeId", "R1", "userId", "U1"));
 
             Assert.Equal(new[] { "Uno:K1:F1:500:A1:290", "Dos:K2:F2:300:A2:200" }, ds.Tables["t_consulta_cuentas"].Rows.Cast<DataRow>()
                 .Select(r => string.Join(":", r["1"], r["2"], r["4"], r["6"], r["9"], r["15"])));

@@ -1,6 +1,8 @@
 using System;
 using System.Data;
 using System.IO;
+using GZipStream = System.IO.Compression.GZipStream;
+using CompressionMode = System.IO.Compression.CompressionMode;
 using Ionic.Zip;
 
 namespace EsfaServicio.Tests
@@ -24,6 +26,17 @@ namespace EsfaServicio.Tests
                 ds.ReadXml(ms);
                 return ds;
             }
+        }
+
+        /// <summary>Reads a package of the WsEsfa3 family (base64 of a gzip of the DataSet's XML); extraByte: the
+        /// service sends its file with one byte more than the gzip (WsEsfa3Cr), which is left out.</summary>
+        public static DataSet ReadGzip(string base64, bool extraByte = false)
+        {
+            var bytes = Convert.FromBase64String(base64);
+            var ds = new DataSet();
+            using (var gz = new GZipStream(new MemoryStream(bytes, 0, bytes.Length - (extraByte ? 1 : 0)), CompressionMode.Decompress))
+                ds.ReadXml(gz);
+            return ds;
         }
 
         /// <summary>A DataSet zipped as a device sends it, as base64.</summary>

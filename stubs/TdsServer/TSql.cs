@@ -293,9 +293,12 @@ namespace TdsServer
             var t = input.Where(k => k.K != TK.Comment).ToList();
             var o = new List<Token>();
             // Pass 1: identifiers, literals, three-part names, hints, simple function renames.
+            bool inCondition = false; // after WHERE/ON/HAVING/WHEN, until a SET
             for (int i = 0; i < t.Count; i++)
             {
                 var k = t[i];
+                if (k.Is("WHERE") || k.Is("ON") || k.Is("HAVING") || k.Is("WHEN")) inCondition = true;
+                else if (k.Is("SET")) inCondition = false;
                 // A linked server is this database: OPENQUERY(srv, 'sql') -> (sql) AS openquery, run here
                 // (EXEC proc args -> SELECT * FROM proc(args)); srv.db.dbo.t -> dbo.t.
                 if (k.Is("OPENQUERY") && NextIs(t, i, TK.LParen))
@@ -345,6 +348,10 @@ namespace TdsServer
                         string nm = k.T.Substring(1, k.T.Length - 2).Replace("''", "'");
                         o.Add(new Token(TK.Ident, "\"" + nm.ToLowerInvariant().Replace("\"", "\"\"") + "\""));
                     }
+                    // SQL Server ignores trailing blanks when it compares strings: col = 'R ' finds 'R'
+                    else if (inCondition && p >= 0 && o[p].K == TK.Op && (o[p].T == "=" || o[p].T == "<>" || o[p].T == "!=")
+                             && k.T.StartsWith("'") && k.T.EndsWith(" '"))
+                        o.Add(new Token(TK.Str, k.T.Substring(0, k.T.Length - 1).TrimEnd(' ') + "'"));
                     else o.Add(new Token(TK.Str, k.T));
                     continue;
                 }

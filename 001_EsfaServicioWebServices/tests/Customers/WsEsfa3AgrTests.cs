@@ -3,7 +3,6 @@ using System.Data;
 using System.Linq;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
-using Pkg = EsfaServicio.Tests.Customers.WsAutoAgrTests.Pkg;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -22,9 +21,9 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Get_initial_route_creates_the_routes_series_then_stops_at_the_licence_check()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
 
-            var result = Pkg.Results(Pkg.Gunzip(Soap.Result("WsEsfa3Agr", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"))));
+            var result = Esfa3Kit.Results(Esfa3Kit.InitialRoute("WsEsfa3Agr", u));
 
             Assert.Equal("ERR verify_route_values Licencia no valida para el dispositivo en la ruta " + r, result.Single());
             Assert.Equal(9L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie_x_t_route where route_id = '{r}' and system_company_id = 'MILAVO'")));
@@ -33,7 +32,7 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Behind_the_check_customers_carry_their_nits_and_invoices_are_the_salesmans_open_ones()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
             Db.Exec($"insert into hana_nit(cardcode, cardname, u_nit, u_direccion) values('{k1}', 'Uno', 'N1', 'D1'), ('{k2}', 'Dos', 'N2', 'D2'), ('{Db.NewId("K")}', 'Otro', 'N3', 'D3')");
             int e = Math.Abs(Guid.NewGuid().GetHashCode() / 4);
             Db.Exec($"insert into t_invoice_erp(system_company_id, doc_entry, doc_num, card_code, slp_code, canceled, doc_status) values " +
@@ -42,26 +41,26 @@ namespace EsfaServicio.Tests.Customers
             var behind = new Behind(c, r, u);
 
             var nits = behind.Customers().Tables["t_address_x_customer"];
-            Assert.Equal(Pkg.Sorted(k1 + " N1 D1", k2 + " N2 D2"), nits.Rows.Cast<DataRow>().Select(x => x["customer_id"] + " " + x["group_id"] + " " + x["address"]).OrderBy(x => x, StringComparer.Ordinal));
+            Assert.Equal(Esfa3Kit.Set(k1 + " N1 D1", k2 + " N2 D2"), nits.Rows.Cast<DataRow>().Select(x => x["customer_id"] + " " + x["group_id"] + " " + x["address"]).OrderBy(x => x, StringComparer.Ordinal));
 
             var status = new DataTable();
             status.Columns.Add("result_type"); status.Columns.Add("description"); status.Columns.Add("date", typeof(DateTime));
             var dr = status.NewRow();
             var inv = behind.Invoices(dr);
             Assert.Equal("MSG", dr["result_type"]);
-            Assert.Equal(new[] { e.ToString(), (e + 1).ToString() }, Pkg.Col(inv, "t_invoice", "doc_entry"));
+            Assert.Equal(new[] { e.ToString(), (e + 1).ToString() }, Esfa3Kit.Col(inv, "t_invoice", "doc_entry"));
         }
 
         [Fact]
         public void Get_package_sends_every_ERP_product_with_its_stock()
         {
             string i1 = Db.NewId("I"), i2 = Db.NewId("I");
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new[] { i1, i2 });
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new[] { i1, i2 });
 
-            var ds = Pkg.GetPackage("WsEsfa3Agr", u, Db.NewId("HH"), r, c, "items");
+            var ds = Esfa3Kit.GetPackage("WsEsfa3Agr", u, Db.NewId("HH"), r, c, "items");
 
-            Assert.DoesNotContain(Pkg.Results(ds), x => x.StartsWith("ERR"));
-            Assert.Equal(Pkg.Sorted(i1, i2), Pkg.Col(ds, "t_item", "item_id").Where(i => i == i1 || i == i2));
+            Assert.DoesNotContain(Esfa3Kit.Results(ds), x => x.StartsWith("ERR"));
+            Assert.Equal(Esfa3Kit.Set(i1, i2), Esfa3Kit.Col(ds, "t_item", "item_id").Where(i => i == i1 || i == i2));
             Assert.Equal(new[] { "5", "5" }, ds.Tables["t_item_x_warehouse"].Select($"item_id in ('{i1}', '{i2}')").Select(x => Convert.ToInt32(x["on_hand"]).ToString()));
         }
     }

@@ -1,6 +1,5 @@
 using System.Linq;
 using Xunit;
-using Pkg = EsfaServicio.Tests.Customers.WsAutoAgrTests.Pkg;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -19,15 +18,15 @@ namespace EsfaServicio.Tests.Customers
                 Db.Exec($"insert into esfa_discount_price_date(discount_code, part_id, selling_um, default_unit_price, change_date, status) values('1', '{i}', 'UN', 4, getdate(), 'A')");
             }
 
-            var ds = Pkg.Gunzip(Register(u));
+            var ds = Zip.ReadGzip(Register(u));
 
             var user = Db.Table($"select first_name, last_name, password, email_address from t_user where user_id = '{u}'").Rows[0];
             Assert.Equal(new object[] { "Ana", "Lopez", "pw", "ana@x.gt" }, user.ItemArray);
             Assert.Equal("1", Db.Scalar($"select discount_code from t_route where route_id = '{u}' and sale_employee_id = '{u}'"));
-            Assert.Equal(new[] { "PO", "RC", "SU" }, Pkg.Col(ds, "t_serie_x_t_route", "serie_type"));
-            Assert.Equal(new[] { u }, Pkg.Col(ds, "t_customer", "customer_id"));
+            Assert.Equal(new[] { "PO", "RC", "SU" }, Esfa3Kit.Col(ds, "t_serie_x_t_route", "serie_type"));
+            Assert.Equal(new[] { u }, Esfa3Kit.Col(ds, "t_customer", "customer_id"));
             Assert.Equal("5550", ds.Tables["t_customer"].Rows[0]["phones"]);
-            Assert.Equal(Pkg.Sorted(i1, i2), Pkg.Col(ds, "t_item_temp", "item_id").Where(i => i == i1 || i == i2));
+            Assert.Equal(Esfa3Kit.Set(i1, i2), Esfa3Kit.Col(ds, "t_item_temp", "item_id").Where(i => i == i1 || i == i2));
         }
 
         [Fact]
@@ -38,7 +37,7 @@ namespace EsfaServicio.Tests.Customers
 
             Assert.Contains("Ya existe un usuario asi registrado", Soap.Call("WsEsfa3Auto", "get_initial_route", "strUserId", u, "strPassword", "pw", "strHhId", "A|B|1|c").ToString());
             Assert.Contains("Constraseña Invalida", Soap.Call("WsEsfa3Auto", "get_initial_route", "strUserId", u, "strPassword", "bad", "strHhId", "").ToString());
-            Assert.Contains(u, Pkg.Col(Pkg.Gunzip(Soap.Result("WsEsfa3Auto", "get_initial_route", "strUserId", u, "strPassword", "pw", "strHhId", "")), "t_customer", "customer_id"));
+            Assert.Contains(u, Esfa3Kit.Col(Esfa3Kit.InitialRoute("WsEsfa3Auto", u, "", "pw"), "t_customer", "customer_id"));
         }
 
         [Fact]
@@ -52,10 +51,10 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_survey_x_t_channel(system_company_id, survey_id, channel_id) values('{c}', '{s1}', 'CH001')");
             Db.Exec($"insert into t_survey_x_t_channel(system_company_id, survey_id, channel_id) values('{c}', '{s2}', 'OTRO')");
 
-            var ds = Pkg.GetPackage("WsEsfa3Auto", u, "", u, c, "surveys");
+            var ds = Esfa3Kit.GetPackage("WsEsfa3Auto", u, "", u, c, "surveys");
 
-            Assert.Equal(new[] { s1 }, Pkg.Col(ds, "t_survey", "survey_id").Where(s => s == s1 || s == s2));
-            Assert.DoesNotContain(Pkg.Results(ds), r => r.StartsWith("ERR"));
+            Assert.Equal(new[] { s1 }, Esfa3Kit.Col(ds, "t_survey", "survey_id").Where(s => s == s1 || s == s2));
+            Assert.DoesNotContain(Esfa3Kit.Results(ds), r => r.StartsWith("ERR"));
         }
     }
 }

@@ -3,7 +3,6 @@ using System.Data;
 using System.Linq;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
-using Pkg = EsfaServicio.Tests.Customers.WsAutoAgrTests.Pkg;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -22,8 +21,8 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
-            var result = Pkg.Results(Pkg.Gunzip(Soap.Result("WsEsfa3Braretia", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH")))).Single();
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
+            var result = Esfa3Kit.Results(Esfa3Kit.InitialRoute("WsEsfa3Braretia", u)).Single();
             Assert.StartsWith("ERR ", result);
             Assert.EndsWith("Licencia no valida para el dispositivo en la ruta " + r, result);
         }
@@ -31,7 +30,7 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Behind_the_check_customers_start_unattended_and_invoices_are_the_routes_open_ones_with_their_lines()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
             int e = Math.Abs(Guid.NewGuid().GetHashCode() / 4);
             Db.Exec($"insert into t_invoice_erp(system_company_id, doc_entry, doc_num, card_code, slp_code, canceled, doc_status) values " +
                     $"('{c}', {e}, 1, '{k1}', 'A', 'N', 'O'), ('{c}', {e + 1}, 2, '{k2}', 'B', 'N', 'O'), ('{c}', {e + 2}, 3, '{k1}', 'A', 'Y', 'O'), ('{c}', {e + 3}, 4, '{k2}', 'A', 'N', 'C')");
@@ -40,22 +39,22 @@ namespace EsfaServicio.Tests.Customers
             var behind = new Behind(c, r, u);
 
             var ds = behind.Customers();
-            Assert.Equal(Pkg.Sorted(k1, k2), Pkg.Col(ds, "t_customers_x_t_route", "customer_id"));
-            Assert.Equal(new[] { "N", "N" }, Pkg.Col(ds, "t_customers_x_t_route", "attended"));
-            Assert.Equal(Pkg.Sorted(k1, k2), Pkg.Col(ds, "t_customer", "customer_id"));
+            Assert.Equal(Esfa3Kit.Set(k1, k2), Esfa3Kit.Col(ds, "t_customers_x_t_route", "customer_id"));
+            Assert.Equal(new[] { "N", "N" }, Esfa3Kit.Col(ds, "t_customers_x_t_route", "attended"));
+            Assert.Equal(Esfa3Kit.Set(k1, k2), Esfa3Kit.Col(ds, "t_customer", "customer_id"));
 
             var inv = behind.Invoices();
-            Assert.Equal(Pkg.Sorted(e.ToString(), (e + 1).ToString()), Pkg.Col(inv, "t_invoice", "doc_entry"));
-            Assert.Equal(new[] { "I0", "I1" }, Pkg.Col(inv, "t_invoice_row", "item_code"));
+            Assert.Equal(Esfa3Kit.Set(e.ToString(), (e + 1).ToString()), Esfa3Kit.Col(inv, "t_invoice", "doc_entry"));
+            Assert.Equal(new[] { "I0", "I1" }, Esfa3Kit.Col(inv, "t_invoice_row", "item_code"));
         }
 
         [Fact]
         public void Get_package_sends_the_routes_customers()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
-            var ds = Pkg.GetPackage("WsEsfa3Braretia", u, Db.NewId("HH"), r, c, "customers");
-            Assert.DoesNotContain(Pkg.Results(ds), x => x.StartsWith("ERR"));
-            Assert.Equal(Pkg.Sorted(k1, k2), Pkg.Col(ds, "t_customer", "customer_id"));
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
+            var ds = Esfa3Kit.GetPackage("WsEsfa3Braretia", u, Db.NewId("HH"), r, c, "customers");
+            Assert.DoesNotContain(Esfa3Kit.Results(ds), x => x.StartsWith("ERR"));
+            Assert.Equal(Esfa3Kit.Set(k1, k2), Esfa3Kit.Col(ds, "t_customer", "customer_id"));
         }
     }
 }

@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -43,40 +40,19 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_print_format(format_id, system_company_id, content) values ('F1', '{c}', 'a'), ('F2', '{c}', 'b')");
         }
 
-        /// <summary>This service's packages: a gzip of the DataSet's XML, read from its file with one byte more.</summary>
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            var bytes = Convert.FromBase64String(base64);
-            using (var gz = new GZipStream(new MemoryStream(bytes, 0, bytes.Length - 1), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
-
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        /// <summary>In-process: a request context, and the test's own app.config for the appSettings.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, client);
-        }
 
         [Fact]
         public void Get_initial_route_and_get_package_stop_at_the_licence_checks()
         {
             Seed();
             string hh = Db.NewId("HH");
-            var t = Gunzip(Soap.Result("WsEsfa3Cr", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", hh)).Tables["t_result"];
-            Assert.Equal("ERR", t.Rows[0]["result_type"]);
-            Assert.Contains("Licencia no valida para el dispositivo en la ruta " + r, (string)t.Rows[0]["description"]);
+            RefusedForLicence(Zip.ReadGzip(Soap.Result("WsEsfa3Cr", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", hh), extraByte: true), r);
 
             var presets = new DataSet();
             presets.Tables.Add("t_presets").Columns.Add("set_name");
             presets.Tables[0].Rows.Add("items");
-            t = Gunzip(Soap.Result("WsEsfa3Cr", "get_package", "zipppedFile", Zip.Write(presets), "strDsId", "7", "strUserId", u, "strPassword", "x",
-                "strHhId", hh, "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now)).Tables["t_result"];
+            var t = Zip.ReadGzip(Soap.Result("WsEsfa3Cr", "get_package", "zipppedFile", Zip.Write(presets), "strDsId", "7", "strUserId", u, "strPassword", "x",
+                "strHhId", hh, "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now), extraByte: true).Tables["t_result"];
             Assert.Equal(1, t.Rows.Count);
             Assert.Equal("error", t.Rows[0]["set_name"]);
             Assert.Contains("Licencia", (string)t.Rows[0]["description"]);
@@ -86,7 +62,7 @@ namespace EsfaServicio.Tests.Customers
         public void Products_of_a_route_send_its_company_taxes_the_free_series_of_its_warehouse_and_which_items_are_serial()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind(c, r, w, l, pl).Products();
             Assert.Equal(Set(p1, p2), Col(ds.Tables["t_tax_x_t_item"], "item_id"));
             var series = ds.Tables["T_SERIES_X_ITEM"];
@@ -102,7 +78,7 @@ namespace EsfaServicio.Tests.Customers
         public void Products_of_a_route_with_its_own_series_send_those_series_and_the_routes_stock()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind(c, rs, w, l, pl).Products();
             Assert.Equal(Set(p1 + "5F", p2 + "6F"), Set(ds.Tables["T_SERIES_X_ITEM"].Rows.Cast<DataRow>().Select(x => x["item_id"].ToString() + x["serie_num"] + x["status"]).ToArray()));
             var stock = ds.Tables["t_item_x_warehouse"].Rows.Cast<DataRow>().ToDictionary(x => x["item_id"].ToString());
@@ -115,7 +91,7 @@ namespace EsfaServicio.Tests.Customers
         public void Filters_add_the_company_print_formats_and_the_end_of_day_checklist()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind(c, r, w, l, pl).Filters();
             Assert.Equal(new[] { "F1", "F2" }, Col(ds.Tables["t_print_format"], "FORMAT_ID"));
             Assert.True(ds.Tables.Contains("t_end_day_checklist"));

@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -44,34 +41,6 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_config_x_route(system_company_id, route_id, item_id, value) values ('{c}', '{r}', '{fa}', 'ra')");
         }
 
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
-
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        static string Presets(params string[] sets)
-        {
-            var ds = new DataSet();
-            var t = ds.Tables.Add("t_presets");
-            t.Columns.Add("set_name");
-            foreach (var s in sets) t.Rows.Add(s);
-            return Zip.Write(ds, "package.xml", null);
-        }
-        /// <summary>In-process: a request context, and the test's own app.config for the appSettings, with the site's DBSAP.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, client);
-            ConfigurationManager.GetSection("appSettings");
-            var cfg = (Configuration)client.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance).First(f => f.FieldType == typeof(Configuration)).GetValue(client);
-            if (cfg.AppSettings.Settings["DBSAP"] == null) cfg.AppSettings.Settings.Add("DBSAP", "esfa"); // as in the site's Web.config
-        }
 
         [Fact]
         public void Get_initial_route_creates_a_new_routes_series_then_stops_at_the_licence_check_with_a_fault()
@@ -91,8 +60,7 @@ namespace EsfaServicio.Tests.Customers
         public void Get_package_puts_every_customer_on_the_route_and_sends_the_users_company_roles_and_discounts()
         {
             Seed();
-            var ds = Gunzip(Soap.Result("WsEsfa3DordaVo", "get_package", "zipppedFile", Presets("customers", "privileges", "price_list"), "strDsId", "1",
-                "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"), "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now));
+            var ds = GetPackage("WsEsfa3DordaVo", u, Db.NewId("HH"), r, c, "customers", "privileges", "price_list");
             Assert.DoesNotContain("ERR", Col(ds.Tables["t_result"], "result_type"));
             var onRoute = ds.Tables["t_customers_x_t_route"].Rows.Cast<DataRow>().Where(x => x["customer_id"].ToString() == k1 || x["customer_id"].ToString() == k2).ToList();
             Assert.Equal(2, onRoute.Count);
@@ -108,7 +76,7 @@ namespace EsfaServicio.Tests.Customers
         public void Filters_send_the_route_warehouses_ERP_address_over_the_company_settings_and_the_routes_own()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var cfg = new Behind().Filters(c, r, w).Tables["T_CONFIG"].Rows.Cast<DataRow>().Where(x => x["SYSTEM_COMPANY_ID"].ToString() == c)
                 .ToDictionary(x => x["ITEM_ID"].ToString(), x => x["VALUE"].ToString().Trim());
             Assert.Equal("Calle 1, Guatemala, Zona 4", cfg["FEL_Direccion"]);

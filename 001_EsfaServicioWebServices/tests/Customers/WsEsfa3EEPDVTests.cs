@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -36,31 +33,6 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_question_x_answer_exception(system_company_id, survey_id, question_id, answer_id) values ('{c}', '{s1}', 'Q1', 'A1'), ('{c}', '{s1}', 'Q2', 'A2'), ('{c}', '{s2}', 'Q1', 'A1')");
         }
 
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
-
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        static string Presets(params string[] sets)
-        {
-            var ds = new DataSet();
-            var t = ds.Tables.Add("t_presets");
-            t.Columns.Add("set_name");
-            foreach (var s in sets) t.Rows.Add(s);
-            return Zip.Write(ds, "package.xml", null);
-        }
-        /// <summary>In-process: a request context, and the test's own app.config for the appSettings.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, client);
-        }
 
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check_with_a_fault()
@@ -75,8 +47,7 @@ namespace EsfaServicio.Tests.Customers
         public void Get_package_finds_the_route_by_its_id_and_sends_its_surveys_answer_exceptions_and_the_handheld_users()
         {
             Seed();
-            var ds = Gunzip(Soap.Result("WsEsfa3EEPDV", "get_package", "zipppedFile", Presets("surveys", "privileges"), "strDsId", "1",
-                "strUserId", "someone-else", "strPassword", "x", "strHhId", Db.NewId("HH"), "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now));
+            var ds = GetPackage("WsEsfa3EEPDV", "someone-else", Db.NewId("HH"), r, c, "surveys", "privileges");
             Assert.DoesNotContain("ERR", Col(ds.Tables["t_result"], "result_type"));
             var ex = ds.Tables["T_QUESTION_X_ANSWER_EXCEPTION"].Rows.Cast<DataRow>().Where(x => x["SYSTEM_COMPANY_ID"].ToString() == c);
             Assert.Equal(new[] { "Q1A1", "Q2A2" }, ex.Select(x => x["QUESTION_ID"].ToString() + x["ANSWER_ID"]).OrderBy(x => x));
@@ -90,7 +61,7 @@ namespace EsfaServicio.Tests.Customers
         public void Route_package_sends_the_route_as_not_started_with_yesterday_as_last_day_and_no_calendar()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind().Route(c, r, u);
             var route = ds.Tables["t_route"].Rows[0];
             Assert.Equal(r, route["route_id"]);

@@ -3,7 +3,6 @@ using System.Data;
 using System.Linq;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
-using Pkg = EsfaServicio.Tests.Customers.WsAutoAgrTests.Pkg;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -21,8 +20,8 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
-            var result = Pkg.Results(Pkg.Gunzip(Soap.Result("WsEsfa3GP", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH")))).Single();
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
+            var result = Esfa3Kit.Results(Esfa3Kit.InitialRoute("WsEsfa3GP", u)).Single();
             Assert.Equal("ERR get_route_values Licencia no valida para el dispositivo en la ruta " + r, result);
         }
 
@@ -30,28 +29,28 @@ namespace EsfaServicio.Tests.Customers
         public void Behind_the_check_products_come_with_stock_and_the_equipment_of_the_route_customers()
         {
             string i1 = Db.NewId("I"), i2 = Db.NewId("I");
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new[] { i1, i2 });
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new[] { i1, i2 });
             Db.Exec($"insert into v_equipment_card(customer) values('{k1}'), ('{k2}'), ('{Db.NewId("K")}')");
             InProcess.Context();
 
             var ds = new Behind(c, r, u).Products();
 
-            Assert.Equal(Pkg.Sorted(i1, i2), Pkg.Col(ds, "t_item_x_warehouse", "item_id").Where(i => i == i1 || i == i2));
-            Assert.Equal(Pkg.Sorted(k1, k2), Pkg.Col(ds, "t_equipment_card", "customer"));
-            Assert.Equal(Pkg.Sorted(i1, i2), Pkg.Col(ds, "t_item", "item_id").Where(i => i == i1 || i == i2));
+            Assert.Equal(Esfa3Kit.Set(i1, i2), Esfa3Kit.Col(ds, "t_item_x_warehouse", "item_id").Where(i => i == i1 || i == i2));
+            Assert.Equal(Esfa3Kit.Set(k1, k2), Esfa3Kit.Col(ds, "t_equipment_card", "customer"));
+            Assert.Equal(Esfa3Kit.Set(i1, i2), Esfa3Kit.Col(ds, "t_item", "item_id").Where(i => i == i1 || i == i2));
         }
 
         [Fact]
         public void Get_package_sends_the_route_customers_with_their_open_activities()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
             Db.Exec($"insert into v_activity(card_code, closed) values('{k1}', 'N'), ('{k2}', 'N'), ('{k2}', 'Y')");
 
-            var ds = Pkg.GetPackage("WsEsfa3GP", u, Db.NewId("HH"), r, c, "customers");
+            var ds = Esfa3Kit.GetPackage("WsEsfa3GP", u, Db.NewId("HH"), r, c, "customers");
 
-            Assert.DoesNotContain(Pkg.Results(ds), x => x.StartsWith("ERR"));
-            Assert.Equal(Pkg.Sorted(k1, k2), Pkg.Col(ds, "t_customer", "customer_id"));
-            Assert.Equal(Pkg.Sorted(k1, k2), Pkg.Col(ds, "t_activity", "card_code"));
+            Assert.DoesNotContain(Esfa3Kit.Results(ds), x => x.StartsWith("ERR"));
+            Assert.Equal(Esfa3Kit.Set(k1, k2), Esfa3Kit.Col(ds, "t_customer", "customer_id"));
+            Assert.Equal(Esfa3Kit.Set(k1, k2), Esfa3Kit.Col(ds, "t_activity", "card_code"));
         }
     }
 }

@@ -3,7 +3,6 @@ using System.Data;
 using System.Linq;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
-using Pkg = EsfaServicio.Tests.Customers.WsAutoAgrTests.Pkg;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -21,8 +20,8 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
-            var result = Pkg.Results(Pkg.Gunzip(Soap.Result("WsEsfa3Galdetro", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH")))).Single();
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
+            var result = Esfa3Kit.Results(Esfa3Kit.InitialRoute("WsEsfa3Galdetro", u)).Single();
             Assert.StartsWith("ERR ", result);
             Assert.EndsWith("Licencia no valida para el dispositivo en la ruta " + r, result);
         }
@@ -31,29 +30,29 @@ namespace EsfaServicio.Tests.Customers
         public void Behind_the_check_the_price_lists_carry_the_route_customers_discounts()
         {
             string i1 = Db.NewId("I"), i2 = Db.NewId("I");
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new[] { i1, i2 });
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new[] { i1, i2 });
             Db.Exec($"insert into t_customer_discount(item_code, card_code, price, discount) values('{i1}', '{k1}', 10, 1), ('{i2}', '{k2}', 20, 2), ('{i1}', '{Db.NewId("K")}', 30, 3)");
             InProcess.Context();
 
             var ds = new Behind(c, r, u).PriceLists();
 
-            Assert.Equal(Pkg.Sorted(k1 + i1, k2 + i2), ds.Tables["t_customer_discount"].Rows.Cast<DataRow>().Select(x => x["CARD_CODE"] + "" + x["ITEM_CODE"]).OrderBy(x => x, StringComparer.Ordinal));
-            Assert.Equal(Pkg.Sorted(i1, i2), Pkg.Col(ds, "t_discount_price_date", "part_id"));
+            Assert.Equal(Esfa3Kit.Set(k1 + i1, k2 + i2), ds.Tables["t_customer_discount"].Rows.Cast<DataRow>().Select(x => x["CARD_CODE"] + "" + x["ITEM_CODE"]).OrderBy(x => x, StringComparer.Ordinal));
+            Assert.Equal(Esfa3Kit.Set(i1, i2), Esfa3Kit.Col(ds, "t_discount_price_date", "part_id"));
         }
 
         [Fact]
         public void Get_package_sends_the_open_invoices_of_known_salesmen()
         {
-            Pkg.Route(c, r, u, new[] { k1, k2 }, new string[0]);
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
             int e = Math.Abs(Guid.NewGuid().GetHashCode() / 4);
             Db.Exec($"insert into t_invoice_erp(system_company_id, doc_entry, doc_num, card_code, slp_code, canceled, doc_status) values " +
                     $"('{c}', {e}, 1, '{k1}', 'V{u}', 'N', 'O'), ('{c}', {e + 1}, 2, '{k2}', 'V{u}', 'N', 'O'), ('{c}', {e + 2}, 3, '{k1}', '{Db.NewId("V")}', 'N', 'O')");
 
-            var ds = Pkg.GetPackage("WsEsfa3Galdetro", u, Db.NewId("HH"), r, c, "invoices");
+            var ds = Esfa3Kit.GetPackage("WsEsfa3Galdetro", u, Db.NewId("HH"), r, c, "invoices");
 
-            Assert.DoesNotContain(Pkg.Results(ds), x => x.StartsWith("ERR"));
-            Assert.Equal(Pkg.Sorted(e.ToString(), (e + 1).ToString()), Pkg.Col(ds, "t_invoice", "doc_entry"));
-            Assert.Equal(new[] { "ERP", "ERP" }, Pkg.Col(ds, "t_invoice", "ref2"));
+            Assert.DoesNotContain(Esfa3Kit.Results(ds), x => x.StartsWith("ERR"));
+            Assert.Equal(Esfa3Kit.Set(e.ToString(), (e + 1).ToString()), Esfa3Kit.Col(ds, "t_invoice", "doc_entry"));
+            Assert.Equal(new[] { "ERP", "ERP" }, Esfa3Kit.Col(ds, "t_invoice", "ref2"));
         }
     }
 }

@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -47,48 +44,20 @@ namespace EsfaServicio.Tests.Customers
                     $"('{c}', 1, 11, '{k1}', '{v}', 'N', 'O'), ('{c}', 2, 12, '{k2}', '{v}', 'N', 'O'), ('{c}', 3, 13, '{k1}', '{v}', 'N', 'C')");
         }
 
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
 
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        static string Presets(params string[] sets)
-        {
-            var ds = new DataSet();
-            var t = ds.Tables.Add("t_presets");
-            t.Columns.Add("set_name");
-            foreach (var s in sets) t.Rows.Add(s);
-            return Zip.Write(ds, "package.xml", null);
-        }
-
-        /// <summary>In-process: a request context, and the test's own app.config for the appSettings.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, client);
-        }
 
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check()
         {
             Seed();
-            var t = Gunzip(Soap.Result("WsEsfa3Galneren", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"))).Tables["t_result"];
-            Assert.Equal("ERR", t.Rows[0]["result_type"]);
-            Assert.Contains("Licencia no valida para el dispositivo en la ruta " + r, (string)t.Rows[0]["description"]);
+            RefusedForLicence(InitialRoute("WsEsfa3Galneren", u), r);
         }
 
         [Fact]
         public void Get_package_sends_the_route_groups_items_and_the_open_invoices_of_its_salesman()
         {
             Seed();
-            var ds = Gunzip(Soap.Result("WsEsfa3Galneren", "get_package", "zipppedFile", Presets("items", "invoices"), "strDsId", "1",
-                "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"), "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now));
+            var ds = GetPackage("WsEsfa3Galneren", u, Db.NewId("HH"), r, c, "items", "invoices");
             Assert.DoesNotContain("ERR", Col(ds.Tables["t_result"], "result_type"));
             Assert.Equal(Set(p1, p2), Col(ds.Tables["t_item"], "item_id"));
             var inv = ds.Tables["t_invoice"].Rows.Cast<DataRow>().Where(x => (string)x["system_company_Id"] == c).ToList();
@@ -100,7 +69,7 @@ namespace EsfaServicio.Tests.Customers
         public void Initial_route_steps_build_one_package_with_the_routes_customers()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind().InitialSteps(c, r, u, w, l, pl);
             Assert.Equal(Set(k1, k2), Col(ds.Tables["t_customers_x_t_route"], "customer_id"));
             Assert.Equal(Set(k1, k2), Col(ds.Tables["t_customer"], "customer_id"));

@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -40,47 +37,19 @@ namespace EsfaServicio.Tests.Customers
                     $"(1, '{c}', '{u}', '{u}', '2026-01-01', 'a', 'b'), (2, '{c}', '{u}', '{u}', '2026-02-01', 'b', 'c')");
         }
 
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
-
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        static string Presets(params string[] sets)
-        {
-            var ds = new DataSet();
-            var t = ds.Tables.Add("t_presets");
-            t.Columns.Add("set_name");
-            foreach (var s in sets) t.Rows.Add(s);
-            return Zip.Write(ds, "package.xml", null);
-        }
-        /// <summary>In-process: a request context, and the test's own app.config for the appSettings.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, client);
-        }
 
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check()
         {
             Seed();
-            var t = Gunzip(Soap.Result("WsEsfa3Ixdenex", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"))).Tables["t_result"];
-            Assert.Equal("ERR", t.Rows[0]["result_type"]);
-            Assert.Contains("Licencia no valida para el dispositivo en la ruta " + r, (string)t.Rows[0]["description"]);
+            RefusedForLicence(InitialRoute("WsEsfa3Ixdenex", u), r);
         }
 
         [Fact]
         public void Get_package_filters_send_the_company_settings_with_the_routes_own_and_the_invoice_series_remark()
         {
             Seed();
-            var ds = Gunzip(Soap.Result("WsEsfa3Ixdenex", "get_package", "zipppedFile", Presets("filters", "promos"), "strDsId", "1",
-                "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"), "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now));
+            var ds = GetPackage("WsEsfa3Ixdenex", u, Db.NewId("HH"), r, c, "filters", "promos");
             Assert.DoesNotContain("ERR", Col(ds.Tables["t_result"], "result_type"));
             var cfg = ds.Tables["t_config"].Rows.Cast<DataRow>().Where(x => x["system_company_id"].ToString() == c)
                 .ToDictionary(x => x["item_id"].ToString(), x => x["value"].ToString());
@@ -94,7 +63,7 @@ namespace EsfaServicio.Tests.Customers
         public void Route_package_adds_the_users_last_password_change_and_the_company_password_rules()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind().Route(c, r, u);
             var log = ds.Tables["t_password_log"];
             Assert.Equal(1, log.Rows.Count);

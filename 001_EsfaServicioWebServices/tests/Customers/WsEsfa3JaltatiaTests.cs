@@ -1,12 +1,9 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -54,37 +51,12 @@ namespace EsfaServicio.Tests.Customers
                     $"('{c}', 1, 51, '{k1}', 'N', 'N', 'O', 'S'), ('{c}', 2, 52, '{k2}', 'N', 'N', 'O', 'S'), ('{c}', 3, 53, '{k1}', 'N', 'N', 'C', 'S')");
         }
 
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
-
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        static string Presets(params string[] sets)
-        {
-            var ds = new DataSet();
-            var t = ds.Tables.Add("t_presets");
-            t.Columns.Add("set_name");
-            foreach (var s in sets) t.Rows.Add(s);
-            return Zip.Write(ds, "package.xml", null);
-        }
-        /// <summary>In-process: a request context, and the test's own app.config for the appSettings.</summary>
-        static void Context()
-        {
-            InProcess.Context();
-            var client = Activator.CreateInstance(typeof(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), true);
-            typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, client);
-        }
 
         [Fact]
         public void Get_initial_route_creates_a_new_routes_series_and_print_entry_then_stops_at_the_licence_check()
         {
             Seed();
-            var t = Gunzip(Soap.Result("WsEsfa3Jaltatia", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"))).Tables["t_result"];
+            var t = InitialRoute("WsEsfa3Jaltatia", u).Tables["t_result"];
             Assert.Contains("Licencia no valida para el dispositivo en la ruta " + r, (string)t.Rows[0]["description"]);
             var links = Db.Table($"select serie_type, serie_id from t_serie_x_t_route where route_id = '{r}' and system_company_id = 'JALTATIA'").Rows.Cast<DataRow>()
                 .ToDictionary(x => (string)x["serie_type"], x => (string)x["serie_id"]);
@@ -101,7 +73,7 @@ namespace EsfaServicio.Tests.Customers
         {
             Seed();
             Db.Exec($"delete from t_user where user_id = '{u}'");
-            var t = Gunzip(Soap.Result("WsEsfa3Jaltatia", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"))).Tables["t_result"];
+            var t = InitialRoute("WsEsfa3Jaltatia", u).Tables["t_result"];
             Assert.Contains("WS_OLW_ERR: No hay datos de SLP_CODE [" + u + "]", (string)t.Rows[0]["description"]);
             Assert.Equal(0L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie_x_t_route where route_id = '{r}'")));
         }
@@ -110,8 +82,7 @@ namespace EsfaServicio.Tests.Customers
         public void Get_package_sends_route_and_request_customers_their_price_lists_and_open_returns_and_orders()
         {
             Seed();
-            var ds = Gunzip(Soap.Result("WsEsfa3Jaltatia", "get_package", "zipppedFile", Presets("customers", "price_list", "sale_orders"), "strDsId", "1",
-                "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"), "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now));
+            var ds = GetPackage("WsEsfa3Jaltatia", u, Db.NewId("HH"), r, c, "customers", "price_list", "sale_orders");
             Assert.DoesNotContain("ERR", Col(ds.Tables["t_result"], "result_type"));
             Assert.Equal(Set(k1, k2, k3), Col(ds.Tables["t_customer"], "customer_id"));
             Assert.Equal(Set(k1, k2), Col(ds.Tables["t_customers_x_t_route"], "customer_id"));
@@ -128,7 +99,7 @@ namespace EsfaServicio.Tests.Customers
         public void Initial_route_steps_include_the_open_invoices_of_the_routes_customers()
         {
             Seed();
-            Context();
+            InProcess.Context();
             var ds = new Behind().InitialSteps(c, r, u, w);
             var inv = ds.Tables["t_invoice"].Rows.Cast<DataRow>().Where(x => x["system_company_Id"].ToString() == c);
             Assert.Equal(new[] { "51", "52" }, inv.Select(x => x["doc_num"].ToString()).OrderBy(x => x));

@@ -1,9 +1,8 @@
 using System;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
 using Xunit;
+using static EsfaServicio.Tests.Customers.Esfa3Kit;
 
 namespace EsfaServicio.Tests.Customers
 {
@@ -28,40 +27,20 @@ namespace EsfaServicio.Tests.Customers
                     $"('{c}', 1, 21, '{k1}', '{v}', 'N', 'O'), ('{c}', 2, 22, '{k2}', '{v}', 'N', 'O'), ('{c}', 3, 23, '{k1}', '{Db.NewId("V")}', 'N', 'O')");
         }
 
-        static DataSet Gunzip(string base64)
-        {
-            var ds = new DataSet();
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(base64)), CompressionMode.Decompress)) ds.ReadXml(gz);
-            return ds;
-        }
 
-        static string[] Col(DataTable t, string col) => t.Rows.Cast<DataRow>().Select(x => x[col].ToString()).OrderBy(x => x, StringComparer.Ordinal).ToArray();
-        static string[] Set(params string[] ids) => ids.OrderBy(x => x, StringComparer.Ordinal).ToArray();
-
-        static string Presets(params string[] sets)
-        {
-            var ds = new DataSet();
-            var t = ds.Tables.Add("t_presets");
-            t.Columns.Add("set_name");
-            foreach (var s in sets) t.Rows.Add(s);
-            return Zip.Write(ds, "package.xml", null);
-        }
 
         [Fact]
         public void Get_initial_route_stops_at_the_licence_check()
         {
             Seed();
-            var t = Gunzip(Soap.Result("WsEsfa3Latex", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"))).Tables["t_result"];
-            Assert.Equal("ERR", t.Rows[0]["result_type"]);
-            Assert.Contains("Licencia no valida para el dispositivo en la ruta " + r, (string)t.Rows[0]["description"]);
+            RefusedForLicence(InitialRoute("WsEsfa3Latex", u), r);
         }
 
         [Fact]
         public void Get_package_sends_all_warehouses_stock_the_route_customers_discounts_and_invoices_of_known_salesmen()
         {
             Seed();
-            var ds = Gunzip(Soap.Result("WsEsfa3Latex", "get_package", "zipppedFile", Presets("items", "price_list", "invoices"), "strDsId", "1",
-                "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH"), "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", DateTime.Now));
+            var ds = GetPackage("WsEsfa3Latex", u, Db.NewId("HH"), r, c, "items", "price_list", "invoices");
             Assert.DoesNotContain("ERR", Col(ds.Tables["t_result"], "result_type"));
             var stock = ds.Tables["t_item_x_warehouse"].Rows.Cast<DataRow>().OrderBy(x => (string)x["item_id"], StringComparer.Ordinal).ToList();
             Assert.Equal(Set(p1, p2), stock.Select(x => (string)x["item_id"]));

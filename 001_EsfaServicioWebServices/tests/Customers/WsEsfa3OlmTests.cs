@@ -1,10 +1,6 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
 
@@ -40,15 +36,6 @@ namespace EsfaServicio.Tests.Customers
             }
         }
 
-        /// <summary>InProcess.Context() swaps in ASP.NET's configuration, which has no web host here: keep app.config's.</summary>
-        static void Context()
-        {
-            var system = typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static);
-            var client = system.GetValue(null);
-            InProcess.Context();
-            system.SetValue(null, client);
-        }
-
         /// <summary>A company and its route R+n of salesman u (group_id as given).</summary>
         static (string c, string r, string n, string u) Seed(string group, string hhId = null)
         {
@@ -57,12 +44,6 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_route(system_company_id, route_id, sale_employee_id, warehouse_id, location, supervisor, discount_code, group_id, hh_id) " +
                     $"values ('{c}', '{r}', '{u}', 'W{r}', 'L{r}', 'SUP', 'PL', '{group}', {(hhId == null ? "null" : "'" + hhId + "'")})");
             return (c, r, n, u);
-        }
-
-        static DataSet Unzip(string b64)
-        {
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(b64)), CompressionMode.Decompress))
-            { var ds = new DataSet(); ds.ReadXml(gz); return ds; }
         }
 
         static DataRow[] Rows(DataSet ds, string table, string column, params string[] values) =>
@@ -74,7 +55,7 @@ namespace EsfaServicio.Tests.Customers
             var (_, r, n, u) = Seed("V");
             Db.Exec($"insert into t_vw_bodega(vendedor, contingencia_del, contingencia_al) values ('{n}', 100, 200)");
 
-            var result = Unzip(Soap.Result(Ws, "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", "HH1")).Tables["t_result"].Rows[0];
+            var result = Zip.ReadGzip(Soap.Result(Ws, "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", "HH1")).Tables["t_result"].Rows[0];
 
             Assert.Equal("ERR", result["result_type"]);
             Assert.Contains("Licencia no valida para el dispositivo en la ruta " + r, (string)result["description"]);
@@ -90,7 +71,7 @@ namespace EsfaServicio.Tests.Customers
             var (_, r, n, u) = Seed("V");
             Db.Exec($"insert into t_vw_bodega(vendedor) values ('{n}')");
 
-            var result = Unzip(Soap.Result(Ws, "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", "HH1")).Tables["t_result"].Rows[0];
+            var result = Zip.ReadGzip(Soap.Result(Ws, "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", "HH1")).Tables["t_result"].Rows[0];
 
             Assert.Equal("ERR", result["result_type"]);
             Assert.Contains("No hay correlativos de contingencia", (string)result["description"]);
@@ -100,7 +81,7 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Initial_route_builders_give_stock_net_of_pending_invoices_visits_goals_and_fel_settings()
         {
-            Context();
+            InProcess.Context();
             var (c, r, _, u) = Seed("V");
             string p1 = Db.NewId("P"), p2 = Db.NewId("P"), k1 = Db.NewId("K"), k2 = Db.NewId("K"), inv = Db.NewId("F");
             Db.Exec($"insert into esfa_producto(producto_id, producto_dsc) values ('{p1}', 'Uno'), ('{p2}', 'Dos')");
@@ -132,12 +113,7 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_route(system_company_id, route_id, vehicle_id) values ('{c}', '{ra}', '{u}'), ('{c}', '{rb}', '{u}')");
             Db.Exec($"insert into t_customer(system_company_id, customer_id, name) values ('{c}', '{k1}', 'Ana'), ('{c}', '{k2}', 'Beto')");
             Db.Exec($"insert into t_customers_x_t_route(system_company_id, route_id, customer_id, day_) values ('{c}', '{ra}', '{k1}', '1'), ('{c}', '{rb}', '{k2}', '2')");
-            var presets = new DataSet();
-            presets.Tables.Add("t_presets").Columns.Add("set_name");
-            presets.Tables[0].Rows.Add("customers");
-
-            var ds = Unzip(Soap.Result(Ws, "get_package", "zipppedFile", Zip.Write(presets, password: null), "strDsId", "D1", "strUserId", u,
-                "strPassword", "x", "strHhId", "HHO", "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", "2026-01-05T00:00:00"));
+            var ds = Esfa3Kit.Package(Ws, Esfa3Kit.Presets("customers"), u, "HHO", r, c, "2026-01-05T00:00:00", "D1");
 
             Assert.DoesNotContain(ds.Tables["t_result"].Select(), x => (string)x["result_type"] == "ERR");
             Assert.Equal(new[] { "N", "N" }, Rows(ds, "t_customer", "customer_id", k1, k2).Select(x => (string)x["show_sale_history"]));

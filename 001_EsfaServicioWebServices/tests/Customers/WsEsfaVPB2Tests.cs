@@ -1,10 +1,6 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
 
@@ -39,22 +35,6 @@ namespace EsfaServicio.Tests.Customers
                 return ds;
             }
             public DataSet Grouping() { var ds = new DataSet(); ObtenerPaqueteGrupoProducto(ref ds); return ds; }
-        }
-
-        /// <summary>InProcess.Context() swaps in ASP.NET's configuration, which has no web host here:
-        /// keep app.config's and add the VPB2 settings Web.config has.</summary>
-        static void Context()
-        {
-            var system = typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static);
-            var client = system.GetValue(null);
-            InProcess.Context();
-            system.SetValue(null, client);
-            ConfigurationManager.GetSection("appSettings");
-            var cfg = (Configuration)client.GetType().GetFields(BindingFlags.NonPublic | BindingFlags.Instance)
-                .First(f => f.FieldType == typeof(Configuration)).GetValue(client);
-            var settings = cfg.AppSettings.Settings;
-            foreach (var key in new[] { "DBSCHM", "DBSCHMFAC", "DBSCHMPRE" }) if (settings[key] == null) settings.Add(key, "esfa");
-            if (settings["FEL"] == null) settings.Add("FEL", "N");
         }
 
         /// <summary>A company, a route of that company, two products (the first with stock 5 in the
@@ -96,7 +76,7 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Initial_route_builders_give_stock_customers_series_discounts_configuration_and_users()
         {
-            Context();
+            InProcess.Context();
             var (c, r, p1, p2, k1, k2) = Seed("VENANDROID");
             string list = Num(), a1 = Db.NewId("A"), a2 = Db.NewId("A");
             Db.Exec($"insert into t_serie(serie_id, serie_type, system_company_id, name) values ('IN{r}', 'IN', '{c}', 'Facturas')");
@@ -136,7 +116,7 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Dispatch_route_gets_its_customers_operations_and_minimum_payments()
         {
-            Context();
+            InProcess.Context();
             var (c, r, _, _, k1, k2) = Seed("DEPANDROID");
             Db.Exec($"insert into t_dispatch_operation_x_customer(customer_id, operation_id, route_id, total) values ('{k1}', 'OP1', '{r}', 100), ('{k2}', 'OP2', '{r}', 50)");
             Db.Exec($"insert into t_dispatch_min_payment(customer_id, operation_id, route_id, total) values ('{k2}', 'MP1', '{r}', 7)");
@@ -153,16 +133,7 @@ namespace EsfaServicio.Tests.Customers
         {
             var (c, r, p1, p2, _, _) = Seed("PREANDROID", "HHV");
             Db.Exec($"insert into t_routestogenerate(routecode) values ('{r}')");
-            var presets = new DataSet();
-            presets.Tables.Add("t_presets").Columns.Add("set_name");
-            presets.Tables[0].Rows.Add("items");
-            presets.Tables[0].Rows.Add("filters");
-
-            var b64 = Soap.Result(Ws, "get_package", "zipppedFile", Zip.Write(presets, password: null), "strDsId", "D1", "strUserId", r,
-                "strPassword", "x", "strHhId", "HHV", "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", "2026-01-05T00:00:00");
-
-            DataSet ds;
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(b64)), CompressionMode.Decompress)) { ds = new DataSet(); ds.ReadXml(gz); }
+            var ds = Esfa3Kit.Package(Ws, Esfa3Kit.Presets("items", "filters"), r, "HHV", r, c, "2026-01-05T00:00:00", "D1");
             var sets = ds.Tables["t_result"].Select().Select(x => (string)x["set_name"]).ToList();
             Assert.DoesNotContain("error", sets);
             Assert.Contains("T_CONFIG", sets);

@@ -1,10 +1,6 @@
 using System;
-using System.Configuration;
 using System.Data;
-using System.IO;
-using System.IO.Compression;
 using System.Linq;
-using System.Reflection;
 using EsfaServicio.WebServices.Esfa3;
 using Xunit;
 
@@ -35,15 +31,6 @@ namespace EsfaServicio.Tests.Customers
             }
         }
 
-        /// <summary>InProcess.Context() swaps in ASP.NET's configuration, which has no web host here: keep app.config's.</summary>
-        static void Context()
-        {
-            var system = typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static);
-            var client = system.GetValue(null);
-            InProcess.Context();
-            system.SetValue(null, client);
-        }
-
         /// <summary>A company, its route and salesman (t_user with vendedor_id V+route), two customers on the route.</summary>
         static (string c, string r, string u, string k1, string k2) Seed(string hhId = null)
         {
@@ -71,7 +58,7 @@ namespace EsfaServicio.Tests.Customers
         [Fact]
         public void Initial_route_builders_give_warehouse_stock_customer_messages_and_discounts()
         {
-            Context();
+            InProcess.Context();
             var (c, r, u, k1, k2) = Seed();
             string p1 = Db.NewId("P"), p2 = Db.NewId("P"), p3 = Db.NewId("P"), other = Db.NewId("K");
             Db.Exec($"insert into esfa_producto(producto_id, producto_dsc) values ('{p1}', 'Uno'), ('{p2}', 'Dos'), ('{p3}', 'Tres')");
@@ -103,16 +90,7 @@ namespace EsfaServicio.Tests.Customers
             Db.Exec($"insert into t_invoice_erp(doc_entry, route_id, card_code, doc_total) values (1, 'V{r}', '{k1}', 100), (2, 'V{r}', '{k2}', 50), (3, 'X{r}', '{k2}', 1)");
             Db.Exec($"insert into v_sale_order_erp(doc_entry, object_type, card_code, doc_total) values (7, 'V{r}', '{k1}', 70), (8, 'V{r}', '{k2}', 80)");
             Db.Exec($"insert into v_sale_order_row_erp(doc_entry, base_type, item_code, quantity) values (7, 'V{r}', 'I1', 2), (8, 'V{r}', 'I2', 3)");
-            var presets = new DataSet();
-            presets.Tables.Add("t_presets").Columns.Add("set_name");
-            presets.Tables[0].Rows.Add("invoices");
-            presets.Tables[0].Rows.Add("sale_orders");
-
-            var b64 = Soap.Result(Ws, "get_package", "zipppedFile", Zip.Write(presets, password: null), "strDsId", "D1", "strUserId", u,
-                "strPassword", "x", "strHhId", "HHZ", "strRouteId", r, "strSystemCompanyId", c, "dtFechaRuta", "2026-01-05T00:00:00");
-
-            DataSet ds;
-            using (var gz = new GZipStream(new MemoryStream(Convert.FromBase64String(b64)), CompressionMode.Decompress)) { ds = new DataSet(); ds.ReadXml(gz); }
+            var ds = Esfa3Kit.Package(Ws, Esfa3Kit.Presets("invoices", "sale_orders"), u, "HHZ", r, c, "2026-01-05T00:00:00", "D1");
             Assert.DoesNotContain(ds.Tables["t_result"].Select(), x => (string)x["result_type"] == "ERR");
             Assert.Equal(new[] { k1 + "|100", k2 + "|50" }, Rows(ds, "t_invoice", "card_code", k1, k2).Select(x => x["card_code"] + "|" + decimal.Parse((string)x["doc_total"])));
             Assert.Equal(new[] { "7", "8" }, Rows(ds, "t_sale_order_history", "card_code", k1, k2).Select(x => (string)x["doc_entry"]));
