@@ -102,7 +102,7 @@ namespace EsfaServicio.Tests
         public void get_inbox_path_get_schema_info_and_get_system_date_answer_from_the_site()
         {
             Assert.True(Directory.Exists(Soap.Result(Ws, "get_inbox_path") + "incoming"));
-            Assert.Equal("Data Source=127.0.0.1,14330 User ID=esfa", Soap.Result(Ws, "get_schema_info"));
+            Assert.Equal("Data Source=127.0.0.1," + (Environment.GetEnvironmentVariable("TDS_PORT") ?? "14330") + " User ID=esfa", Soap.Result(Ws, "get_schema_info"));
             var date = DateTime.ParseExact(Soap.Result(Ws, "get_system_date", "strNameCultureInfo", "es-GT"), "yyyy-MM-dd HH:mm:ss", null);
             Assert.True(Math.Abs((date - DateTime.Now).TotalMinutes) < 5);
         }
