@@ -2744,37 +2744,10 @@ CREATE TABLE dbo.vw_ocrd (
     empresa numeric
 );
 
-CREATE TABLE dbo.vw_resoluciones (
-    address text,
-    company_name1 varchar(255),
-    company_name2 varchar(255),
-    cost_center varchar(255),
-    create_date timestamp(3),
-    due_date timestamp(3),
-    glaccount_payment varchar(255),
-    initial_number numeric,
-    last_number numeric,
-    locked varchar(255),
-    name varchar(255),
-    next_number numeric,
-    nit varchar(255),
-    patente varchar(255),
-    phones varchar(255),
-    prefix_string varchar(255),
-    remark text,
-    resolution_date timestamp(3),
-    resolution_number numeric,
-    serie varchar(100),
-    serie_id varchar(100),
-    serie_sap_id varchar(100),
-    serie_type varchar(100),
-    serie_type_description text,
-    suffix_string varchar(255),
-    system_company_description text,
-    system_company_id varchar(100),
-    warehouse_sap_id varchar(100),
-    year_end_closing varchar(255)
-);
+-- The series with their company's name, as cls_invoicing (004) select_data lists them.
+CREATE VIEW dbo.vw_resoluciones AS
+SELECT a.*, a.serie_type AS serie_type_description, c.description AS system_company_description
+  FROM dbo.t_serie a LEFT JOIN dbo.t_system_company c ON c.system_company_id = a.system_company_id;
 
 CREATE TABLE dbo.vw_t_action_group (
     action_group_id varchar(100),

@@ -34,19 +34,19 @@ Public Class QueryBuilderTests
     End Class
 
     ' The same SELECT on a manager: fields, a null default with an alias, a literal, two tables,
-    ' a field join, quoted, IN and date BETWEEN conditions, descending order.
+    ' a left join, a field join, quoted, IN and date BETWEEN conditions, descending order.
     Private Function SelectText(ByVal m As Cytenor.Data.DBManager) As String
         Dim q As Cytenor.Data.QueryBuilder = m.Query
         Return q.Distinct().Select("c.customer_id").Select(q.AddExp("c.name").IsNull("s/n"), "nombre").SelectLiteral("IN", "tipo") _
-            .From("t_customer", "c").From("t_route", "r").WhereFieldsEqual("c.route_id", "r.route_id") _
+            .From("t_customer", "c").From("t_route", "r").JoinLeft("t_zone", "z", "z.zone_id = r.zone_id").WhereFieldsEqual("c.route_id", "r.route_id") _
             .Where("r.route_id", Cytenor.Data.QueryBuilder.RelOps.Equals, "R'1").WhereIn("c.status", "A", "B") _
             .WhereBetween(New Date(2026, 3, 15), "r.start_date", "r.end_date").OrderBy("c.name", Cytenor.Data.QueryBuilder.SortDirection.Descendig).GetQueryString()
     End Function
 
     <Fact>
     Public Sub Select_text_in_each_dialect()
-        Assert.Equal("SELECT DISTINCT c.customer_id, ISNULL(c.name, 's/n') AS 'nombre', 'IN' AS 'tipo' FROM t_customer c, t_route r WHERE  (c.route_id = r.route_id)  AND  (r.route_id = 'R''1')  AND  (c.status IN ('A', 'B'))  AND  CONVERT(datetime, '15/03/2026 00:00:00',103)  BETWEEN r.start_date AND r.end_date  ORDER BY c.name DESC ", SelectText(New MssqlManager))
-        Assert.Equal("SELECT DISTINCT c.customer_id, NVL(c.name, 's/n') AS ""nombre"", 'IN' AS ""tipo"" FROM t_customer c, t_route r WHERE  (c.route_id = r.route_id)  AND  (r.route_id = 'R''1')  AND  (c.status IN ('A', 'B'))  AND  TO_DATE('15/03/2026 00:00:00','DD-MM-YYYY HH24:MI:SS')  BETWEEN r.start_date AND r.end_date  ORDER BY c.name DESC ", SelectText(New OracleManager))
+        Assert.Equal("SELECT DISTINCT c.customer_id, ISNULL(c.name, 's/n') AS 'nombre', 'IN' AS 'tipo' FROM t_customer c, t_route r LEFT JOIN t_zone z ON z.zone_id = r.zone_id WHERE  (c.route_id = r.route_id)  AND  (r.route_id = 'R''1')  AND  (c.status IN ('A', 'B'))  AND  CONVERT(datetime, '15/03/2026 00:00:00',103)  BETWEEN r.start_date AND r.end_date  ORDER BY c.name DESC ", SelectText(New MssqlManager))
+        Assert.Equal("SELECT DISTINCT c.customer_id, NVL(c.name, 's/n') AS ""nombre"", 'IN' AS ""tipo"" FROM t_customer c, t_route r LEFT JOIN t_zone z ON z.zone_id = r.zone_id WHERE  (c.route_id = r.route_id)  AND  (r.route_id = 'R''1')  AND  (c.status IN ('A', 'B'))  AND  TO_DATE('15/03/2026 00:00:00','DD-MM-YYYY HH24:MI:SS')  BETWEEN r.start_date AND r.end_date  ORDER BY c.name DESC ", SelectText(New OracleManager))
     End Sub
 
     ' An INSERT (quoted text, a number, a date), an UPDATE (text, NULL) and a DELETE (starts-with OR
@@ -67,9 +67,9 @@ Public Class QueryBuilderTests
 
     <Fact>
     Public Sub Transform_replaces_the_tokens_with_each_dialects_sql()
-        Dim sql As String = "SELECT #NVL#(a.x,'--') #||# #to_char#(a.n), #TRUNC_TO_DATE#(a.d), #STRING_TO_DATE#('01-02-2026',#STRING_TO_DATE_FORMAT#), #DATE_TO_STRING#(a.d,#DATE_TO_STRING_FORMAT#), #SYSDATE#, #min_date#, #trim#(#I#b c#D#) #FROM_DUAL#"
-        Assert.Equal("SELECT ISNULL(a.x,'--') + dbo.to_char(a.n), dbo.TRUNCATE_DATE(a.d), dbo.STRING_TO_DATE('01-02-2026',103), dbo.DATE_TO_STRING(a.d,103), getdate(), convert(datetime, 1, 103), dbo.trim([b c]) ", New Cytenor.Data.Dialects.MSSQL().Transform(sql))
-        Assert.Equal("SELECT NVL(a.x,'--') || TO_CHAR(a.n), TRUNC(a.d), TO_DATE('01-02-2026','DD-MM-YYYY'), TO_CHAR(a.d,'DD-MM-YYYY'), SYSDATE, TO_DATE('1','YYYY'), TRIM(""b c"") FROM DUAL", New Cytenor.Data.Dialects.Oracle().Transform(sql))
+        Dim sql As String = "SELECT #NVL#(a.x,'--') #||# #to_char#(a.n), #nvl#(a.y,0), #TRUNC_TO_DATE#(a.d), #STRING_TO_DATE#('01-02-2026',#STRING_TO_DATE_FORMAT#), #DATE_TO_STRING#(a.d,#DATE_TO_STRING_FORMAT#), #SYSDATE#, #min_date#, #trim#(#I#b c#D#) #FROM_DUAL#"
+        Assert.Equal("SELECT ISNULL(a.x,'--') + dbo.to_char(a.n), ISNULL(a.y,0), dbo.TRUNCATE_DATE(a.d), dbo.STRING_TO_DATE('01-02-2026',103), dbo.DATE_TO_STRING(a.d,103), getdate(), convert(datetime, 1, 103), dbo.trim([b c]) ", New Cytenor.Data.Dialects.MSSQL().Transform(sql))
+        Assert.Equal("SELECT NVL(a.x,'--') || TO_CHAR(a.n), NVL(a.y,0), TRUNC(a.d), TO_DATE('01-02-2026','DD-MM-YYYY'), TO_CHAR(a.d,'DD-MM-YYYY'), SYSDATE, TO_DATE('1','YYYY'), TRIM(""b c"") FROM DUAL", New Cytenor.Data.Dialects.Oracle().Transform(sql))
     End Sub
 
 End Class

@@ -31,7 +31,7 @@ Public MustInherit Class DBManager
         ' its SQL literal.
         str = "SELECT next_number value FROM t_serie WHERE serie_id = '" & Replace(serieid, "'", "''") & "' and serie_type = '" & Replace(serieType, "'", "''") & "' and system_company_id = '" & Replace(system_company_id, "'", "''") & "' and LAST_NUMBER >= NEXT_NUMBER "
         v = GetString(str, -1)
-        If v Is Nothing OrElse v Is DBNull.Value Then Throw New StrongTypingException("No existe la serie para este deposito")
+        If v Is Nothing OrElse v Is DBNull.Value OrElse CStr(v) = "" Then Throw New StrongTypingException("No existe la serie para este deposito")
         str = "UPDATE t_serie SET next_number = " & (CInt(v) + 1).ToString() & " WHERE serie_id = '" & Replace(serieid, "'", "''") & "' and serie_type = '" & Replace(serieType, "'", "''") & "' and system_company_id = '" & Replace(system_company_id, "'", "''") & "'"
         ExecuteSQLString(str, -1)
         ' Returns the number read before the increment. With next_number 7 and last_number 10,

@@ -79,7 +79,7 @@ Public Class DBManagerTests
         Assert.Equal("7", db.obtieneValorSerie("A", "IN", company))
         Assert.Equal("8", db.GetString("SELECT next_number FROM t_serie WHERE system_company_id = '" & company & "'"))
         Assert.Equal("8", db.obtieneValorSerie("A", "IN", company))
-        Assert.ThrowsAny(Of Exception)(Function() db.obtieneValorSerie("A", "IN", company))
+        Assert.Equal("No existe la serie para este deposito", Assert.ThrowsAny(Of Exception)(Function() db.obtieneValorSerie("A", "IN", company)).Message)
     End Sub
 
     <Fact>

@@ -45,6 +45,15 @@ Public Class ImportFileTests
     End Sub
 
     <Fact>
+    Public Sub import_file_of_a_stored_row_without_its_delete_flag_answers_ERR_and_changes_nothing()
+        AddUser("1", "Ana")
+        Dim file As String = Workbook("USER_ID|EMAIL_ADDRESS|FIRST_NAME|LAST_NAME|LOCKED|MMT_CODE|PASSWORD|USER_TYPE|VENDEDOR_ID|BORRAR",
+                                      id & "1|a@x.com|Anita|Perez|N|M1|clave1|V|V1")
+        Assert.StartsWith("ERR|", db.import_file(file, "t_user"))
+        Assert.Equal(id & "1:Ana", db.GetResultsJoined("SELECT user_id + ':' + first_name FROM t_user WHERE user_id LIKE '" & id & "%'", ","))
+    End Sub
+
+    <Fact>
     Public Sub import_file_of_a_missing_file_answers_ERR()
         Assert.Equal("ERR|Could not find f", db.import_file(System.IO.Path.Combine(System.IO.Path.GetTempPath(), id & "-none.xml"), "t_user"))
     End Sub

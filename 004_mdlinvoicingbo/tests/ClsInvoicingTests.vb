@@ -55,18 +55,19 @@ Public Class ClsInvoicingTests
         Assert.Equal("", Read("SELECT serie_id FROM t_serie WHERE system_company_id = @co AND serie_id = 'C'"))
     End Sub
 
+    Private Function SerieIds(ByVal inv As mdl_invoicing_bo.cls_invoicing, ByVal serieId As String) As String
+        Dim ds As DataSet = inv.select_data(serieId, "", company, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+        Return ds.DataSetName & ":" & String.Join(",", ds.Tables("t_serie").Select("", "SERIE_ID").Select(Function(r) CStr(r("SERIE_ID")) & "/" & CStr(r("SYSTEM_COMPANY_DESCRIPTION"))))
+    End Function
+
     <Fact>
-    Public Sub select_data_reads_the_companys_resolutions_matching_the_filters()
-        For Each row As String In {"F01|Factura norte", "F02|Factura sur", "N01|Nota norte"}
-            Dim v() As String = row.Split("|"c)
-            db.ExecuteNonQuery("INSERT INTO vw_resoluciones (serie_id, serie_type, system_company_id, name, initial_number, next_number, last_number, year_end_closing, resolution_number, resolution_date, create_date) VALUES ('" &
-                               v(0) & "', 'IN', '" & company & "', '" & v(1) & "', 1, 5, 100, 'N', 10, '2026-01-05', getdate())")
-        Next
+    Public Sub select_data_lists_the_companys_series_stored_by_add_new_matching_the_filters()
+        db.ExecuteNonQuery("INSERT INTO t_system_company (system_company_id, description) VALUES ('" & company & "', 'Empresa " & company & "')")
         Dim inv As New mdl_invoicing_bo.cls_invoicing(schemaPath)
-        Dim ds As DataSet = inv.select_data("", "", company, "norte", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
-        Assert.Equal("ds_serie", ds.DataSetName)
-        Dim dt As DataTable = ds.Tables("t_serie")
-        Assert.Equal(New String() {"F01", "N01"}, dt.Select("", "SERIE_ID").Select(Function(r) CStr(r("SERIE_ID"))).ToArray())
+        Assert.Equal("MSG|Proceso Exitoso", AddNew(inv, "F01", "1", "100", "31", Today, "FAC"))
+        Assert.Equal("MSG|Proceso Exitoso", AddNew(inv, "F02", "101", "200", "32", Today, "FAC"))
+        Assert.Equal("ds_serie:F01/Empresa " & company & ",F02/Empresa " & company, SerieIds(inv, ""))
+        Assert.Equal("ds_serie:F02/Empresa " & company, SerieIds(inv, "F02"))
     End Sub
 
     <Fact>

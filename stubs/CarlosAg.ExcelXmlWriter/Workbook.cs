@@ -70,12 +70,8 @@ namespace CarlosAg.ExcelXmlWriter
         readonly List<WorksheetCell> cells = new List<WorksheetCell>();
         public int Count => cells.Count;
         public void Add(WorksheetCell cell) => cells.Add(cell);
-        // a cell past the row's last one is empty, as in the sheet
-        public WorksheetCell Item(int index)
-        {
-            while (cells.Count <= index) cells.Add(new WorksheetCell());
-            return cells[index];
-        }
+        // an index past the row's last cell raises, as a list does
+        public WorksheetCell Item(int index) => cells[index];
     }
 
     public class WorksheetCell

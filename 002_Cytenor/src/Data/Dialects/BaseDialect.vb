@@ -182,7 +182,7 @@ Namespace Data.Dialects
 
 			If qb.JoinList.Count > 0 Then
 				For index = 0 To qb.JoinList.Count - 1
-					qry &= qb.JoinList(index) & " "
+					qry &= " " & qb.JoinList(index)
 				Next
 			End If
 

@@ -320,7 +320,7 @@ Namespace Data.Dialects
 			qry = qry.Replace("#TO_CHAR#", "TO_CHAR")
 			qry = qry.Replace("#to_char#", "TO_CHAR")
 			qry = qry.Replace("#NVL#", "NVL")
-			qry = qry.Replace("#NVL#", "NVL")
+			qry = qry.Replace("#nvl#", "NVL")
 			qry = qry.Replace("#SUBSTR#", "SUBSTR")
 			qry = qry.Replace("#substr#", "SUBSTR")
 			qry = qry.Replace("#||#", "||")
