@@ -2156,6 +2156,8 @@ CREATE TABLE dbo.t_sequence (
     value bigint,
     PRIMARY KEY (name)
 );
+-- The sequence the code takes numbers from (DBManager.GetSequenceValue): stock requests.
+INSERT INTO dbo.t_sequence (name, value) VALUES ('s_stock_req', 0);
 
 -- Columns in the order cls_invoicing (004) writes them by position (add_new, update_data).
 CREATE TABLE dbo.t_serie (

@@ -24,7 +24,6 @@ namespace EsfaServicio.Tests
         {
             Db.Exec("insert into T_SYSTEM_COMPANY (SYSTEM_COMPANY_ID, DESCRIPTION, USER_DB) values ('" + company + "', 'stock', 'erp.dbo')");
             Db.Exec("insert into T_ROUTE (SYSTEM_COMPANY_ID, ROUTE_ID, HH_ID, WAREHOUSE_ID) values ('" + company + "', '" + route + "', '" + hh + "', '" + wh + "')");
-            Db.Exec("if not exists (select 1 from T_SEQUENCE where NAME = 's_stock_req') insert into T_SEQUENCE (NAME, VALUE) values ('s_stock_req', 1000)");
         }
 
         /// <summary>An ERP request (header, two lines of the two products, two serials) in erp.dbo.</summary>

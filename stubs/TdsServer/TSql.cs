@@ -599,20 +599,44 @@ namespace TdsServer
             return $"CAST({expr} AS {pgType})";
         }
 
-        /// <summary>Identifier spellings in a statement: lower-case name -> first spelling.</summary>
+        /// <summary>Identifier spellings in a statement: lower-case name -> the spelling of its first alias
+        /// (after AS, or bare after a select-list expression), else its first spelling.</summary>
         public static void CollectSpellings(IEnumerable<Token> toks, Dictionary<string, string> map)
         {
-            Token prev = null;
-            foreach (var k in toks)
+            var sig = toks.Where(t => !t.Trivia).ToList();
+            var aliases = new Dictionary<string, string>();
+            var outer = new Stack<bool>();
+            bool inSelect = false;
+            for (int i = 0; i < sig.Count; i++)
             {
-                if (k.Trivia) continue;
+                Token k = sig[i], prev = i > 0 ? sig[i - 1] : null, next = i + 1 < sig.Count ? sig[i + 1] : null;
+                if (k.K == TK.LParen) { outer.Push(inSelect); inSelect = false; }
+                else if (k.K == TK.RParen) inSelect = outer.Count > 0 && outer.Pop();
+                else if (k.Is("SELECT")) inSelect = true;
+                else if (k.Is("FROM")) inSelect = false;
                 string nm = null;
                 if (k.K == TK.Ident) nm = k.T;
                 else if (k.K == TK.QIdent) nm = k.Name;
                 else if (k.K == TK.Str && prev != null && prev.Is("AS")) nm = k.T.Substring(1, k.T.Length - 2).Replace("''", "'");
-                if (nm != null && !map.ContainsKey(nm.ToLowerInvariant())) map[nm.ToLowerInvariant()] = nm;
-                prev = k;
+                if (nm == null) continue;
+                string l = nm.ToLowerInvariant();
+                if (!map.ContainsKey(l)) map[l] = nm;
+                bool bare = inSelect && k.K != TK.Str && EndsExpression(sig, i - 1)
+                            && (next == null || next.K == TK.Comma || next.K == TK.Semi || next.K == TK.RParen || next.Is("FROM"));
+                if ((bare || prev != null && prev.Is("AS")) && !aliases.ContainsKey(l)) aliases[l] = nm;
             }
+            foreach (var a in aliases) map[a.Key] = a.Value;
+        }
+
+        /// <summary>sig[j] ends a select-list expression: a name, literal or ')', not SELECT [DISTINCT] [TOP n].</summary>
+        static bool EndsExpression(List<Token> sig, int j)
+        {
+            if (j < 0) return false;
+            var t = sig[j];
+            if (t.K == TK.Num) return !(j > 0 && sig[j - 1].Is("TOP"));
+            if (t.K == TK.RParen) return !(j > 2 && sig[j - 3].Is("TOP"));
+            if (t.K == TK.Ident) return !(t.Is("SELECT") || t.Is("DISTINCT") || t.Is("ALL"));
+            return t.K == TK.QIdent || t.K == TK.Str;
         }
     }
 

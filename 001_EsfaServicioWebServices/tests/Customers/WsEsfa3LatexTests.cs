@@ -46,6 +46,8 @@ namespace EsfaServicio.Tests.Customers
             Assert.Equal(Set(p1, p2), stock.Select(x => (string)x["item_id"]));
             Assert.Equal(new[] { "W1", "W2" }, Set(stock.Select(x => (string)x["warehouse_id"]).ToArray()));
             Assert.All(stock, x => Assert.Equal(l, x["location_id"]));
+            // the column is named as the SQL's alias spells it (stock.Is_Commited AS 'is_commited')
+            Assert.Contains("is_commited", ds.Tables["t_item_x_warehouse"].Columns.Cast<DataColumn>().Select(x => x.ColumnName));
             var disc = ds.Tables["T_CUSTOMER_DISCOUNT"].Rows.Cast<DataRow>().Where(x => x["ITEM_CODE"].ToString() == p1 || x["ITEM_CODE"].ToString() == p2);
             Assert.Equal(Set(k1, k2), Set(disc.Select(x => x["CARD_CODE"].ToString()).ToArray()));
             var inv = ds.Tables["t_invoice"].Rows.Cast<DataRow>().Where(x => x["system_company_Id"].ToString() == c).ToList();
