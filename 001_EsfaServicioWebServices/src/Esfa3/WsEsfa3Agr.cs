@@ -33,6 +33,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
                 //Primero que nada iniciamos la transaccion de bd
                 int transProp = this.DBManager.Transaction.Begin();
+                bool transPropPendiente = true;
                 this.DBManager[transProp].CreateCommand().CommandTimeout = 1200;
                 DatFechaRuta = System.DateTime.Now;
                 DataSet ds = new DataSet();
@@ -102,6 +103,7 @@ namespace EsfaServicio.WebServices.Esfa3
                     ObtenerPaqueteRuta(ref ds);
 
                     this.DBManager.Transaction.Commit(transProp);
+                    transPropPendiente = false;
 
 
                     strSql = "Me.DBManager.Transaction.Begin()";
@@ -155,6 +157,8 @@ namespace EsfaServicio.WebServices.Esfa3
                 }//fin try
                 catch (Exception ex)
                 {
+                    if (transPropPendiente)
+                        this.DBManager.Transaction.Rollback(transProp);
                     throw new Exception(strSql + " " + ex.Message);
                 }//fin catch
 
@@ -186,6 +190,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
         private void VerificarRuta(string strRouteId)
         {
+            int transaccion = -1;
             try
             {
                 strRouteId = EscaparValorSql(strRouteId);
@@ -194,76 +199,81 @@ namespace EsfaServicio.WebServices.Esfa3
                     return;
             
                 StringBuilder strSqlInsert = new StringBuilder();
+                transaccion = this.DBManager.Transaction.Begin();
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('IN" + strRouteId + "', 'IN', 'MILAVO', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), 'IN" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('NC" + strRouteId + "', 'NC', 'MILAVO', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), 'NC" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('CS" + strRouteId + "', 'CS', 'MILAVO', 'Consignacion ', 1, 1, 99999999, 'CS-', GETDATE(), 'CS" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('PO" + strRouteId + "', 'PO', 'MILAVO', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('RC" + strRouteId + "', 'RC', 'MILAVO', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('RT" + strRouteId + "', 'RT', 'MILAVO', 'Devolucion ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('DE" + strRouteId + "', 'DE', 'MILAVO', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('RL" + strRouteId + "', 'RL', 'MILAVO', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlInsert.Append("VALUES('SU" + strRouteId + "', 'SU', 'MILAVO', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
 
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', 'IN" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('NC', 'NC" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('CS', 'CS" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
 
                 strSqlInsert.Length = 0;
                 strSqlInsert.Append("INSERT INTO T_PRINT_X_ROUTE(SYSTEM_COMPANY_ID, ROUTE_ID, PRINT_ID) VALUES('MILAVO', '" + strRouteId + "', 'NA') ");
-                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), -1);
+                this.DBManager.ExecuteInsert(strSqlInsert.ToString(), transaccion);
+                this.DBManager.Transaction.Commit(transaccion);
+                transaccion = -1;
             }
             catch (Exception ex)
             {
+                if (transaccion != -1)
+                    this.DBManager.Transaction.Rollback(transaccion);
                 throw new Exception(1677 + " ws_mobile" + ":insert_route_values" + ex.Message);
             }
         }
