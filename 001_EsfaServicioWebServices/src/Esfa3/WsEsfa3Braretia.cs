@@ -96,6 +96,7 @@ namespace EsfaServicio.WebServices.Esfa3
 			var dsData = new DataSet();
 			string strRouteId;
 			string strRouteErp = "";
+			bool blnRutaConfirmada = false;
 			try
 			{
 				strRouteErp = "get_route_values";
@@ -173,6 +174,7 @@ namespace EsfaServicio.WebServices.Esfa3
 				ObtenerPaqueteConfiguraciones(ref dsData);
 				//si todo sale bien entonces se hace commit y guarda la transaccion
 				((DBManager)DBManager).Transaction.Commit(iTransaccionId);
+				blnRutaConfirmada = true;
 
 
 				//' si todo anda bien guardamos en la ruta el id del dispositivo, la ruta sera de este dispositivo
@@ -227,6 +229,8 @@ namespace EsfaServicio.WebServices.Esfa3
 			}
 			catch (Exception ex)
 			{
+				if (!blnRutaConfirmada)
+					((DBManager)DBManager).Transaction.Rollback(iTransaccionId);
 				// Prefixes the failing step. The caller ObtenerRutaInicial turns this message into
 				// an ERR row.
 				throw new Exception(strRouteErp + " " + ex.Message);
