@@ -135,6 +135,7 @@ namespace EsfaServicio.WebServices.Esfa3
             catch (Exception ex)
             {
                 Console.WriteLine(ex.Message);
+                throw;
             }
             return toReturn;
         }
@@ -821,14 +822,15 @@ namespace EsfaServicio.WebServices.Esfa3
 
         protected override byte[] zip_ds(DataSet ds, string strRouteId, string strUserId)
         {
+            string nombreArchivo = Path.GetFileName(strUserId + strRouteId + ".xml");
             ds.WriteXml(Server.MapPath(
-                       "//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strUserId + strRouteId + ".xml"
+                       "//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + nombreArchivo
                             , XmlWriteMode.IgnoreSchema);
 
             DirectoryInfo dir = new DirectoryInfo(Server.MapPath(
                        "//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/"));
 
-            FileInfo f = dir.GetFiles("f" + strUserId + strRouteId + ".xml")[0];
+            FileInfo f = dir.GetFiles("f" + nombreArchivo)[0];
             Compress(f);
             long lngFileSize;
             FileStream oFile = new FileStream(f.FullName + ".gz", FileMode.Open, FileAccess.Read);
