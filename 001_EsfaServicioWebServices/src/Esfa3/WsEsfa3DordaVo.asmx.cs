@@ -33,6 +33,7 @@ namespace EsfaServicio.WebServices.Esfa3
             string strLocation;
             String strRouteId;
             string strCommand = "";
+            bool blnTransConfirmada = false;
 
             try
             {
@@ -102,6 +103,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 ObtenerPaqueteRuta(ref dsRute);
 
                 DBManager.Transaction.Commit(intTrans);
+                blnTransConfirmada = true;
 
                 strCommand = "Me.DBManager.Transaction.Begin()";
                 int intTransUpdate = DBManager.Transaction.Begin();
@@ -154,6 +156,8 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (System.Exception ex)
             {
+                if (!blnTransConfirmada)
+                    DBManager.Transaction.Rollback(intTrans);
                 throw new System.Exception(strCommand + " " + ex.Message);
             }
             GrabarBitacoraSync("ObtenerRutaInicial", "RutaInicial", "D");
