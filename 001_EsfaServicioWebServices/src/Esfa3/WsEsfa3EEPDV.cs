@@ -56,6 +56,7 @@ namespace EsfaServicio.WebServices.Esfa3
             System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("es-GT");
 
             int txId = DBManager.Transaction.Begin();
+            bool txAbierta = true;
             DBManager[txId].CreateCommand().CommandTimeout = 1200;
             DatFechaRuta = DateTime.Now;
 
@@ -134,6 +135,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 ObtenerPaqueteConfiguraciones(ref dsResult);
 
                 DBManager.Transaction.Commit(txId);
+                txAbierta = false;
 
                 currentMethodName = "Me.DBManager.Transaction.Begin()";
 
@@ -194,6 +196,8 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                if (txAbierta)
+                    DBManager.Transaction.Rollback(txId);
                 throw new Exception(currentMethodName + " " + ex.Message);
             }
 
@@ -571,10 +575,13 @@ namespace EsfaServicio.WebServices.Esfa3
                 }
 
                 dsPackage.Tables.Add(dtResult); 
-                return zip_ds(dsPackage, strRouteId, strUserId);
+                byte[] resultado = zip_ds(dsPackage, strRouteId, strUserId);
+                DBManager.Transaction.Commit(intTransactionId);
+                return resultado;
             }            
             catch (Exception ex)
             {
+                DBManager.Transaction.Rollback(intTransactionId);
                 DataTable dtResultado = CreateDtResult();
 
                 DataRow row = dtResultado.NewRow();
