@@ -90,6 +90,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
             string strRouteId;
             string strError = "";
+            bool blnPrimeraConfirmada = false;
 
             try
             {
@@ -172,6 +173,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 // The package data is committed before the device check, so a refused device
                 // leaves no open transaction from the first phase.
                 this.DBManager.Transaction.Commit(trId);
+                blnPrimeraConfirmada = true;
 
                 strError = "Me.DBManager.Transaction.Begin()";
                 int trId2 = this.DBManager.Transaction.Begin();
@@ -237,6 +239,8 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                if (!blnPrimeraConfirmada)
+                    this.DBManager.Transaction.Rollback(trId);
                 throw new Exception(strError + " " + ex.Message);
             }
 
