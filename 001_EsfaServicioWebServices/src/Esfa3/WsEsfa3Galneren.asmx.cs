@@ -44,6 +44,7 @@ namespace EsfaServicio.WebServices.Esfa3
             DataSet dsData = new DataSet();
             string strSourceTable = "";
             string strRouteId = "";
+            bool blnTransaccionActiva = true;
             StringBuilder strSQL = new StringBuilder();
 
             try
@@ -103,6 +104,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 this.ObtenerPaqueteConfiguraciones(ref dsData);
                 
                 this.DBManager.Transaction.Commit(intTransactionId);
+                blnTransaccionActiva = false;
 
                 strSourceTable = "Me.DBManager.Transaction.Begin()";
                 int npTransaction_WsServer = this.DBManager.Transaction.Begin();
@@ -117,14 +119,14 @@ namespace EsfaServicio.WebServices.Esfa3
                     strSQL.Append(strIdEmpresa);
                     strSQL.Append("' ");
                     strSQL.Append("and (HH_ID is null or HH_ID ='");
-                    strSQL.Append(strHhId);
+                    strSQL.Append(strHhId.Replace("'", "''"));
                     strSQL.Append("') ");
                     if (this.DBManager.GetString(strSQL.ToString(), npTransaction_WsServer) == "1")
                     {
                         strSQL.Length = 0;
                         strSQL.Append("update T_ROUTE ");
                         strSQL.Append("set HH_ID  =  '");
-                        strSQL.Append(strHhId);
+                        strSQL.Append(strHhId.Replace("'", "''"));
                         strSQL.Append("'");
                         strSQL.Append("where ROUTE_ID ='");
                         strSQL.Append(strRouteId);
@@ -154,6 +156,7 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception exc)
             {
+                if (blnTransaccionActiva) this.DBManager.Transaction.Rollback(intTransactionId);
                 throw new System.Exception(strSourceTable + " " + exc.Message);
             }
 
