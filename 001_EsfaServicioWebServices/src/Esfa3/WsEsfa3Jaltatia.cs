@@ -24,6 +24,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 // date column in the ERR row and anything that zip_ds serialises.
                 Thread.CurrentThread.CurrentCulture = new CultureInfo("es-GT");
                 int intTransactionId = this.DBManager.Transaction.Begin();
+                bool blnDatosConfirmados = false;
                 this.DBManager[intTransactionId].CreateCommand().CommandTimeout = 1200;
                 this.DatFechaRuta = DateTime.Now;
                 DataSet dsData = new DataSet();
@@ -121,6 +122,7 @@ namespace EsfaServicio.WebServices.Esfa3
                     // The data loads are committed before the device check. If the device does not
                     // match, the caller still gets an ERR package and none of the loaded tables.
                     this.DBManager.Transaction.Commit(intTransactionId);
+                    blnDatosConfirmados = true;
                     strUserDB = "Me.DBManager.Transaction.Begin()";
                     // Device binding runs in its own transaction, begun after the data transaction
                     // commits. A binding failure therefore rolls back only the T_ROUTE update and
@@ -188,6 +190,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 }
                 catch (Exception ex)
                 {
+                    if (!blnDatosConfirmados) this.DBManager.Transaction.Rollback(intTransactionId);
                     throw new Exception(strUserDB + " " + ex.Message);
                 }
                 #endregion
@@ -545,6 +548,8 @@ namespace EsfaServicio.WebServices.Esfa3
         //Se agrega la creación automática de las series en las rutas nuevas
         private void VerificarRuta(string strRouteId, string strUserId, string strSystemCompanyId)
         {
+            int intTransactionIdSerie = 0;
+            bool blnSerieIniciada = false;
             try
             {
                 // From here on strRouteId is the escaped value. It is concatenated without
@@ -586,86 +591,91 @@ namespace EsfaServicio.WebServices.Esfa3
                 // the failure.
                 if (dt.Rows.Count <= 0)
                 {
+                    intTransactionIdSerie = DBManager.Transaction.Begin();
+                    blnSerieIniciada = true;
                     StringBuilder strSql = new StringBuilder();
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     // Each series starts at 1 and ends at 99999999. Per-route ids are built from a
                     // prefix plus the route id; for example, route R01 gets CS R01 written
                     // together as CSR01, and likewise PO, RC, RT, DE, RL and SU.
                     strSql.Append("VALUES('" + strSerieInvoice + "', 'IN', 'JALTATIA', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), '" + strSerieInvoice + "') ");
-                    // Each insert runs on its own, with no transaction id. If one insert fails,
-                    // the rows already inserted stay in place.
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    // The inserts share one transaction. If one insert fails, the rows already
+                    // inserted are rolled back.
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('" + strSerieNcr + "', 'NC', 'JALTATIA', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), '" + strSerieNcr + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('CS" + strRouteId + "', 'CS', 'JALTATIA', 'Consignacion ', 1, 1, 99999999, 'CS-', GETDATE(), 'CS" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('PO" + strRouteId + "', 'PO', 'JALTATIA', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('RC" + strRouteId + "', 'RC', 'JALTATIA', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('RT" + strRouteId + "', 'RT', 'JALTATIA', 'Devolucion ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('DE" + strRouteId + "', 'DE', 'JALTATIA', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('RL" + strRouteId + "', 'RL', 'JALTATIA', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('SU" + strRouteId + "', 'SU', 'JALTATIA', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
 
                     // The route-to-series links use the same ids as the T_SERIE rows above. A
                     // prefix changed in one place must be changed in the other.
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', '" + strSerieInvoice + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('NC', '" + strSerieNcr + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('CS', 'CS" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     strSql.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', 'JALTATIA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
                     // A print row with PRINT_ID NA is created together with the series, so a new
                     // route has a print entry from its first load.
                     strSql.Append("INSERT INTO T_PRINT_X_ROUTE(SYSTEM_COMPANY_ID, ROUTE_ID, PRINT_ID) VALUES('JALTATIA', '" + strRouteId + "', 'NA') ");
-                    DBManager.ExecuteInsert(strSql.ToString());
+                    DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
+                    DBManager.Transaction.Commit(intTransactionIdSerie);
+                    blnSerieIniciada = false;
                 }
             }
             catch (Exception ex)
             {
+                if (blnSerieIniciada) DBManager.Transaction.Rollback(intTransactionIdSerie);
                 // The inner message is appended directly after the fixed text with no space
                 // between them.
                 throw new Exception("1677" + " ws_mobile:insert_route_values" + ex.Message);
