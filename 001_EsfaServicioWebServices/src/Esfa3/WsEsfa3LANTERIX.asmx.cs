@@ -44,6 +44,7 @@ namespace EsfaServicio.WebServices.Esfa3
             DataSet ds = new System.Data.DataSet();
             String str;
             String tipoProceso = "";
+            Boolean paqueteConfirmado = false;
             try
             {
                 tipoProceso = "get_route_values";
@@ -113,6 +114,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 ObtenerPaqueteRuta(ref ds);
                 
                 ((Cytenor.Data.DBManager)DBManager).Transaction.Commit(transaccion_id);
+                paqueteConfirmado = true;
 
                 tipoProceso = "Me.DBManager.Transaction.Begin()";
                 // Device binding runs in its own transaction, opened after the package reads
@@ -182,6 +184,8 @@ namespace EsfaServicio.WebServices.Esfa3
             {
                 // The stage name in tipoProceso shows which step failed; steps with an empty stage
                 // report only the message.
+                if (!paqueteConfirmado)
+                    ((Cytenor.Data.DBManager)DBManager).Transaction.Rollback(transaccion_id);
                 throw new Exception(tipoProceso + " " + ex.Message);
             }
             
@@ -524,6 +528,7 @@ namespace EsfaServicio.WebServices.Esfa3
             if(dsUserXCompany.Rows.Count == 0)
                 return;
 
+            Int32 transaccionSerie = ((Cytenor.Data.DBManager)DBManager).Transaction.Begin();
             try
             {
                 StringBuilder sb = new StringBuilder();
@@ -533,90 +538,93 @@ namespace EsfaServicio.WebServices.Esfa3
                 // ending at 99999999. The other document types follow the same pattern with their
                 // own two-letter code.
                 sb.Append("VALUES('IN" + strRouteId + "', 'IN', 'LANTERIX', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), 'IN" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('NC" + strRouteId + "', 'NC', 'LANTERIX', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), 'NC" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('PO" + strRouteId + "', 'PO', 'LANTERIX', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('RC" + strRouteId + "', 'RC', 'LANTERIX', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('RT" + strRouteId + "', 'RT', 'LANTERIX', 'Devolucion ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('DE" + strRouteId + "', 'DE', 'LANTERIX', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('RL" + strRouteId + "', 'RL', 'LANTERIX', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('SU" + strRouteId + "', 'SU', 'LANTERIX', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sb.Append("VALUES('CT" + strRouteId + "', 'CT', 'LANTERIX', 'Cotizacion ', 1, 1, 99999999, 'CT-', GETDATE(), 'CT" + strRouteId + "') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 ////Serie X Tabla ---------
                 sb.Length = 0;
                 // Every series created above is linked to the route under the same type and id;
                 // the two lists must stay in step.
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', 'IN" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('NC', 'NC" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
 
                 sb.Length = 0;
                 sb.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('CT', 'CT" + strRouteId + "', '" + strRouteId + "', 'LANTERIX') ");
-                DBManager.ExecuteInsert(sb.ToString(), -1);
+                DBManager.ExecuteInsert(sb.ToString(), transaccionSerie);
+
+                ((Cytenor.Data.DBManager)DBManager).Transaction.Commit(transaccionSerie);
             }
             catch (Exception e)
             {
                 // Wraps any insert failure so the caller sees which step failed.
+                ((Cytenor.Data.DBManager)DBManager).Transaction.Rollback(transaccionSerie);
                 throw new Exception(1677 + " ws_mobile:insert_route_values" + e.Message);
             }
         }
