@@ -32,6 +32,7 @@ namespace EsfaServicio.WebServices.Esfa3
 			var dsData = new DataSet();
 			string strRouteId;
 			string strRouteErp = "";
+			bool blnLecturaAbierta = true;
 			try
 			{
 				// strRouteErp always holds the step in progress so that any error message starts
@@ -82,6 +83,7 @@ namespace EsfaServicio.WebServices.Esfa3
 				ObtenerPaqueteRuta(ref dsData);
 
                 ((DBManager)DBManager).Transaction.Commit(iTransaccionId);
+                blnLecturaAbierta = false;
 
 				//' si todo anda bien guardamos en la ruta el id del dispositivo, la ruta sera de este dispositivo
 				strRouteErp = "Me.DBManager.Transaction.Begin()";
@@ -139,6 +141,8 @@ namespace EsfaServicio.WebServices.Esfa3
 			}
 			catch (Exception ex)
 			{
+				if (blnLecturaAbierta)
+					((DBManager)DBManager).Transaction.Rollback(iTransaccionId);
 				throw new Exception(strRouteErp + " " + ex.Message);
 			}
 
