@@ -74,6 +74,7 @@ namespace EsfaServicio.WebServices.Esfa3
             // committed before the route is bound to the device, and the binding runs in its own
             // transaction.
             int transactionId = base.DBManager.Transaction.Begin();
+            bool readCommitted = false;
             //consultas de solo lectura
             IDbCommand cmd;
             cmd = base.DBManager[transactionId].CreateCommand();
@@ -146,6 +147,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 // The package data is complete at this point. Binding the device comes after it,
                 // so a refused device still cost the full read.
                 base.DBManager.Transaction.Commit(transactionId);
+                readCommitted = true;
 
                 query = "Me.DBManager.Transaction.Begin()";
                 int tranConsultaActualizar = base.DBManager.Transaction.Begin();
@@ -205,6 +207,10 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex2)
             {
+                if (!readCommitted)
+                {
+                    base.DBManager.Transaction.Rollback(transactionId);
+                }
                 throw new Exception(query + " " + ex2.Message);
             }
             // The zip is built only after the binding has committed, so a returned route package
