@@ -133,6 +133,7 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                this.DBManager.Transaction.Rollback(i_trans);
                 throw new Exception(strContext + " " + ex.Message);
             }
             //insert a bitacora
