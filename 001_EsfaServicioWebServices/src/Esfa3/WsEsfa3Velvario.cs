@@ -129,6 +129,7 @@ namespace EsfaServicio.WebServices.Esfa3
             DataSet ds = new DataSet();
 
             String lstrRouteId;
+            Boolean lblnCommit = false;
             #region Obtención de las propiedades de la ruta
             String strFuncion = "";
             try
@@ -210,6 +211,7 @@ namespace EsfaServicio.WebServices.Esfa3
                
                 // Finalizamos la transaccion 
                 this.DBManager.Transaction.Commit(iConnectionId);
+                lblnCommit = true;
 
                 strFuncion = "Me.DBManager.Transaction.Begin()";
                 // Le asignamos a este proceso la id de hardware
@@ -267,6 +269,7 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception oException)
             {
+                if (!lblnCommit) this.DBManager.Transaction.Rollback(iConnectionId);
                 throw new Exception(strFuncion + " " + oException.Message);
             }
 
