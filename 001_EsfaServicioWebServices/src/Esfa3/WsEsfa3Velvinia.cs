@@ -33,6 +33,7 @@ namespace EsfaServicio.WebServices.Esfa3
 			DataSet dsData = new DataSet();
 			string strRouteId;
 			string strLastError = "";
+			bool blnLogCommitted = false;
 			try
 			{
 				strLastError = "get_route_values";
@@ -87,6 +88,7 @@ namespace EsfaServicio.WebServices.Esfa3
 				ObtenerPaqueteRuta(ref dsData);
 
 				DBManager.Transaction.Commit(trx_log_id);
+				blnLogCommitted = true;
 
 				strLastError = "Me.DBManager.Transaction.Begin()";
 				int intTrx = DBManager.Transaction.Begin();
@@ -136,6 +138,8 @@ namespace EsfaServicio.WebServices.Esfa3
 			}
 			catch (Exception ex)
 			{
+				if (!blnLogCommitted)
+					DBManager.Transaction.Rollback(trx_log_id);
 				throw new Exception(strLastError + " " + ex.Message);
 			}
 
