@@ -49,7 +49,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 strSQL.Append("'");
                 strSQL.Append(" and tipo_doc = '" + System.Configuration.ConfigurationManager.AppSettings["STOCK_TRANSFER_TYPE"] + "'");
                 strSQL.Append(" and no_doc = ");
-                strSQL.Append(strReqNum);
+                strSQL.Append(long.Parse(strReqNum));
                 strSQL.Append(" and generado= 'H'");
                 strSourceTable = "Error en Q1 Consulta a t_gt_mobode";
                 DataTable dtOrder = this.DBManager.GetDatatable(strSQL.ToString(), false, "t_gt_mobode");
@@ -231,7 +231,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
         protected override DataTable ObtenerSeriesPorProductoParaSolicitudDeInventario(string esquemaBd, string numeroDeRequisicion, string strIdEmpresa, string idBodega, string docEntry)
         {
-            var strSQL = string.Format("SELECT part_id as item_id, serie as lot_num, cantidad as quantity, {0} as doc_entry, '{1}' as warehouse_id, '{2}' as system_company_id FROM {3}.gt_movbods WHERE no_doc = {4}", docEntry, idBodega, strIdEmpresa, this.DBManager.GetUserDB(this.IdEmpresa), numeroDeRequisicion);
+            var strSQL = string.Format("SELECT part_id as item_id, serie as lot_num, cantidad as quantity, {0} as doc_entry, '{1}' as warehouse_id, '{2}' as system_company_id FROM {3}.gt_movbods WHERE no_doc = {4}", long.Parse(docEntry), idBodega, strIdEmpresa, this.DBManager.GetUserDB(this.IdEmpresa), long.Parse(numeroDeRequisicion));
 
             return this.DBManager.GetDatatable(strSQL, false, "t_lots_x_inventory_list");
         }
@@ -242,7 +242,7 @@ namespace EsfaServicio.WebServices.Esfa3
             this.ObtenerColumnasCliente(ref strSQL);
             strSQL.Append("   from t_customers_x_t_route a, t_customer b");
             strSQL.Append("   where a.customer_id = b.customer_id");
-            strSQL.Append("   and a.route_id = " + "'" + strRouteId + "'");
+            strSQL.Append("   and a.route_id = " + "'" + strRouteId.Replace("'", "''") + "'");
             strSQL.Append("   and a.system_company_Id " + DarEmpresasXRuta(strRouteId, strSystemCompanyId));
             strSQL.Append("  and b.system_company_Id = a.system_company_Id ");
 
