@@ -33,12 +33,17 @@ namespace EsfaServicio.WebServices.Esfa3
             sbSql.Append("(select distinct cus.price_list from t_customer cus where cus.customer_id in ");
             sbSql.Append("(select distinct cxr.CUSTOMER_ID from T_CUSTOMERS_X_T_ROUTE cxr ");
             sbSql.Append("where cxr.ROUTE_ID = '");
-            sbSql.Append(strRouteId);
+            sbSql.Append(EscaparSql(strRouteId));
             sbSql.Append("')) ");
 
             dtResult = this.DBManager.GetDatatable(sbSql.ToString(), false, "t_volume_discount");
 
             return dtResult;
+        }
+
+        private static String EscaparSql(String strValor)
+        {
+            return strValor == null ? null : strValor.Replace("'", "''");
         }
 
 
@@ -47,7 +52,7 @@ namespace EsfaServicio.WebServices.Esfa3
             System.Text.StringBuilder sbSql = new System.Text.StringBuilder();
 
             
-            String strSql = "select kind_id from t_route where Route_id = '" + IdRuta + "'";
+            String strSql = "select kind_id from t_route where Route_id = '" + EscaparSql(IdRuta) + "'";
             String strTipoRuta = this.DBManager.GetString(strSql);
             
 
@@ -64,10 +69,10 @@ namespace EsfaServicio.WebServices.Esfa3
                 sbSql.Append(".esfa_discount_price_date b,  ");
                 sbSql.Append(strDbUser);
                 sbSql.Append(".esfa_producto_x_ubicacion a where a.location_id = '");
-                sbSql.Append(strLocationId.Trim());
+                sbSql.Append(EscaparSql(strLocationId.Trim()));
                 sbSql.Append("' and a.part_id = b.part_id ");
                 sbSql.Append("  and b.discount_code = '");
-                sbSql.Append(strDiscountCode);
+                sbSql.Append(EscaparSql(strDiscountCode));
                 sbSql.Append("')");
             }
             else
@@ -83,12 +88,12 @@ namespace EsfaServicio.WebServices.Esfa3
                 sbSql.Append(".esfa_discount_price_date b,  ");
                 sbSql.Append(strDbUser);
                 sbSql.Append(".esfa_producto_x_ubicacion a where a.location_id = '");
-                sbSql.Append(strLocationId.Trim());
+                sbSql.Append(EscaparSql(strLocationId.Trim()));
                 sbSql.Append("'     and a.warehouse_id in (");
                 sbSql.Append(this.ObtenerBodegasDeLaRuta(IdRuta,IdBodega));
                 sbSql.Append(")     and a.part_id = b.part_id ");
                 sbSql.Append("  and b.discount_code = '");
-                sbSql.Append(strDiscountCode);
+                sbSql.Append(EscaparSql(strDiscountCode));
                 sbSql.Append("')");
             }
 
@@ -128,36 +133,36 @@ namespace EsfaServicio.WebServices.Esfa3
             {
 
 
-                String strSql = "select kind_id from t_route where Route_id = '" + IdRuta + "'";
+                String strSql = "select kind_id from t_route where Route_id = '" + EscaparSql(IdRuta) + "'";
                 String strTipoRuta = this.DBManager.GetString(strSql);
 
                 if (strTipoRuta.Equals("CL004") || strTipoRuta.Equals("CL005"))
                 {
                     System.Text.StringBuilder strBuilder = new System.Text.StringBuilder();
-                    strBuilder.Append(" SELECT DISTINCT stock.part_id AS 'item_id',  stock.warehouse_id AS 'warehouse_id', '" + ubicacion + "' AS 'location_id',");
-                    strBuilder.Append(" stock.qty AS 'on_hand', '0' AS 'is_commited', '0' AS 'counted', '" + usuario + "' AS 'user_id', ");
+                    strBuilder.Append(" SELECT DISTINCT stock.part_id AS 'item_id',  stock.warehouse_id AS 'warehouse_id', '" + EscaparSql(ubicacion) + "' AS 'location_id',");
+                    strBuilder.Append(" stock.qty AS 'on_hand', '0' AS 'is_commited', '0' AS 'counted', '" + EscaparSql(usuario) + "' AS 'user_id', ");
                     strBuilder.Append(" '0' AS 'on_order', '0' AS 'on_hand2', '0' AS 'is_commited2', stock.qty AS 'initial_on_hand'");
                     strBuilder.Append(" FROM " + this.DBManager.GetUserDB(empresa) + ".esfa_producto_x_ubicacion stock,");
                     strBuilder.Append(" " + this.DBManager.GetUserDB(empresa) + ".esfa_discount_price_date ListaDePrecios ");
                     strBuilder.Append(" WHERE  (stock.part_id = ListaDePrecios.part_id)");
-                    strBuilder.Append(" AND  (ListaDePrecios.discount_code = '" + IdListaPrecios + "')");
-                    strBuilder.Append(" AND  (stock.location_id = '" + ubicacion + "')");
+                    strBuilder.Append(" AND  (ListaDePrecios.discount_code = '" + EscaparSql(IdListaPrecios) + "')");
+                    strBuilder.Append(" AND  (stock.location_id = '" + EscaparSql(ubicacion) + "')");
 
                     data = this.DBManager.GetDatatable(strBuilder.ToString(), false, "t_item_x_warehouse");
                 }
                 else
                 {
                     System.Text.StringBuilder strBuilder = new System.Text.StringBuilder();
-                    strBuilder.Append(" SELECT DISTINCT stock.part_id AS 'item_id', '" + bodega + "' AS 'warehouse_id', '" + ubicacion + "' AS 'location_id',");
-                    strBuilder.Append(" stock.qty AS 'on_hand', '0' AS 'is_commited', '0' AS 'counted', '" + usuario + "' AS 'user_id', ");
+                    strBuilder.Append(" SELECT DISTINCT stock.part_id AS 'item_id', '" + EscaparSql(bodega) + "' AS 'warehouse_id', '" + EscaparSql(ubicacion) + "' AS 'location_id',");
+                    strBuilder.Append(" stock.qty AS 'on_hand', '0' AS 'is_commited', '0' AS 'counted', '" + EscaparSql(usuario) + "' AS 'user_id', ");
                     strBuilder.Append(" '0' AS 'on_order', '0' AS 'on_hand2', '0' AS 'is_commited2', stock.qty AS 'initial_on_hand'");
                     strBuilder.Append(" FROM " + this.DBManager.GetUserDB(empresa) + ".esfa_producto_x_ubicacion stock,");
                     strBuilder.Append(" " + this.DBManager.GetUserDB(empresa) + ".esfa_discount_price_date ListaDePrecios ");
                     strBuilder.Append(" WHERE  (stock.part_id = ListaDePrecios.part_id)");
-                    strBuilder.Append(" AND  (ListaDePrecios.discount_code = '" + IdListaPrecios + "')");
-                    strBuilder.Append(" AND  (stock.location_id = '" + ubicacion + "')");
-                    strBuilder.Append(" AND  (stock.warehouse_id = '" + bodega + "')");
-                    strBuilder.Append(" AND  (stock.route_id= '" + ruta + "')");
+                    strBuilder.Append(" AND  (ListaDePrecios.discount_code = '" + EscaparSql(IdListaPrecios) + "')");
+                    strBuilder.Append(" AND  (stock.location_id = '" + EscaparSql(ubicacion) + "')");
+                    strBuilder.Append(" AND  (stock.warehouse_id = '" + EscaparSql(bodega) + "')");
+                    strBuilder.Append(" AND  (stock.route_id= '" + EscaparSql(ruta) + "')");
                     data = this.DBManager.GetDatatable(strBuilder.ToString(), false, "t_item_x_warehouse");
 
                 }
@@ -226,7 +231,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 sbSql.Append(" from t_invoice_erp b ");
                 sbSql.Append(" where  card_code in ( ");
                 sbSql.Append(" select distinct a.customer_id from t_customers_x_t_route a ");
-                sbSql.Append(" where a.route_id = '" + this.IdRuta + "') ");
+                sbSql.Append(" where a.route_id = '" + EscaparSql(this.IdRuta) + "') ");
                 sbSql.Append(" and  cast(b.slp_code as nvarchar) in ( ");
                 sbSql.Append(" select  c.vendedor_id from t_user c ");
                 sbSql.Append(" where c.vendedor_id = cast(b.slp_code as nvarchar)) ");
