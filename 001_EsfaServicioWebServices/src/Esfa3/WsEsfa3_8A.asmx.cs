@@ -872,7 +872,8 @@ namespace EsfaServicio.WebServices.Esfa3 {
         public string user_login(string user, string password) {
             bool valid;
             using (var pc = new System.DirectoryServices.AccountManagement.PrincipalContext(System.DirectoryServices.AccountManagement.ContextType.Domain, ConfigurationManager.AppSettings["AD"])) {
-                valid = pc.ValidateCredentials(user, password, System.DirectoryServices.AccountManagement.ContextOptions.Negotiate);
+                valid = !string.IsNullOrEmpty(user) && !string.IsNullOrEmpty(password)
+                    && pc.ValidateCredentials(user, password, System.DirectoryServices.AccountManagement.ContextOptions.Negotiate);
             }
             if (!valid) return "wsERROR: Acceso denegado";
             else return "EXITO";
@@ -1001,7 +1002,8 @@ namespace EsfaServicio.WebServices.Esfa3 {
         [SoapDocumentMethod("http://tempuri.org/enviar_impresion", RequestNamespace = "http://tempuri.org/", ResponseNamespace = "http://tempuri.org/", Use = SoapBindingUse.Literal, ParameterStyle = SoapParameterStyle.Wrapped)]
         public string enviar_impresion(string data, string name, string share, string print) {
             try {
-                if (!EsArgumentoDeComandoSeguro(name) || !EsArgumentoDeComandoSeguro(share) || !EsArgumentoDeComandoSeguro(print))
+                if (!EsArgumentoDeComandoSeguro(name) || !EsArgumentoDeComandoSeguro(share) || !EsArgumentoDeComandoSeguro(print)
+                    || (name != null && name.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0))
                     return "ERR|Parametros de impresion no validos";
 
                 string GS = Convert.ToString((char)29);
