@@ -26,6 +26,7 @@ namespace EsfaServicio.WebServices.Esfa3
             string strRouteId;
             StringBuilder strSql = new StringBuilder();
             string strError = "";
+            bool blnTransCerrada = false;
             try
             {
                 strError = "get_route_values";
@@ -69,6 +70,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 strError = "obtenerPaqueteRuta";
                 ObtenerPaqueteRuta(ref ds);
                 DBManager.Transaction.Commit(trans);
+                blnTransCerrada = true;
                 strError = "Me.DBManager.Transaction.Begin()";
 
                 int trans1 = this.DBManager.Transaction.Begin();
@@ -120,6 +122,10 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                if (!blnTransCerrada)
+                {
+                    DBManager.Transaction.Rollback(trans);
+                }
                 throw (new Exception(strError + " " + ex.Message));
             }
             GrabarBitacoraSync("ObtenerRutaInicial", "RutaInicial", "D");
