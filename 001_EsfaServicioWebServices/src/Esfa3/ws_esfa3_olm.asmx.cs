@@ -136,7 +136,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
                 StringBuilder strBuilder = new StringBuilder();
 
-                strBuilder.Append("update t_inventory_list_status set status = 'C', update_date = getdate(), route_id = '" + strRouteId + "', target_series = '" + split[0] + "', target_doc_num = " + split[1] + " where document = '" + strReqNum + "' ");
+                strBuilder.Append("update t_inventory_list_status set status = 'C', update_date = getdate(), route_id = '" + EscaparSql(strRouteId) + "', target_series = '" + EscaparSql(split[0]) + "', target_doc_num = '" + EscaparSql(split[1]) + "' where document = '" + EscaparSql(strReqNum) + "' ");
 
                 if (base.DBManager.ExecuteUpdate(strBuilder.ToString()) > 0)
                 {
@@ -555,7 +555,7 @@ namespace EsfaServicio.WebServices.Esfa3
             {
                 if (entry.FileName.EndsWith("a"))
                 {
-                    string tmpFilename = Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/inbox/incoming/" + entry.FileName);
+                    string tmpFilename = Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/inbox/incoming/" + Path.GetFileName(entry.FileName));
 
                     if (File.Exists(tmpFilename))
                         File.Delete(tmpFilename);
@@ -624,16 +624,19 @@ namespace EsfaServicio.WebServices.Esfa3
 
                 foreach (var item in grupoTabla)
                 {
-                    string strDocumentos = item.Select(x => x.Field<object>("doc_num")).Aggregate(string.Empty, (current, docnum) => current + string.Format("{0},", docnum));
+                    string strDocumentos = item.Select(x => x.Field<object>("doc_num")).Aggregate(string.Empty, (current, docnum) => current + string.Format("'{0}',", EscaparSql(Convert.ToString(docnum))));
 
                     strDocumentos = strDocumentos.Substring(0, strDocumentos.Length - 1);
+
+                    if (!EsNombreDeTabla(Convert.ToString(item.Key)))
+                        throw new Exception("Tabla no valida");
 
                     StringBuilder sbQuery = new StringBuilder();
                     sbQuery.Append(string.Format("select * from {0}", item.Key));
                     sbQuery.Append(" where doc_num in (" + strDocumentos + ")");
-                    sbQuery.Append(string.Format(" and series = '{0}'", item.First()["series"]));
-                    sbQuery.Append(string.Format(" and serie_type = '{0}'", item.First()["serie_type"]));
-                    sbQuery.Append(string.Format(" and system_company_id = '{0}'", item.First()["system_company_id"]));
+                    sbQuery.Append(string.Format(" and series = '{0}'", EscaparSql(Convert.ToString(item.First()["series"]))));
+                    sbQuery.Append(string.Format(" and serie_type = '{0}'", EscaparSql(Convert.ToString(item.First()["serie_type"]))));
+                    sbQuery.Append(string.Format(" and system_company_id = '{0}'", EscaparSql(Convert.ToString(item.First()["system_company_id"]))));
 
                     var dtDocumentosExitentes = base.DBManager.GetDatatable(sbQuery.ToString(), true, "my_table");
 
@@ -678,6 +681,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
                 string strRouteId;
                 string x = "";
+                bool blnRutaConfirmada = false;
                 try
                 {
                     x = "get_route_values";
@@ -745,6 +749,7 @@ namespace EsfaServicio.WebServices.Esfa3
                     ObtenerPaqueteCodigoAutorizacion(ref dsRutaInicial);
 
                     ((Cytenor.Data.DBManager)base.DBManager).Transaction.Commit(connid);
+                    blnRutaConfirmada = true;
 
 
                     x = "Me.DBManager.Transaction.Begin()";
@@ -760,7 +765,7 @@ namespace EsfaServicio.WebServices.Esfa3
                         strBuilder.Append(strSystemCompanyId);
                         strBuilder.Append("' ");
                         strBuilder.Append("and (HH_ID is null or HH_ID ='");
-                        strBuilder.Append(strHhId);
+                        strBuilder.Append(EscaparSql(strHhId));
                         strBuilder.Append("') ");
 
                         if (base.DBManager.GetString(strBuilder.ToString(), dbUserConn) == "1")
@@ -768,7 +773,7 @@ namespace EsfaServicio.WebServices.Esfa3
                             strBuilder.Length = 0;
                             strBuilder.Append("update T_ROUTE ");
                             strBuilder.Append("set HH_ID  =  '");
-                            strBuilder.Append(strHhId);
+                            strBuilder.Append(EscaparSql(strHhId));
                             strBuilder.Append("'");
 
                             strBuilder.Append("where ROUTE_ID ='");
@@ -801,6 +806,8 @@ namespace EsfaServicio.WebServices.Esfa3
                 }
                 catch (Exception ex)
                 {
+                    if (!blnRutaConfirmada)
+                        ((Cytenor.Data.DBManager)base.DBManager).Transaction.Rollback(connid);
                     throw new Exception(x + " " + ex.Message);
                 }
 
@@ -878,7 +885,7 @@ namespace EsfaServicio.WebServices.Esfa3
                             try
                             {
                                 string[] solicitud = drPresetRow["references"].ToString().Split(Convert.ToChar("|"));
-                                AgregarResultadoDePaquetes(DsData, ObtenerRequisicionDeInventario(solicitud[0], Ubicacion, solicitud[1], IdRuta, solicitud[2], strUserId, IdEmpresa, IdBodega, solicitud[3], solicitud[4]), ref tblResult, strDsId, ref dsData);
+                                AgregarResultadoDePaquetes(DsData, ObtenerRequisicionDeInventario(EscaparSql(solicitud[0]), Ubicacion, decimal.Parse(solicitud[1], CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture), IdRuta, EscaparSql(solicitud[2]), strUserId, IdEmpresa, IdBodega, decimal.Parse(solicitud[3], CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture), EscaparSql(solicitud[4])), ref tblResult, strDsId, ref dsData);
                             }
                             catch (Exception ex)
                             {
@@ -1158,7 +1165,10 @@ namespace EsfaServicio.WebServices.Esfa3
 
         protected override byte[] ObtenerQtyProduct(string strJj, string warehouse, string strRouteId, string strUserId, string strPassword, string strLocationId, string systemCompanyId, string strHhId)
         {
-            DataTable dt = base.DBManager.GetDatatable("SELECT TOP 1 * FROM T_INVENTORY_LIST WHERE ROUTE_ID = '" + strRouteId + "' AND TYPE_DOCUMENT = 8 ORDER BY DATE_ DESC", false, "t_inventory_temp");
+            if (!this._objInv.validate_curr_hh(strHhId, systemCompanyId, strRouteId))
+                throw new Exception("Este Dispositivo no coincide con esta Ruta");
+
+            DataTable dt = base.DBManager.GetDatatable("SELECT TOP 1 * FROM T_INVENTORY_LIST WHERE ROUTE_ID = '" + EscaparSql(strRouteId) + "' AND TYPE_DOCUMENT = 8 ORDER BY DATE_ DESC", false, "t_inventory_temp");
 
             if (dt.Rows.Count == 0)
                 throw new Exception("WS_OLW_ERR: No hay datos inventario para esta ruta");
@@ -1175,7 +1185,7 @@ namespace EsfaServicio.WebServices.Esfa3
             strBuilder.Append(" LEFT JOIN");
             strBuilder.Append(" (SELECT tir.ITEM_CODE, SUM(tir.QUANTITY) QUANTITY");
             strBuilder.Append(" FROM t_invoice ti JOIN t_invoice_row tir ON ti.doc_entry = tir.doc_entry");
-            strBuilder.AppendFormat(" WHERE ti.ROUTE_ID = '{0}' AND ti.CANCELED = 'N' AND ti.DOC_DATE >= CONVERT(DATETIME, '{1}-{2}-{3}', 102)", strRouteId, DateTime.Today.Year, DateTime.Today.Month, DateTime.Today.Day);
+            strBuilder.AppendFormat(" WHERE ti.ROUTE_ID = '{0}' AND ti.CANCELED = 'N' AND ti.DOC_DATE >= CONVERT(DATETIME, '{1}-{2}-{3}', 102)", EscaparSql(strRouteId), DateTime.Today.Year, DateTime.Today.Month, DateTime.Today.Day);
             strBuilder.Append(" GROUP BY tir.ITEM_CODE) b");
             strBuilder.Append(" ON a.ITEM_ID = b.ITEM_CODE");
 
@@ -1188,7 +1198,7 @@ namespace EsfaServicio.WebServices.Esfa3
         protected override void get_route_values(ref string strUserId, out string strRouteId, out string strSystemCompanyId, out string strDiscountCode, out string strWarehouseId, out string strLocationId, out string strSupervisor)
         {
 
-            string strQuery = " select route_id, system_company_Id, discount_code,warehouse_id,location, supervisor ,sale_employee_id, records_hisotry from t_route where upper(sale_employee_id) = '" + strUserId.ToUpper() + "'";
+            string strQuery = " select route_id, system_company_Id, discount_code,warehouse_id,location, supervisor ,sale_employee_id, records_hisotry from t_route where upper(sale_employee_id) = '" + EscaparSql(strUserId.ToUpper()) + "'";
 
             DataTable dt = base.DBManager.GetDatatable(strQuery, false, "t_route");
 
@@ -1205,6 +1215,14 @@ namespace EsfaServicio.WebServices.Esfa3
             strSupervisor = base.check_db_null(dt.Rows[0]["supervisor"], "").ToString();
             strUserId = base.check_db_null(dt.Rows[0]["sale_employee_id"], "").ToString();
 
+        }
+        private static string EscaparSql(string valor)
+        {
+            return valor == null ? null : valor.Replace("'", "''");
+        }
+        private static bool EsNombreDeTabla(string valor)
+        {
+            return !string.IsNullOrEmpty(valor) && valor.All(c => char.IsLetterOrDigit(c) || c == '_' || c == '.');
         }
         private void VerificarRuta(string strRouteId)
         {
