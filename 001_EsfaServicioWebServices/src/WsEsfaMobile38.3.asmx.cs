@@ -246,9 +246,9 @@ namespace EsfaServicio.WebServices
                 strSql.Append(" '" + ConfigurationManager.AppSettings["Erp_mov_inv_type"] + "', ");
                 strSql.Append(SqlNumber(strReqNum));
                 strSql.Append(",");
-                // The generado flag is fixed at H, whatever strReqNumLine says. The value 2 is the
+                // The generado flag is taken from strReqNumLine. The value 2 is the
                 // status that get_stock_req rejects as "ya fue utilizada".
-                strSql.Append("'H', 2)");
+                strSql.Append("'" + SqlText(strReqNumLine) + "', 2)");
 
                 if (DBManager.ExecuteUpdate(strSql.ToString()) > 0)
                 {
