@@ -50,12 +50,12 @@ namespace EsfaServicio.WebServices
             int tvar;
             String strResult;
             tvar = DBManager.Transaction.Begin();
-            var nxId = DBManager.GetSequenceValue("s_stock_req");
 
             var sb = new StringBuilder();
-            DataSet DsData = get_dataset_from_zip(zippedfile, strRouteId, strUserId);
             try
             {
+                var nxId = DBManager.GetSequenceValue("s_stock_req");
+                DataSet DsData = get_dataset_from_zip(zippedfile, strRouteId, strUserId);
                 sb.Append(" insert into ");
                 sb.Append("t_movbode (");
                 sb.Append("system_company_Id ,");
@@ -186,13 +186,13 @@ namespace EsfaServicio.WebServices
             string strResult;
             string userdb = DBManager.GetUserDB(strSystemCompany);
             tvar = DBManager.Transaction.Begin();
-            var nxId = DBManager.GetSequenceValue("s_stock_req");
 
             var sb = new StringBuilder();
-            DataSet DsData = get_dataset_from_zip(zippedfile, strRouteId, strUserId);
 
             try
             {
+                var nxId = DBManager.GetSequenceValue("s_stock_req");
+                DataSet DsData = get_dataset_from_zip(zippedfile, strRouteId, strUserId);
                 sb.Append(" insert into ");
                 sb.Append(userdb);
                 sb.Append(".");
@@ -557,9 +557,12 @@ namespace EsfaServicio.WebServices
                                 }
                                 ObtenerPaqueteFinanza(ref output);
 
-                                RwResult["result_type"] = "MSG";
-                                RwResult["description"] = "Proceso exitoso";
-                                RwResult["date"] = DateTime.Now;
+                                if (RwResult["result_type"].ToString() != "ERR")
+                                {
+                                    RwResult["result_type"] = "MSG";
+                                    RwResult["description"] = "Proceso exitoso";
+                                    RwResult["date"] = DateTime.Now;
+                                }
                             }
                             catch (Exception ex)
                             {
