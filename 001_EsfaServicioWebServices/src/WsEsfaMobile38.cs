@@ -394,6 +394,7 @@ namespace EsfaServicio.WebServices
             catch (Exception e)
             {
                 Console.WriteLine(e.Message);
+                throw;
 
             }
             return dt;

@@ -58,6 +58,7 @@ namespace EsfaServicio.WebServices.Esfa3
             catch (Exception ex)
             {
                 Console.WriteLine(ex.Message);
+                throw;
             }
             return dtResultado;
         }

@@ -254,6 +254,7 @@ namespace EsfaServicio.WebServices.Esfa3
             catch (Exception e)
             {
                 System.Console.WriteLine(e.Message);
+                throw;
             }
 
 

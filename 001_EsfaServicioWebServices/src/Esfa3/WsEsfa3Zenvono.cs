@@ -170,6 +170,7 @@ namespace EsfaServicio.WebServices.Esfa3
             catch (Exception e)
             {
                 System.Console.WriteLine(e.Message);
+                throw;
             }
 
             return data;

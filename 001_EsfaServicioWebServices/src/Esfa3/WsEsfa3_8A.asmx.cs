@@ -1318,6 +1318,7 @@ namespace EsfaServicio.WebServices.Esfa3 {
             } catch (Exception e) {
 
                 Console.WriteLine(e.Message);
+                throw;
             }
 
             return dt;
