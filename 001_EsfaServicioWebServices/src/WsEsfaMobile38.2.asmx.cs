@@ -287,6 +287,7 @@ namespace EsfaServicio.WebServices
             DataSet objDataset = new DataSet();
             string strIdRuta;
             string strUnicode = "";
+            bool blnPaqueteConfirmado = false;
 
             try
             {
@@ -392,6 +393,7 @@ namespace EsfaServicio.WebServices
 
                 strUnicode = "Me.DBManager.Transaction.Begin()";
                 base.DBManager.Transaction.Commit(intTransactionId);
+                blnPaqueteConfirmado = true;
 
 
 
@@ -450,6 +452,8 @@ namespace EsfaServicio.WebServices
             }
             catch (Exception e)
             {
+                if (!blnPaqueteConfirmado)
+                    base.DBManager.Transaction.Rollback(intTransactionId);
                 throw new Exception(strUnicode + " " + e.Message);
             }
 
@@ -532,6 +536,7 @@ namespace EsfaServicio.WebServices
             DataSet objDataset = new DataSet();
             string strIdRuta;
             string strUnicode = "";
+            bool blnPaqueteConfirmado = false;
 
             try
             {
@@ -621,6 +626,7 @@ namespace EsfaServicio.WebServices
 				strUnicode = "obtenerPaqueteCodigoAutorizacion";
                 ObtenerPaqueteCodigoAutorizacion( ref objDataset);
                 base.DBManager.Transaction.Commit(intTransactionId);
+                blnPaqueteConfirmado = true;
 
                 strUnicode = "Me.DBManager.Transaction.Begin()";
                 int intTransactionId2 = base.DBManager.Transaction.Begin();
@@ -675,6 +681,8 @@ namespace EsfaServicio.WebServices
             }
             catch (Exception e)
             {
+                if (!blnPaqueteConfirmado)
+                    base.DBManager.Transaction.Rollback(intTransactionId);
                 throw new Exception(strUnicode + " " + e.Message);
             }
             GrabarBitacoraSync("ObtenerRutaInicial", "RutaInicial", "D");

@@ -29,6 +29,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
             DataSet ds = new DataSet();
             String strSqlActual = "";
+            Boolean blnRutaConfirmada = false;
             try
             {
 
@@ -111,6 +112,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 ObtenerPaqueteRuta(ref ds);
 
                 ((Cytenor.Data.DBManager)this.DBManager).Transaction.Commit(iTransaction);
+                blnRutaConfirmada = true;
 
                 strSqlActual = "Me.DBManager.Transaction.Begin()";
                 int iTransaction5 = ((Cytenor.Data.DBManager)this.DBManager).Transaction.Begin();
@@ -165,6 +167,8 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                if (!blnRutaConfirmada)
+                    ((Cytenor.Data.DBManager)this.DBManager).Transaction.Rollback(iTransaction);
                 throw new Exception(strSqlActual + " " + ex.Message);
             }
         }

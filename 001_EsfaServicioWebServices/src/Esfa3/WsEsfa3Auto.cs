@@ -40,6 +40,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
             string method = "";
             string usuarioDbEsfa = string.Empty;
+            bool paquetesConfirmados = false;
             try
             {
                 method = "create_user";
@@ -103,6 +104,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 this.ObtenerPaqueteRuta(ref dsPaquetes);
 
                 this.DBManager.Transaction.Commit(transactionId);
+                paquetesConfirmados = true;
 
                 try
                 {
@@ -115,6 +117,8 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                if (!paquetesConfirmados)
+                    this.DBManager.Transaction.Rollback(transactionId);
                 throw new Exception(method + " " + ex.Message);
             }
         }

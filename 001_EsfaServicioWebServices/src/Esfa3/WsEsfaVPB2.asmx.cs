@@ -36,6 +36,7 @@ namespace EsfaServicio.WebServices.Esfa3
             DataSet returnDs = new DataSet();
 
             string strSql = "";
+            bool blnPaqueteConfirmado = false;
             try
             {
                 strSql = "validate_route";
@@ -107,6 +108,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 ObtenerPaqueteCodigoAutorizacion(ref returnDs);
 
                 DBManager.Transaction.Commit(intTransactionId);
+                blnPaqueteConfirmado = true;
 
                 // esto termina la transaccion iniciada por fillpackage se vuelve a abrir la transaccion para update
                 strSql = "Me.DBManager.Transaction.Begin()";
@@ -164,6 +166,8 @@ namespace EsfaServicio.WebServices.Esfa3
             }
             catch (Exception ex)
             {
+                if (!blnPaqueteConfirmado)
+                    DBManager.Transaction.Rollback(intTransactionId);
                 throw new Exception(String.Concat(strSql, " ", ex.Message));
             }
         }
