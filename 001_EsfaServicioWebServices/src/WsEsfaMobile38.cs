@@ -124,13 +124,14 @@ namespace EsfaServicio.WebServices
 
         protected virtual byte[] zip_ds(DataSet ds, string strRouteId, string strUserId)
         {
+            string strNombreArchivo = Path.GetFileName(strUserId + strRouteId);
             var objAs = new C1ZipFile();
-            objAs.Create(Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strUserId + strRouteId + ".zip");
+            objAs.Create(Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strNombreArchivo + ".zip");
             objAs.Password = "<ZIP_PASSWORD>";
-            ds.WriteXml(Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strUserId + strRouteId + ".xml", XmlWriteMode.WriteSchema);
-            objAs.Entries.Add(Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strUserId + strRouteId + ".xml");
+            ds.WriteXml(Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strNombreArchivo + ".xml", XmlWriteMode.WriteSchema);
+            objAs.Entries.Add(Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strNombreArchivo + ".xml");
 
-            string strFileName = Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strUserId + strRouteId + ".zip";
+            string strFileName = Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strNombreArchivo + ".zip";
             var objSqlFile = new FileStream(strFileName, FileMode.Open, FileAccess.Read);
             var intWholeFile = (int)objSqlFile.Length;
             var bytBuf = new byte[intWholeFile + 1];
@@ -147,7 +148,7 @@ namespace EsfaServicio.WebServices
             var objAs = new C1ZipFile { Password = "<ZIP_PASSWORD>" };
             var objDs = new DataSet();
 
-            string strFile = Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + strUserId + strRouteId + ".zip";
+            string strFile = Server.MapPath("//" + ConfigurationManager.AppSettings["MapPath"] + "/include/xml/f") + Path.GetFileName(strUserId + strRouteId) + ".zip";
             var objSqlFile = new FileStream(strFile, FileMode.Create, FileAccess.ReadWrite);
             objSqlFile.Write(bytBuff, 0, bytBuff.Length);
             objSqlFile.Close();
