@@ -70,9 +70,13 @@ namespace EsfaServicio.Tests
             Assert.Equal("MSG|Proceso exitoso", Soap.Result(Mobile, "mark_as_use_stock_req", "strSystemCompanyId", company,
                 "strWarehouseId", wh, "strReqNum", reqNo, "strRouteId", route, "strHhId", hh));
 
-            var rows = Db.Table("select tipo_doc, generado, req_status from erp.dbo.gt_movbode_status where sede = '" + wh + "' and no_doc = " + reqNo);
-            Assert.Single(rows.Rows);
+            Assert.Equal("MSG|Proceso exitoso", Soap.Result(Mobile, "mark_as_use_stock_req_wh", "strSystemCompanyId", company,
+                "strWarehouseId", wh, "strReqNum", reqNo, "strRouteId", route, "strHhId", hh, "strReqNumLine", "E"));
+
+            var rows = Db.Table("select tipo_doc, generado, req_status from erp.dbo.gt_movbode_status where sede = '" + wh + "' and no_doc = " + reqNo + " order by generado desc");
+            Assert.Equal(2, rows.Rows.Count);
             Assert.Equal(new object[] { "TRA", "H", "2" }, rows.Rows[0].ItemArray);
+            Assert.Equal(new object[] { "TRA", "E", "2" }, rows.Rows[1].ItemArray);
         }
 
         [Fact]

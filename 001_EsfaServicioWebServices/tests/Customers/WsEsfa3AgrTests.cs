@@ -30,6 +30,16 @@ namespace EsfaServicio.Tests.Customers
         }
 
         [Fact]
+        public void A_series_link_that_fails_on_the_first_load_leaves_none_of_the_routes_series()
+        {
+            Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
+            Db.Exec($"insert into t_serie_x_t_route(serie_type, serie_id, route_id, system_company_id) values ('NC', 'NC{r}', '{r}', 'MILAVO')");
+
+            Assert.StartsWith("ERR verify_route_values 1677 ws_mobile:insert_route_values", Esfa3Kit.Results(Esfa3Kit.InitialRoute("WsEsfa3Agr", u)).Single());
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie where serie_id like '%{r}'")));
+        }
+
+        [Fact]
         public void Behind_the_check_customers_carry_their_nits_and_invoices_are_the_salesmans_open_ones()
         {
             Esfa3Kit.Seed(c, r, u, new[] { k1, k2 }, new string[0]);
