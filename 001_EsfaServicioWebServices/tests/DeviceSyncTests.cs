@@ -165,6 +165,9 @@ namespace EsfaServicio.Tests
             Assert.Equal(rt, ds.Tables["t_route"].Rows[0]["route_id"]);
             Assert.Equal(DateTime.Today.AddDays(-2), Db.Scalar("select last_inventory_task from t_route where route_id = '" + rt + "'"));
             Assert.Equal(new[] { "N", "Y" }, SyncRoute.Col(ds.Tables["t_invoices_status"], "CANCELED"));
+
+            var noSeries = r.GetPackage(Ws, SyncRoute.Presets("finantials")).Tables["t_result"].Select("set_name = 'finantials'").Single();
+            Assert.Equal("ERR", noSeries["result_type"]);
         }
 
         [Fact]
