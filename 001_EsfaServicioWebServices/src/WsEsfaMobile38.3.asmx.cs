@@ -118,10 +118,10 @@ namespace EsfaServicio.WebServices
                 {
                     foreach (DataRow drSeries in dsSeries.Tables["t_serie"].Rows)
                     {
-                        Object o0 = SqlNumber(drSeries["next_number"]);
-                        Object o1 = SqlText(Convert.ToString(drSeries["serie_id"]));
-                        Object o2 = SqlText(Convert.ToString(drSeries["serie_type"]));
-                        Object o3 = SqlText(Convert.ToString(drSeries["system_company_Id"]));
+                        Object objSiguienteNumero = SqlNumber(drSeries["next_number"]);
+                        Object objIdSerie = SqlText(Convert.ToString(drSeries["serie_id"]));
+                        Object objTipoSerie = SqlText(Convert.ToString(drSeries["serie_type"]));
+                        Object objIdEmpresa = SqlText(Convert.ToString(drSeries["system_company_Id"]));
                         // The builder is reused for each row, so it has to be cleared before every
                         // statement. Otherwise the previous update would be prefixed to the next
                         // one.
@@ -131,9 +131,9 @@ namespace EsfaServicio.WebServices
                         // the stored one, the stored value is written back unchanged, so a device
                         // can never rewind a series and reuse document numbers. For example,
                         // stored 120 with incoming 115 stays 120, and incoming 130 becomes 130.
-                        strSql.Append(string.Format(" CASE WHEN {0} >= (select NEXT_NUMBER from T_SERIE where SERIE_ID = '{1}' and SERIE_TYPE = '{2}' and SYSTEM_COMPANY_ID = '{3}') ", o0, o1, o2, o3));
-                        strSql.Append(string.Format(" then {0} else (select NEXT_NUMBER from T_SERIE where SERIE_ID = '{1}' and SERIE_TYPE = '{2}' and SYSTEM_COMPANY_ID = '{3}') END ", o0, o1, o2, o3));
-                        strSql.Append(string.Format(" where SERIE_ID = '{0}' and SERIE_TYPE = '{1}' and SYSTEM_COMPANY_ID = '{2}' ", o1, o2, o3));
+                        strSql.Append(string.Format(" CASE WHEN {0} >= (select NEXT_NUMBER from T_SERIE where SERIE_ID = '{1}' and SERIE_TYPE = '{2}' and SYSTEM_COMPANY_ID = '{3}') ", objSiguienteNumero, objIdSerie, objTipoSerie, objIdEmpresa));
+                        strSql.Append(string.Format(" then {0} else (select NEXT_NUMBER from T_SERIE where SERIE_ID = '{1}' and SERIE_TYPE = '{2}' and SYSTEM_COMPANY_ID = '{3}') END ", objSiguienteNumero, objIdSerie, objTipoSerie, objIdEmpresa));
+                        strSql.Append(string.Format(" where SERIE_ID = '{0}' and SERIE_TYPE = '{1}' and SYSTEM_COMPANY_ID = '{2}' ", objIdSerie, objTipoSerie, objIdEmpresa));
 
                         DBManager.ExecuteUpdate(strSql.ToString(), intTransid);
                     }

@@ -517,9 +517,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "CodigosDeAutorizacion":
                             try
                             {
-                                DataSet qDs4 = new DataSet();
-                                this.ObtenerPaqueteCodigoAutorizacion(ref qDs4);
-                                this.AgregarResultadoDePaquetes(DsData, qDs4, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsCodigos = new DataSet();
+                                this.ObtenerPaqueteCodigoAutorizacion(ref dsCodigos);
+                                this.AgregarResultadoDePaquetes(DsData, dsCodigos, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exAu)
                             {
@@ -529,9 +529,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "items":
                             try
                             {
-                                DataSet qDs5 = new DataSet();
-                                this.ObtenerPaqueteProducto(ref qDs5);
-                                this.AgregarResultadoDePaquetes(DsData, qDs5, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsProductos = new DataSet();
+                                this.ObtenerPaqueteProducto(ref dsProductos);
+                                this.AgregarResultadoDePaquetes(DsData, dsProductos, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exItm)
                             {
@@ -541,9 +541,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "customers":
                             try
                             {
-                                DataSet qDs6 = new DataSet();
-                                this.ObtenerPaqueteCliente(ref qDs6);
-                                this.AgregarResultadoDePaquetes(DsData, qDs6, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsClientes = new DataSet();
+                                this.ObtenerPaqueteCliente(ref dsClientes);
+                                this.AgregarResultadoDePaquetes(DsData, dsClientes, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exCus)
                             {
@@ -553,9 +553,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "promos":
                             try
                             {
-                                DataSet qDs7 = new DataSet();
-                                this.ObtenerPaquetePromo(ref qDs7);
-                                this.AgregarResultadoDePaquetes(DsData, qDs7, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsPromos = new DataSet();
+                                this.ObtenerPaquetePromo(ref dsPromos);
+                                this.AgregarResultadoDePaquetes(DsData, dsPromos, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exPro)
                             {
@@ -565,9 +565,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "surveys":
                             try
                             {
-                                DataSet qDs8 = new DataSet();
-                                this.ObtenerPaqueteEncuesta(ref qDs8);
-                                this.AgregarResultadoDePaquetes(DsData, qDs8, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsEncuestas = new DataSet();
+                                this.ObtenerPaqueteEncuesta(ref dsEncuestas);
+                                this.AgregarResultadoDePaquetes(DsData, dsEncuestas, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exSur)
                             {
@@ -577,16 +577,16 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "finantials":
                             try
                             {
-                                DataRow dr91r = dtPackageResult.NewRow();
+                                DataRow drFinanzas = dtPackageResult.NewRow();
 
-                                DataSet qDs9 = new DataSet();
-                                update_series(DsData, dr91r);
-                                if (dr91r["result_type"].ToString() == "MSG")
+                                DataSet dsFinanzas = new DataSet();
+                                update_series(DsData, drFinanzas);
+                                if (drFinanzas["result_type"].ToString() == "MSG")
                                 {
-                                    this.ObtenerPaqueteSerie(ref qDs9);
+                                    this.ObtenerPaqueteSerie(ref dsFinanzas);
                                 }
-                                this.ObtenerPaqueteFinanza(ref qDs9);
-                                this.AgregarResultadoDePaquetes(DsData, qDs9, ref dtPackageResult, strDsId, ref dsFinal);
+                                this.ObtenerPaqueteFinanza(ref dsFinanzas);
+                                this.AgregarResultadoDePaquetes(DsData, dsFinanzas, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exFin)
                             {
@@ -596,9 +596,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "messages":
                             try
                             {
-                                DataSet qDs10 = new DataSet();
-                                this.ObtenerPaqueteMensaje(ref qDs10);
-                                this.AgregarResultadoDePaquetes(DsData, qDs10, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsMensajes = new DataSet();
+                                this.ObtenerPaqueteMensaje(ref dsMensajes);
+                                this.AgregarResultadoDePaquetes(DsData, dsMensajes, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exMsg)
                             {
@@ -608,9 +608,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "sale_goals":
                             try
                             {
-                                DataSet qDs11 = new DataSet();
-                                this.ObtenerPaqueteObjetivo(ref qDs11);
-                                this.AgregarResultadoDePaquetes(DsData, qDs11, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsObjetivos = new DataSet();
+                                this.ObtenerPaqueteObjetivo(ref dsObjetivos);
+                                this.AgregarResultadoDePaquetes(DsData, dsObjetivos, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exObj)
                             {
@@ -620,16 +620,16 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "invoices":
                             try
                             {
-                                DataRow dr12 = dtPackageResult.NewRow();
-                                DataSet qDs12 = new DataSet();
-                                get_invoices(strRouteId, ref qDs12, dr12);
-                                if (dr12["result_type"].ToString().Equals("MSG"))
+                                DataRow drFacturas = dtPackageResult.NewRow();
+                                DataSet dsFacturas = new DataSet();
+                                get_invoices(strRouteId, ref dsFacturas, drFacturas);
+                                if (drFacturas["result_type"].ToString().Equals("MSG"))
                                 {
-                                    this.AgregarResultadoDePaquetes(DsData, qDs12, ref dtPackageResult, strDsId, ref dsFinal);
+                                    this.AgregarResultadoDePaquetes(DsData, dsFacturas, ref dtPackageResult, strDsId, ref dsFinal);
                                 }
                                 else
                                 {
-                                    this.AgregarResultadoDeErrorEnPaquete(new Exception(dr12["description"].ToString()), oPresetsRow["set_name"].ToString(), strDsId, ref dtPackageResult);
+                                    this.AgregarResultadoDeErrorEnPaquete(new Exception(drFacturas["description"].ToString()), oPresetsRow["set_name"].ToString(), strDsId, ref dtPackageResult);
                                 }
                             }
                             catch (Exception exInv)
@@ -640,17 +640,17 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "sale_orders":
                             try
                             {
-                                DataRow dr13 = dtPackageResult.NewRow();
-                                DataSet qDs13 = new DataSet();
+                                DataRow drPedidos = dtPackageResult.NewRow();
+                                DataSet dsPedidos = new DataSet();
 
-                                get_sale_orders(strRouteId, ref qDs13, dr13);
-                                if (dr13["result_type"].ToString().Equals("MSG"))
+                                get_sale_orders(strRouteId, ref dsPedidos, drPedidos);
+                                if (drPedidos["result_type"].ToString().Equals("MSG"))
                                 {
-                                    this.AgregarResultadoDePaquetes(DsData, qDs13, ref dtPackageResult, strDsId, ref dsFinal);
+                                    this.AgregarResultadoDePaquetes(DsData, dsPedidos, ref dtPackageResult, strDsId, ref dsFinal);
                                 }
                                 else
                                 {
-                                    this.AgregarResultadoDeErrorEnPaquete(new Exception(dr13["description"].ToString()), oPresetsRow["set_name"].ToString(), strDsId, ref dtPackageResult);
+                                    this.AgregarResultadoDeErrorEnPaquete(new Exception(drPedidos["description"].ToString()), oPresetsRow["set_name"].ToString(), strDsId, ref dtPackageResult);
                                 }
                             }
                             catch (Exception exSaleOr)
@@ -661,9 +661,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "item_group":
                             try
                             {
-                                DataSet qDs14 = new DataSet();
-                                this.ObtenerPaqueteGrupoProducto(ref qDs14);
-                                this.AgregarResultadoDePaquetes(DsData, qDs14, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsGrupoProducto = new DataSet();
+                                this.ObtenerPaqueteGrupoProducto(ref dsGrupoProducto);
+                                this.AgregarResultadoDePaquetes(DsData, dsGrupoProducto, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exGpr)
                             {
@@ -673,9 +673,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "price_list":
                             try
                             {
-                                DataSet qDs15 = new DataSet();
-                                this.ObtenerPaqueteListaPrecio(ref qDs15);
-                                this.AgregarResultadoDePaquetes(DsData, qDs15, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsListaPrecio = new DataSet();
+                                this.ObtenerPaqueteListaPrecio(ref dsListaPrecio);
+                                this.AgregarResultadoDePaquetes(DsData, dsListaPrecio, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exLPr)
                             {
@@ -685,9 +685,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "filters":
                             try
                             {
-                                DataSet qDs16 = new DataSet();
-                                this.ObtenerPaqueteFiltros(ref qDs16);
-                                this.AgregarResultadoDePaquetes(DsData, qDs16, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsFiltros = new DataSet();
+                                this.ObtenerPaqueteFiltros(ref dsFiltros);
+                                this.AgregarResultadoDePaquetes(DsData, dsFiltros, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exFil)
                             {
@@ -697,9 +697,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "privileges":
                             try
                             {
-                                DataSet qDs17 = new DataSet();
-                                this.ObtenerPaquetePrivilegio(ref qDs17);
-                                this.AgregarResultadoDePaquetes(DsData, qDs17, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsPrivilegios = new DataSet();
+                                this.ObtenerPaquetePrivilegio(ref dsPrivilegios);
+                                this.AgregarResultadoDePaquetes(DsData, dsPrivilegios, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exPrv)
                             {
@@ -709,11 +709,11 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "route":
                             try
                             {
-                                DataSet qDs22 = new DataSet();
+                                DataSet dsRuta = new DataSet();
                                 update_route(DsData);
                                 update_vehicle(DsData);
-                                this.ObtenerPaqueteRuta(ref qDs22);
-                                this.AgregarResultadoDePaquetes(DsData, qDs22, ref dtPackageResult, strDsId, ref dsFinal);
+                                this.ObtenerPaqueteRuta(ref dsRuta);
+                                this.AgregarResultadoDePaquetes(DsData, dsRuta, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exRta)
                             {
@@ -723,9 +723,9 @@ namespace EsfaServicio.WebServices.Esfa3
                         case "verificarEstadoFactura":
                             try
                             {
-                                DataSet qDs18 = new DataSet();
-                                ObtenerPaqueteEstadoFactura(DsData, ref qDs18);
-                                this.AgregarResultadoDePaquetes(DsData, qDs18, ref dtPackageResult, strDsId, ref dsFinal);
+                                DataSet dsEstadoFactura = new DataSet();
+                                ObtenerPaqueteEstadoFactura(DsData, ref dsEstadoFactura);
+                                this.AgregarResultadoDePaquetes(DsData, dsEstadoFactura, ref dtPackageResult, strDsId, ref dsFinal);
                             }
                             catch (Exception exEFa)
                             {
