@@ -64,13 +64,13 @@ namespace EsfaServicio.WebServices
                     dtValidacionDocumentos.TableName = "t_validation_document";
                 }
 
-                var query11 = ((DBManager)DBManager).Query;
-                query11.From("t_route ");
-                query11.Update("version", strVersionActual);
+                var queryRuta = ((DBManager)DBManager).Query;
+                queryRuta.From("t_route ");
+                queryRuta.Update("version", strVersionActual);
 
-                if (ds.Tables.Contains("t_route")) query11.Update("complete_day", Convert.ToDateTime(ds.Tables["t_route"].Rows[0]["day_ended"]));
-                query11.Where("route_id", QueryBuilder.RelOps.Equals, strRouteId);
-                query11.Where("system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
+                if (ds.Tables.Contains("t_route")) queryRuta.Update("complete_day", Convert.ToDateTime(ds.Tables["t_route"].Rows[0]["day_ended"]));
+                queryRuta.Where("route_id", QueryBuilder.RelOps.Equals, strRouteId);
+                queryRuta.Where("system_company_Id", QueryBuilder.RelOps.Equals, strSystemCompanyId);
 
                 query = ((DBManager)DBManager).Query.GetQueryString();
                 DBManager.ExecuteNonQuery(query);

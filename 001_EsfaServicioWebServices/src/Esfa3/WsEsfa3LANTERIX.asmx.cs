@@ -68,7 +68,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 string strHHIDEncriptado = cripto.Encriptar(strHhId);
                 cripto.VerificaLicencia(strHHIDEncriptado, id_empresa, str);
 
-                StringBuilder sb__1 = new StringBuilder();
+                StringBuilder sbSql = new StringBuilder();
 
                 // The stage is cleared here, so a failure while resolving the company database
                 // reports no stage name.
@@ -120,46 +120,46 @@ namespace EsfaServicio.WebServices.Esfa3
                 // Device binding runs in its own transaction, opened after the package reads
                 // commit, so a refused device gets only an exception even though the reads have
                 // already committed.
-                Int32 transaccion_id1 = ((Cytenor.Data.DBManager)DBManager).Transaction.Begin();
+                Int32 transaccion_dispositivo = ((Cytenor.Data.DBManager)DBManager).Transaction.Begin();
                 try
                 {
-                    sb__1.Append("select  1  from T_ROUTE  rut ");
-                    sb__1.Append("where rut.ROUTE_ID ='");
+                    sbSql.Append("select  1  from T_ROUTE  rut ");
+                    sbSql.Append("where rut.ROUTE_ID ='");
                     // Every value placed inside a quoted literal goes through EscaparSql, so an
                     // embedded quote cannot end the literal early.
-                    sb__1.Append(EscaparSql(str));
-                    sb__1.Append("' ");
-                    sb__1.Append("and system_company_Id = '");
-                    sb__1.Append(EscaparSql(id_empresa));
-                    sb__1.Append("' ");
-                    sb__1.Append("and (HH_ID is null or HH_ID ='");
-                    sb__1.Append(EscaparSql(strHhId));
-                    sb__1.Append("') ");
+                    sbSql.Append(EscaparSql(str));
+                    sbSql.Append("' ");
+                    sbSql.Append("and system_company_Id = '");
+                    sbSql.Append(EscaparSql(id_empresa));
+                    sbSql.Append("' ");
+                    sbSql.Append("and (HH_ID is null or HH_ID ='");
+                    sbSql.Append(EscaparSql(strHhId));
+                    sbSql.Append("') ");
 
 
                     // The route is claimed only if it belongs to this company and has no device
                     // yet or already has this one, so the first device to download owns the route
                     // and any other device is refused.
-                    if (DBManager.GetString(sb__1.ToString(), transaccion_id1) == "1")
+                    if (DBManager.GetString(sbSql.ToString(), transaccion_dispositivo) == "1")
                     {
-                        sb__1.Length = 0;
-                        sb__1.Append("update T_ROUTE ");
+                        sbSql.Length = 0;
+                        sbSql.Append("update T_ROUTE ");
 
-                        sb__1.Append("set HH_ID  =  '");
-                        sb__1.Append(EscaparSql(strHhId));
-                        sb__1.Append("'");
+                        sbSql.Append("set HH_ID  =  '");
+                        sbSql.Append(EscaparSql(strHhId));
+                        sbSql.Append("'");
 
 
-                        sb__1.Append("where ROUTE_ID ='");
-                        sb__1.Append(EscaparSql(str));
-                        sb__1.Append("' ");
-                        sb__1.Append("and system_company_Id = '");
-                        sb__1.Append(EscaparSql(id_empresa));
-                        sb__1.Append("' ");
+                        sbSql.Append("where ROUTE_ID ='");
+                        sbSql.Append(EscaparSql(str));
+                        sbSql.Append("' ");
+                        sbSql.Append("and system_company_Id = '");
+                        sbSql.Append(EscaparSql(id_empresa));
+                        sbSql.Append("' ");
                         tipoProceso = "update T_ROUTE ";
                         // Exactly one row must change; any other count is treated as a refusal and
                         // the binding is rolled back.
-                        if(DBManager.ExecuteUpdate(sb__1.ToString(), transaccion_id1) != 1){
+                        if(DBManager.ExecuteUpdate(sbSql.ToString(), transaccion_dispositivo) != 1){
                             throw new Exception("Acceso Denegado!");
                         }
                     }                        
@@ -170,10 +170,10 @@ namespace EsfaServicio.WebServices.Esfa3
                         throw new Exception("Este Dispositivo no coincide con esta Ruta");
                     }
 
-                    ((Cytenor.Data.DBManager)DBManager).Transaction.Commit(transaccion_id1);
+                    ((Cytenor.Data.DBManager)DBManager).Transaction.Commit(transaccion_dispositivo);
                 }
                 catch(Exception ex){
-                    ((Cytenor.Data.DBManager)DBManager).Transaction.Rollback(transaccion_id1);
+                    ((Cytenor.Data.DBManager)DBManager).Transaction.Rollback(transaccion_dispositivo);
                     // This message goes on to the outer catch, which adds the stage name again, so
                     // binding errors carry the stage twice.
                     throw new Exception(tipoProceso + " " + ex.Message);
