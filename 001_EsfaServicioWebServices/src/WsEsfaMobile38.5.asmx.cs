@@ -105,31 +105,31 @@ namespace EsfaServicio.WebServices
 
                 newDt.Rows.Add(row);
 
-                var ds1 = new DataSet();
+                var dsRespuesta = new DataSet();
 
-                ds1.Tables.Add(newDt);
-                ds1.Tables.Add(dtValidacionDocumentos.Copy());
+                dsRespuesta.Tables.Add(newDt);
+                dsRespuesta.Tables.Add(dtValidacionDocumentos.Copy());
 
-                return zip_ds(ds1, strRouteId, strUserId);
+                return zip_ds(dsRespuesta, strRouteId, strUserId);
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
                 var newDt = CreateDtResult();
                 var row = newDt.NewRow();
 
                 row["set_name"] = "error";
                 row["result_type"] = "ERR";
-                row["description"] = dt.Message + query;
+                row["description"] = ex.Message + query;
                 row["package_id"] = strDsId;
                 row["status"] = "P";
                 row["date"] = DateTime.Now;
 
                 newDt.Rows.Add(row);
 
-                var ds1 = new DataSet();
-                ds1.Tables.Add(newDt);
+                var dsRespuesta = new DataSet();
+                dsRespuesta.Tables.Add(newDt);
 
-                return zip_ds(ds1, strRouteId, strUserId);
+                return zip_ds(dsRespuesta, strRouteId, strUserId);
             }
         }
 
@@ -203,9 +203,9 @@ namespace EsfaServicio.WebServices
                 return dtValidacionDocumento;
 
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
-                throw new Exception(dt.Message);
+                throw new Exception(ex.Message);
             }
         }
 
@@ -240,9 +240,9 @@ namespace EsfaServicio.WebServices
                     return "ERR|" + strFileName + "|Error al validar el envio";
                 }
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
-                return "ERR|" + strFileName + "|" + dt.Message;
+                return "ERR|" + strFileName + "|" + ex.Message;
             }
 
             return "MSG|" + strFileName;
@@ -272,36 +272,36 @@ namespace EsfaServicio.WebServices
             {
                 ds.Tables.Add(get_item_x_warehouse(IdBodega, Ubicacion, IdUsuarioRuta, IdRuta, IdEmpresa));
             }
-            catch(Exception dt)
+            catch(Exception ex)
             {
-                throw new Exception("get_item_x_warehouse:" + dt.Message);
+                throw new Exception("get_item_x_warehouse:" + ex.Message);
             }
 
             try
             {
                 ds.Tables.Add(get_item(UsuarioDb, IdListaPrecios, Ubicacion, IdBodega));
             }
-            catch(Exception dt)
+            catch(Exception ex)
             {
-                throw new Exception("get_item:" + dt.Message);
+                throw new Exception("get_item:" + ex.Message);
             }
 
             try
             {
                 ds.Tables.Add(get_units(UsuarioDb));
             }
-            catch(Exception dt)
+            catch(Exception ex)
             {
-                throw new Exception("get_units:" + dt.Message);
+                throw new Exception("get_units:" + ex.Message);
             }
 
             try
             {
                 ds.Tables.Add(get_part_unit_conv(UsuarioDb));
             }
-            catch(Exception dt)
+            catch(Exception ex)
             {
-                throw new Exception("get_part_unit_conv:" + dt.Message);
+                throw new Exception("get_part_unit_conv:" + ex.Message);
             }
 
             try
@@ -317,9 +317,9 @@ namespace EsfaServicio.WebServices
             {
                 ds.Tables.Add(DarSeriesXBodega(IdBodega, IdEmpresa));
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
-                throw new Exception("DarSeriesXBodega:" + dt.Message);
+                throw new Exception("DarSeriesXBodega:" + ex.Message);
             }
         }
 
@@ -345,9 +345,9 @@ namespace EsfaServicio.WebServices
 
                 GrabarBitacoraSync("obtenerPaqueteCliente", "Clientes", "D");
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
-                throw new Exception(strQuery + " " +  dt.Message);
+                throw new Exception(strQuery + " " +  ex.Message);
             }
         }
 
@@ -363,9 +363,9 @@ namespace EsfaServicio.WebServices
 
                 GrabarBitacoraSync("obtenerPaqueteSoloCliente", "Clientes", "D");
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
-                throw new Exception(strQuery + " " + dt.Message);
+                throw new Exception(strQuery + " " + ex.Message);
             }
         }
 
@@ -439,9 +439,9 @@ namespace EsfaServicio.WebServices
                 i = 11;
                 ds.Tables.Add(get_survey_x_route(IdRuta, IdEmpresa));
             }
-            catch (Exception dt)
+            catch (Exception ex)
             {
-                throw new Exception(String.Format("survey: {0} {1}", dt.Message, i));                
+                throw new Exception(String.Format("survey: {0} {1}", ex.Message, i));                
             }
 
             GrabarBitacoraSync("obtenerPaqueteEncuesta", "Encuesta", "D");

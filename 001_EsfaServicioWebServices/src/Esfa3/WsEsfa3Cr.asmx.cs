@@ -337,11 +337,11 @@ namespace EsfaServicio.WebServices.Esfa3
                 sbQuery.Append(LiteralNumerico(strReqNum));
                 sbQuery.Append(" and generado= 'H'");
                 paso = "Error en Q1 Consulta a t_gt_mobode";
-                DataTable dt_0 = DBManager.GetDatatable(sbQuery.ToString(), false, "t_gt_mobode");
+                DataTable dtSolicitud = DBManager.GetDatatable(sbQuery.ToString(), false, "t_gt_mobode");
 
-                if (dt_0.Rows.Count > 0)
+                if (dtSolicitud.Rows.Count > 0)
                 {
-                    string estadoSolicitud = dt_0.Rows[0]["req_status"].ToString();
+                    string estadoSolicitud = dtSolicitud.Rows[0]["req_status"].ToString();
                     switch (estadoSolicitud)
                     {
                         case "1":

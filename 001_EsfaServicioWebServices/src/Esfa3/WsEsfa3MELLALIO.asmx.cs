@@ -119,24 +119,24 @@ namespace EsfaServicio.WebServices.Esfa3
             try
             {
                 //Informacion de Activos Fijos
-                string strStrBuilder1 = "SELECT ItemCode as item_code, ItemName as item_name, CodigoGrupo as codigo_grupo, NombreGrupo as nombre_grupo FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_SBOV_HH_ActivosFijos ";
-                ds.Tables.Add(DBManager.GetDatatable(strStrBuilder1, false, "t_fixed_assets"));
+                string strConsulta = "SELECT ItemCode as item_code, ItemName as item_name, CodigoGrupo as codigo_grupo, NombreGrupo as nombre_grupo FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_SBOV_HH_ActivosFijos ";
+                ds.Tables.Add(DBManager.GetDatatable(strConsulta, false, "t_fixed_assets"));
 
-                strStrBuilder1 = "SELECT Code as code, Name as name, DocEntry as doc_entry, Canceled as canceled, Object as object, LogInst as log_inst, UserSign as user_sign, Transfered as transfered, CreateDate as create_date, CreateTime as create_time, UpdateDate as update_date, UpdateTime as update_time, DataSource as data_source FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_AF_ESTADO ";
-                ds.Tables.Add(DBManager.GetDatatable(strStrBuilder1, false, "t_status_fixed_assets"));
+                strConsulta = "SELECT Code as code, Name as name, DocEntry as doc_entry, Canceled as canceled, Object as object, LogInst as log_inst, UserSign as user_sign, Transfered as transfered, CreateDate as create_date, CreateTime as create_time, UpdateDate as update_date, UpdateTime as update_time, DataSource as data_source FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_AF_ESTADO ";
+                ds.Tables.Add(DBManager.GetDatatable(strConsulta, false, "t_status_fixed_assets"));
 
-                strStrBuilder1 = "SELECT Code as code, Name as name, DocEntry as doc_entry, Canceled as canceled, Object as object, LogInst as log_inst, UserSign as user_sign, Transfered as transfered, CreateTime as create_time, UpdateDate as update_date, UpdateTime as update_time, DataSource as data_source FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_AF_UBICACION ";
-                ds.Tables.Add(DBManager.GetDatatable(strStrBuilder1, false, "t_location_fixed_assets"));
+                strConsulta = "SELECT Code as code, Name as name, DocEntry as doc_entry, Canceled as canceled, Object as object, LogInst as log_inst, UserSign as user_sign, Transfered as transfered, CreateTime as create_time, UpdateDate as update_date, UpdateTime as update_time, DataSource as data_source FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_AF_UBICACION ";
+                ds.Tables.Add(DBManager.GetDatatable(strConsulta, false, "t_location_fixed_assets"));
 
-                strStrBuilder1 = "SELECT empID as emp_id, lastName as last_name, firstName as first_name, middleName as middle_name, sex, dept, userId as user_id, email FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_OHEM ";
-                ds.Tables.Add(DBManager.GetDatatable(strStrBuilder1, false, "t_employee"));
+                strConsulta = "SELECT empID as emp_id, lastName as last_name, firstName as first_name, middleName as middle_name, sex, dept, userId as user_id, email FROM " + DBManager.GetUserDB(IdEmpresa) + ".HANA_OHEM ";
+                ds.Tables.Add(DBManager.GetDatatable(strConsulta, false, "t_employee"));
 
                 //inventario fisico
-                strStrBuilder1 = "SELECT a.doc_entry, a.system_company_id, a.doc_num,  a.doc_type, a.canceled, a.date, a.serie_id, a.serie_type, a.update_date, a.to_warehouse_id, a.user_id FROM " + DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_erp a WHERE (doc_status = 'O' ) AND Status = 'P' ";
-                ds.Tables.Add(DBManager.GetDatatable(strStrBuilder1, false, "t_inventory_list_erp"));
+                strConsulta = "SELECT a.doc_entry, a.system_company_id, a.doc_num,  a.doc_type, a.canceled, a.date, a.serie_id, a.serie_type, a.update_date, a.to_warehouse_id, a.user_id FROM " + DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_erp a WHERE (doc_status = 'O' ) AND Status = 'P' ";
+                ds.Tables.Add(DBManager.GetDatatable(strConsulta, false, "t_inventory_list_erp"));
 
-                strStrBuilder1 = "SELECT system_company_id, doc_entry, item_id, item_desc, qty_product, open_qty FROM " + DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_detail_erp WHERE doc_status = 'O' AND Status = 'P' ";
-                ds.Tables.Add(DBManager.GetDatatable(strStrBuilder1, false, "t_inventory_list_detail_erp"));
+                strConsulta = "SELECT system_company_id, doc_entry, item_id, item_desc, qty_product, open_qty FROM " + DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_detail_erp WHERE doc_status = 'O' AND Status = 'P' ";
+                ds.Tables.Add(DBManager.GetDatatable(strConsulta, false, "t_inventory_list_detail_erp"));
             }
             catch (Exception)
             {
