@@ -2875,7 +2875,7 @@ CREATE TABLE dbo.vw_warranty (
 --   #TRUNC_TO_DATE#               -> dbo.TRUNCATE_DATE(x)         (dates: effective_date, change_date,
 --                                    rate_date, create_date, ISNULL(doc_date, convert(datetime,1,103)),
 --                                    dbo.STRING_TO_DATE(...); and a number: qty * {userDB}.CONVERT(...)
---                                    in WsEsfaMobile38.3.asmx.cs)
+--                                    in WsEsfaMobile38.StockRequests.asmx.cs)
 --   #STRING_TO_DATE#              -> dbo.STRING_TO_DATE('dd-mm-yyyy', 103) (DarFechaActual, fin de dia,
 --                                    calendario; cls_invoicing also with a date column and 103)
 --   #DATE_TO_STRING#              -> dbo.DATE_TO_STRING('MM-dd-yyyy', 103) (cls_invoicing.vb; the result is
@@ -2883,7 +2883,7 @@ CREATE TABLE dbo.vw_warranty (
 --   #to_hh24miss#                 -> dbo.TO_HH24MISS(x)           (dialect only; no call site found)
 --   dbo.FN_INICIODIA_CHECK('ruta')                                (WsEsfa3_8A validar_fin_de_dia: the text
 --                                    is handed back to the device as is: 'MSG|...' or 'ERR|...')
---   {userDB}.CONVERT('part', 'from_um', 'FARDO')                  (WsEsfaMobile38.3.asmx.cs: unit
+--   {userDB}.CONVERT('part', 'from_um', 'FARDO')                  (WsEsfaMobile38.StockRequests.asmx.cs: unit
 --                                    conversion factor of a part, read from part_units_conv)
 -- ---------------------------------------------------------------------------------------
 

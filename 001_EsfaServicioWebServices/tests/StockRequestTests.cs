@@ -7,7 +7,7 @@ using Xunit;
 namespace EsfaServicio.Tests
 {
     /// <summary>
-    /// The stock-request jobs (WsEsfaMobile38.3/.4, WsEsfa3Olm, WsEsfa3Ixdenex) by SOAP against the
+    /// The stock-request jobs (WsEsfaMobile38 StockRequests/GetPackage, WsEsfa3Olm, WsEsfa3Ixdenex) by SOAP against the
     /// ERP staging tables, which a company's T_SYSTEM_COMPANY.USER_DB qualifies ('erp.dbo').
     /// </summary>
     public class StockRequestTests
