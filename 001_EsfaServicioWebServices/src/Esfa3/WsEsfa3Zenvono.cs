@@ -41,11 +41,6 @@ namespace EsfaServicio.WebServices.Esfa3
             return dtResult;
         }
 
-        private static String EscaparSql(String strValor)
-        {
-            return strValor == null ? null : strValor.Replace("'", "''");
-        }
-
 
         protected override DataTable get_item(string strDbUser, String strDiscountCode, String strLocationId,String strWarehouseId)
         {

@@ -1216,10 +1216,6 @@ namespace EsfaServicio.WebServices.Esfa3
             strUserId = base.check_db_null(dt.Rows[0]["sale_employee_id"], "").ToString();
 
         }
-        private static string EscaparSql(string valor)
-        {
-            return valor == null ? null : valor.Replace("'", "''");
-        }
         private static bool EsNombreDeTabla(string valor)
         {
             return !string.IsNullOrEmpty(valor) && valor.All(c => char.IsLetterOrDigit(c) || c == '_' || c == '.');
