@@ -58,7 +58,7 @@ Public Class cls_helper
 
         Dim strBuilder As New StringBuilder()
 
-        strBuilder.Append("alert(""" + strMsg + """);")
+        strBuilder.Append("alert(""" + HttpUtility.JavaScriptStringEncode(strMsg) + """);")
 
         frmParent.ClientScript.RegisterStartupScript(frmParent.GetType(), "AfxMsgBox", strBuilder.ToString, True)
 
@@ -68,7 +68,7 @@ Public Class cls_helper
 
         Dim strBuilder As New StringBuilder()
         strBuilder.Append("<script language='javascript'>")
-        strBuilder.Append("" + strFunctionName + "(""" + strMsg + """);")
+        strBuilder.Append("" + strFunctionName + "(""" + HttpUtility.JavaScriptStringEncode(strMsg) + """);")
         strBuilder.Append("</script>")
         frmParent.ClientScript.RegisterStartupScript(frmParent.GetType(), "CallFunction", strBuilder.ToString)
 
@@ -102,7 +102,7 @@ Public Class cls_helper
 
         Catch ex As Exception
 
-            Return ex.Message
+            Throw
 
 
         End Try
@@ -129,7 +129,7 @@ Public Class cls_helper
 
         Catch ex As Exception
 
-            Return ex.Message
+            Throw
 
         End Try
 
