@@ -272,11 +272,17 @@ Namespace Data
 
             Select Case dbType1
 
-                Case DbType.AnsiString, DbType.String
+                Case DbType.AnsiString
                     Return SqlDbType.VarChar
 
-                Case DbType.AnsiStringFixedLength, DbType.StringFixedLength
+                Case DbType.String
+                    Return SqlDbType.NVarChar
+
+                Case DbType.AnsiStringFixedLength
                     Return SqlDbType.Char
+
+                Case DbType.StringFixedLength
+                    Return SqlDbType.NChar
 
                 Case DbType.Byte, DbType.Int16
                     Return SqlDbType.SmallInt
@@ -288,7 +294,7 @@ Namespace Data
                     Return SqlDbType.Float
 
                 Case DbType.Double
-                    Return SqlDbType.Real
+                    Return SqlDbType.Float
 
                 Case DbType.Date
                     Return SqlDbType.Date
