@@ -21,11 +21,11 @@ Namespace Data
 
         Public Function FormatByteArray(ByVal value As Object) As String
             Dim hexString As String = "0x" & (BitConverter.ToString(CType(value, Byte()))).Replace("-", String.Empty)
-            Return "CONVERT(VARBINARY(MAX),'" & hexString & "')"
+            Return "CONVERT(VARBINARY(MAX),'" & hexString & "',1)"
         End Function
 
         Public Function FormatNumeric(ByVal value As Object) As String
-            Return CType(value, String).Trim
+            Return Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture).Trim
         End Function
 
         Public Function FormatDate(ByVal value As Object) As String
