@@ -54,7 +54,10 @@ Namespace Data
 				lsTransaccionesActivas(cnt).connexion.Open()
 				lsTransaccionesActivas(cnt).transaccion = ambito.connexion.BeginTransaction
 			Catch ex As Exception 
-				Return Begin()
+				If lsTransaccionesActivas(cnt) IsNot ambito Then Return Begin()
+				lsTransaccionesActivas.Remove(cnt)
+				If ambito.connexion IsNot Nothing Then ambito.connexion.Dispose()
+				Throw
 			End Try
 			Return cnt
 		End Function
@@ -79,6 +82,10 @@ Namespace Data
 					lsTransaccionesActivas(intIdTransaccion).connexion.Close()
 				End If
 				lsTransaccionesActivas.Remove(intIdTransaccion)
+			Catch ex As Exception When lsTransaccionesActivas.ContainsKey(intIdTransaccion)
+				Dim cn As IDbConnection = lsTransaccionesActivas(intIdTransaccion).connexion
+				lsTransaccionesActivas.Remove(intIdTransaccion)
+				cn.Close()
 			Catch ex As Exception
 
 			End Try
