@@ -292,7 +292,7 @@ Namespace Data.Dialects
 
 							Case QueryBuilder.WhereNodeTypes.Text
 								If index - 1 >= 0 Then
-									If .Item(index - 1).Type = QueryBuilder.WhereNodeTypes.Text Then
+									If .Item(index - 1).Type = QueryBuilder.WhereNodeTypes.Text OrElse .Item(index - 1).Type = QueryBuilder.WhereNodeTypes.Close Then
 										qry &= " " & GetLogicalOperator(.Item(index).LogOp) & " "
 									End If
 								End If
