@@ -199,7 +199,7 @@ Namespace Data.Dialects
 		''' </code>
 		''' </example>
 		Public Function FunctionDateToString(ByVal [expression] As String) As String Implements IDialect.FunctionDateToString
-			Return String.Format("CONVERT(datetime, {0}, {1}) ", [expression], DateDBFormat)
+			Return String.Format("CONVERT(varchar, {0}, {1}) ", [expression], DateDBFormat)
 		End Function
 
 		''' <summary>
