@@ -85,7 +85,7 @@ Public Class QueryBuilder
     End Function
 
     Public Function Insert(ByVal field As ExpressionBuilder, ByVal value As System.DateTime) As QueryBuilder
-        Insert(field, AddExp(value.ToString(DBManager.DateSystemFormat)).ConvertToDate, False)
+        Insert(field, AddExp("'" & value.ToString(DBManager.DateSystemFormat) & "'").ConvertToDate, False)
         Return Me
     End Function
 
@@ -264,11 +264,11 @@ Public Class QueryBuilder
 #Region "Where Parameters"
 
     Public Function WhereParameter(ByVal field As String, ByVal relationalOperator As QueryBuilder.RelOps, ByVal parameter As Object) As QueryBuilder
-        Return WhereParameter(AddExp(field), relationalOperator, parameter.ToString, True)
+        Return WhereParameter(AddExp(field), relationalOperator, parameter, True)
     End Function
 
     Public Function WhereParameter(ByVal field As ExpressionBuilder, ByVal relationalOperator As QueryBuilder.RelOps, ByVal parameter As Object) As QueryBuilder
-        Return WhereParameter(field, relationalOperator, parameter.ToString, True)
+        Return WhereParameter(field, relationalOperator, parameter, True)
     End Function
 
     Private Function WhereParameter(ByVal field As ExpressionBuilder, ByVal relationalOperator As QueryBuilder.RelOps, ByVal parameter As Object, ByVal addQuotes As Boolean) As QueryBuilder
@@ -304,11 +304,12 @@ Public Class QueryBuilder
     End Structure
 
     Public Function WhereIn(ByVal field As String, ByVal ParamArray valueList As String()) As QueryBuilder
+        Dim quotedValues(valueList.Length - 1) As String
         For i As Integer = 0 To valueList.Length - 1
-            valueList(i) = "'" + Replace(valueList(i), "'", "''") + "'"
+            quotedValues(i) = "'" + Replace(valueList(i), "'", "''") + "'"
         Next
 
-        WhereIn(field, LogOps.And, valueList)
+        WhereIn(field, LogOps.And, quotedValues)
         Return Me
 
     End Function
