@@ -102,7 +102,7 @@ Public Class Helper
             cryptoStream.FlushFinalBlock()
             Encrypt = Convert.ToBase64String(memoryStream.ToArray())
         Catch exc As System.Exception
-            Encrypt = exc.Message
+            Encrypt = Nothing
         End Try
 
     End Function
@@ -124,7 +124,7 @@ Public Class Helper
             Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
             Decrypt = encoding.GetString(memoryStream.ToArray())
         Catch exc As Exception
-            Decrypt = exc.Message
+            Decrypt = Nothing
         End Try
     End Function
 
