@@ -158,8 +158,13 @@ Public Class cls_common
         Dim resp As String
         Dim sqlaux As String
         Dim ex As Exception
+        Dim records() As String = str_records.Substring(0, str_records.LastIndexOf(",")).Split(","c)
+        Dim j As Integer
+        For j = 0 To records.Length - 1
+            records(j) = quote_record(records(j))
+        Next j
         sqlaux = " delete  " & str_table_name & _
-            "  where " & str_pks & " in (" & str_records.Substring(0, str_records.LastIndexOf(",")) & ") "
+            "  where " & str_pks & " in (" & String.Join(",", records) & ") "
         'FC =================================================================================================================
         'FC '    REF : 	0001
         'FC '    DESC: 	Borra la informacion de una factura
@@ -172,6 +177,14 @@ Public Class cls_common
         Finally
         End Try
         Return resp
+    End Function
+
+    Private Function quote_record(ByVal str_record As String) As String
+        Dim str_value As String = str_record.Trim()
+        If str_value.Length >= 2 AndAlso str_value.StartsWith("'") AndAlso str_value.EndsWith("'") Then
+            str_value = str_value.Substring(1, str_value.Length - 2).Replace("''", "'")
+        End If
+        Return "'" & str_value.Replace("'", "''") & "'"
     End Function
 
     Private Function convert_dbvalue(ByRef str_value As String) As Object
