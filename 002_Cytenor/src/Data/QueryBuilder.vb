@@ -73,7 +73,7 @@ Public Class QueryBuilder
         If ((value Is DBNull.Value) OrElse (value Is Nothing)) Then
             value = "NULL"
         End If
-        Insert(field, value.ToString, False)
+        Insert(field, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture), False)
         Return Me
 
 
@@ -130,7 +130,7 @@ Public Class QueryBuilder
         If ((value Is DBNull.Value) OrElse (value Is Nothing)) Then
             value = "NULL"
         End If
-        Update(field, value.ToString, False)
+        Update(field, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture), False)
         Return Me
 
 
