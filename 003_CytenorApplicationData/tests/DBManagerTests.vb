@@ -41,6 +41,22 @@ Public Class DBManagerTests
         Assert.Equal("6", db.GetString("SELECT next_number FROM t_serie WHERE system_company_id = '" & company & "'"))
     End Sub
 
+    ' The eSFA database at a port where no server listens.
+    Private Class UnreachableDBManager
+        Inherits Cytenor.Application.eSFA.Data.DBManager
+        Protected Overrides ReadOnly Property ConnectionString() As String
+            Get
+                Return "Data Source=127.0.0.1,1;Initial Catalog=esfa;User ID=esfa;Password=esfa;Pooling=false;Connect Timeout=2"
+            End Get
+        End Property
+    End Class
+
+    <Fact>
+    Public Sub Transaction_begin_raises_when_the_database_cannot_be_reached()
+        Dim unreachable As New UnreachableDBManager
+        Assert.ThrowsAny(Of Exception)(Function() unreachable.Transaction.Begin())
+    End Sub
+
     <Fact>
     Public Sub GetSequenceValue_hands_out_the_next_value_and_stores_it()
         db.ExecuteNonQuery("INSERT INTO T_SEQUENCE (name, value) VALUES ('" & company & "', 41)")
