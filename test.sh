@@ -12,7 +12,7 @@ for dll in 001_EsfaServicioWebServices/tests/bin/Debug/net48/EsfaServicio.Tests.
            002_Cytenor/tests/bin/Debug/net48/Cytenor.Tests.dll \
            003_CytenorApplicationData/tests/bin/Debug/net48/CytenorApplicationData.Tests.dll \
            004_mdlinvoicingbo/tests/bin/Debug/net48/mdlinvoicingbo.Tests.dll; do
-  out=$(mono "$runner" "$dll" 2>&1); rc=$?
+  out=$(mono "$runner" "$dll" -noshadow 2>&1); rc=$?
   echo "$out"
   [ $rc -eq 0 ] || status=1
   line=$(echo "$out" | grep -E "Total: [0-9]+" | tail -1)
