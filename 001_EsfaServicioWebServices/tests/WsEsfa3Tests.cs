@@ -212,17 +212,19 @@ namespace EsfaServicio.Tests
         [Fact]
         public void validar_cambio_clave_closes_the_request_and_refuses_a_password_used_before()
         {
-            string route = Db.NewId("R"), user = Db.NewId("U"); long a = Num(), b = Num();
+            string route = Db.NewId("R"), user = Db.NewId("U"); long a = Num(), b = Num(), c = Num();
             Db.Exec($"insert into t_route (system_company_id, route_id, sale_employee_id) values ('C1','{route}','{user}')");
             Db.Exec($"insert into t_user (user_id, password) values ('{user}','{Enc("Actual.1")}')");
             Db.Exec($"insert into t_password_log (login_user_id, new_password, date_time) values ('{user}','{Enc("Vieja.1")}', getdate() - 9),('{user}','{Enc("Vieja.2")}', getdate() - 5)");
-            Db.Exec($"insert into t_password_change_req (req_id, route_id, status, prov_pass) values ({a},'{route}','O','P1'),({b},'{route}','O','P2')");
+            Db.Exec($"insert into t_password_change_req (req_id, route_id, status, prov_pass) values ({a},'{route}','O','P1'),({b},'{route}','O','P2'),({c},'{route}','O','P3')");
 
             Assert.Equal("MSG|Exito", Soap.Result(Ws, "validar_cambio_clave", "ruta", route, "provisional", "P1", "nueva", "Nueva.3"));
             Assert.Equal($"ERR|Esta clave ya fué utilizada anteriormente en la ruta {route} favor cambiar la nueva clave e intentar de nuevo",
                 Soap.Result(Ws, "validar_cambio_clave", "ruta", route, "provisional", "P2", "nueva", "Vieja.1"));
+            // a request without the new password is refused and stays open
+            Assert.StartsWith("ERR|", Soap.Result(Ws, "validar_cambio_clave", "ruta", route, "provisional", "P3"));
 
-            Assert.Equal("C,O", string.Join(",", Db.Table($"select status from t_password_change_req where req_id in ({a},{b}) order by prov_pass").Rows.Cast<DataRow>().Select(r => r[0])));
+            Assert.Equal("C,O,O", string.Join(",", Db.Table($"select status from t_password_change_req where req_id in ({a},{b},{c}) order by prov_pass").Rows.Cast<DataRow>().Select(r => r[0])));
         }
 
         [Fact]
