@@ -947,7 +947,9 @@ namespace EsfaServicio.WebServices.Esfa3
 
         protected override DataSet put_file_to_incoming(byte[] bytBuff, string strRouteId, string strUserId, out string strFilename, byte[] bytBuffHeader)
         {
-            string strValidPackageId = "{" + IdPaquete + "}";
+            // the file names keep only the last part of the device's ids, so the files stay in the inbox
+            string strValidPackageId = "{" + Path.GetFileName(IdPaquete) + "}";
+            strUserId = Path.GetFileName(strUserId);
 
             C1ZipFile c1ZipFile = new C1ZipFile();
             DataSet dsReceived = new DataSet();
@@ -1011,7 +1013,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 SQlStr.Append("producto_id item_id, ");
                 SQlStr.Append("'" + strWarehouseId + "' warehouse_id, ");
                 SQlStr.Append("'" + strLocationId + "' location_id, ");
-                SQlStr.Append("'" + strUserId + "' user_id, ");
+                SQlStr.Append("'" + EscaparSql(strUserId) + "' user_id, ");
                 SQlStr.Append("0 on_hand, ");
                 SQlStr.Append("0 is_commited, ");
                 SQlStr.Append("0 counted, ");
@@ -1028,7 +1030,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 SQlStr.Append("ep.producto_id item_id, ");
                 SQlStr.Append("'" + strWarehouseId + "' warehouse_id, ");
                 SQlStr.Append("'" + strLocationId + "' location_id, ");
-                SQlStr.Append("'" + strUserId + "' user_id, ");
+                SQlStr.Append("'" + EscaparSql(strUserId) + "' user_id, ");
                 SQlStr.Append("isnull(epxu.qty, 0) on_hand, ");
                 SQlStr.Append("0 is_commited, ");
                 SQlStr.Append("0 counted, ");
@@ -1087,7 +1089,7 @@ namespace EsfaServicio.WebServices.Esfa3
             strSql = strSql + " MAX_CASH ";
             strSql = strSql + ", 0 curr_week ";
             strSql = strSql + " from t_route";
-            strSql = strSql + " where route_id ='" + IdUsuarioRuta + "'";
+            strSql = strSql + " where route_id ='" + EscaparSql(IdUsuarioRuta) + "'";
 
             return DBManager.GetDatatable(strSql, false, "t_route", -1);
         }

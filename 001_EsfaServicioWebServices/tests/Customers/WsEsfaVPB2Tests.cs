@@ -139,6 +139,11 @@ namespace EsfaServicio.Tests.Customers
             Assert.Contains("T_CONFIG", sets);
             Assert.DoesNotContain("T_RECEIPT", sets);
             Assert.Equal(new[] { "0", "0" }, Rows(ds, "t_item_x_warehouse", "item_id", p1, p2).Select(x => (string)x["on_hand"]));
+
+            // a user id with an apostrophe is sent back as it came
+            ds = Esfa3Kit.Package(Ws, Esfa3Kit.Presets("items"), "O'" + r, "HHV", r, c, "2026-01-05T00:00:00", "D2");
+            Esfa3Kit.NoErrors(ds);
+            Assert.Equal(new[] { "O'" + r, "O'" + r }, Rows(ds, "t_item_x_warehouse", "item_id", p1, p2).Select(x => (string)x["user_id"]));
         }
     }
 }
