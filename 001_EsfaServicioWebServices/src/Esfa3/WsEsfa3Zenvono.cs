@@ -183,7 +183,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 String strSql;
 
                 // Obtenemos liquidaciones de inventario
-                strSql = "SELECT a.doc_entry, a.system_company_id, a.doc_num,  a.doc_type, a.canceled, a.printed,  a.date, a.user_id, a.serie_id, a.serie_type, a.update_date, a.cancel_date, a.from_warehouse_id, a.to_warehouse_id, a.warehouse_user, a.card_name FROM " + this.DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_erp a, t_user b WHERE (doc_status = 'O' OR doc_status = 'R') AND a.warehouse_user = b.vendedor_id  AND b.user_id = '" + IdUsuarioRuta + "' ";
+                strSql = "SELECT a.doc_entry, a.system_company_id, a.doc_num,  a.doc_type, a.canceled, a.printed,  a.date, a.user_id, a.serie_id, a.serie_type, a.update_date, a.cancel_date, a.from_warehouse_id, a.to_warehouse_id, a.warehouse_user, a.card_name FROM " + this.DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_erp a, t_user b WHERE (doc_status = 'O' OR doc_status = 'R') AND a.warehouse_user = b.vendedor_id  AND b.user_id = '" + EscaparSql(IdUsuarioRuta) + "' ";
                 ds.Tables.Add(this.DBManager.GetDatatable(strSql, false, "t_inventory_list_erp"));
 
                 strSql = "SELECT system_company_id, doc_entry, item_id, item_desc, qty_product, open_qty, serie_type FROM " + this.DBManager.GetUserDB(IdEmpresa) + ".v_inventory_list_detail_erp WHERE doc_status = 'O' OR doc_status = 'R'";

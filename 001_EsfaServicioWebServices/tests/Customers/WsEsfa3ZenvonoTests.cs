@@ -31,6 +31,16 @@ namespace EsfaServicio.Tests.Customers
             Assert.Equal(items, Esfa3Kit.Column(ds, "t_volume_discount", "item_id"));
             Assert.Equal(items, Esfa3Kit.Column(ds, "t_discount_price_date", "part_id"));
             Assert.Equal(new[] { invoice }, Esfa3Kit.Column(ds, "t_invoice", "doc_entry"));
+
+            // the open lists of a user whose id has an apostrophe
+            string open = Esfa3Kit.Number();
+            r.User = "O'" + r.User;
+            Db.Exec("insert into t_user(user_id, first_name, vendedor_id) values ('" + r.User.Replace("'", "''") + "', 'user', 'V" + open + "')");
+            Db.Exec("update t_route set sale_employee_id = '" + r.User.Replace("'", "''") + "' where route_id = '" + r.Id + "'");
+            Db.Exec("insert into v_inventory_list_erp(doc_entry, system_company_id, doc_status, warehouse_user) values (" + open + ", '" + r.Company + "', 'O', 'V" + open + "')");
+            ds = Esfa3Kit.Package(Svc, r, "items");
+            Esfa3Kit.NoErrors(ds);
+            Assert.Equal(new[] { open }, Esfa3Kit.Column(ds, "t_inventory_list_erp", "doc_entry"));
         }
 
         [Fact]
