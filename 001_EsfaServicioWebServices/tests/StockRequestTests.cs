@@ -192,6 +192,10 @@ namespace EsfaServicio.Tests
             Assert.Equal(new[] { "1|" + p1 + "|6|1", "2|" + p2 + "|8|2" },
                 Db.Table("select linea, part_id, req_qty, us_qty from t_movbodd where system_company_id = '" + company + "' and no_doc = " + no + " order by linea")
                   .Rows.Cast<DataRow>().Select(r => string.Join("|", r.ItemArray.Select(v => Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture)))));
+
+            // an upload that is not a zip is answered with its error and stores nothing
+            Assert.StartsWith("ERR|", Soap.Result("WsEsfa3Ixdenex", "send_stock_req", SendArgs(Convert.ToBase64String(new byte[] { 1, 2, 3 }), hh)));
+            Assert.Equal(1, Convert.ToInt32(Db.Scalar("select count(*) from t_movbode where system_company_id = '" + company + "'")));
         }
     }
 }

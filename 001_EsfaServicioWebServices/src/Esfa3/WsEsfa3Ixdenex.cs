@@ -681,14 +681,13 @@ namespace EsfaServicio.WebServices.Esfa3
 
             //tran 1
             int lngConnidmovbode = DBManager.Transaction.Begin();
-            string strDocNo = DBManager.GetSequenceValue("s_stock_req");
-
-            StringBuilder SQL = new StringBuilder();
-            DataSet dsZipfile = get_dataset_from_zip(zippedfile, strRouteId, strUserId);
-
             //transaccion 2
             try
             {
+                string strDocNo = DBManager.GetSequenceValue("s_stock_req");
+
+                StringBuilder SQL = new StringBuilder();
+                DataSet dsZipfile = get_dataset_from_zip(zippedfile, strRouteId, strUserId);
 
                 #region buildsql movbode
 
