@@ -387,7 +387,7 @@ namespace EsfaServicio.WebServices.Esfa3
 
             try
             {
-                this.ObtenerRouteValues(strRouteId, out discountCode, out warehouseId, out location, out discountCode, out warehouseId);
+                this.ObtenerRouteValues(strUserId, out discountCode, out warehouseId, out location, out discountCode, out warehouseId);
                 IdEmpresa = strSystemCompanyId;
                 IdRuta = strRouteId;
                 IdUsuarioRuta = strUserId;
@@ -586,7 +586,7 @@ namespace EsfaServicio.WebServices.Esfa3
                 sql.Append(" from t_sale_order_erp where route_id = '" + EscaparValorSql(strRouteId) + "' ");
                 dsData.Tables.Add(this.DBManager.GetDatatable(sql.ToString(), false, "t_sale_order_history"));
                 sql.Length = 0;
-                sql.Append(" select b.base_line system_company_Id, b.doc_entry, b.item_code, b.description, b.quantity, b.price, b.line_total ");
+                sql.Append(" select b.base_line, b.system_company_Id, b.doc_entry, b.item_code, b.description, b.quantity, b.price, b.line_total ");
                 sql.Append(" from t_sale_order_row_erp b ");
                 sql.Append(" where route_id = '" + EscaparValorSql(strRouteId) + "' ");
                 dsData.Tables.Add(this.DBManager.GetDatatable(sql.ToString(), false, "t_sale_order_history_row"));

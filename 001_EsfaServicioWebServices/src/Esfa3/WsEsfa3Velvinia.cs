@@ -632,7 +632,7 @@ namespace EsfaServicio.WebServices.Esfa3
 				dsData.Tables.Add(DBManager.GetDatatable(sbSQL.ToString(), false, "t_sale_order_history", -1));
 
 				sbSQL.Length = 0;
-				sbSQL.Append(" select b.base_line system_company_Id, b.doc_entry, b.item_code, b.description, b.quantity, b.price, b.line_total ");
+				sbSQL.Append(" select b.base_line, b.system_company_Id, b.doc_entry, b.item_code, b.description, b.quantity, b.price, b.line_total ");
 				sbSQL.Append(" from " + DBManager.GetUserDB(IdEmpresa, -1) + ".t_sale_order_row_erp b ");
 				sbSQL.Append(" where RTRIM(LTRIM(b.slp_code)) = '" + EscaparSql(Vendedor_ID) + "' ");
 				dsData.Tables.Add(DBManager.GetDatatable(sbSQL.ToString(), false, "t_sale_order_history_row", -1));

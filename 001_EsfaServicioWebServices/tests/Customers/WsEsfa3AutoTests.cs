@@ -1,3 +1,4 @@
+using System.Data;
 using System.Linq;
 using Xunit;
 
@@ -55,6 +56,26 @@ namespace EsfaServicio.Tests.Customers
 
             Assert.Equal(new[] { s1 }, Esfa3Kit.Col(ds, "t_survey", "survey_id").Where(s => s == s1 || s == s2));
             Assert.DoesNotContain(Esfa3Kit.Results(ds), r => r.StartsWith("ERR"));
+
+            // the order history rows carry their company and base line
+            string order = Esfa3Kit.Number();
+            Db.Exec($"insert into t_sale_order_row_erp(system_company_id, doc_entry, item_code, base_line, quantity, route_id) values('{c}', {order}, 'I1', 3, 2, '{u}')");
+            ds = Esfa3Kit.GetPackage("WsEsfa3Auto", u, "", u, c, "sale_orders");
+            var row = ds.Tables["t_sale_order_history_row"].Rows[0];
+            Assert.Equal(c + "|3", row["system_company_Id"] + "|" + row["base_line"]);
+        }
+
+        [Fact]
+        public void Send_package_of_a_route_whose_id_is_not_its_users_updates_the_route()
+        {
+            string c = Db.NewId("C"), r = Db.NewId("R"), u = Db.NewId("U");
+            Db.Exec($"insert into t_route(system_company_id, route_id, sale_employee_id) values('{c}', '{r}', '{u}')");
+
+            var ds = Zip.ReadGzip(Soap.Result("WsEsfa3Auto", "send_package", "zipppedFile", Zip.Write(new DataSet(), "x.data"), "strDsId", "7", "strUserId", u,
+                "strRouteId", r, "strPassword", "pw", "strSystemCompanyId", c, "strHhId", "", "zippedFileHeader", Zip.Write(new DataSet()), "strVersionActual", "9"));
+
+            Assert.DoesNotContain(Esfa3Kit.Results(ds), x => x.StartsWith("ERR error"));
+            Assert.Equal("9", Db.Scalar($"select version from t_route where route_id = '{r}'"));
         }
     }
 }
