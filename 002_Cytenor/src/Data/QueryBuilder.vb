@@ -70,6 +70,8 @@ Public Class QueryBuilder
 #Region "Insert"
 
     Public Function Insert(ByVal field As String, ByVal value As Object) As QueryBuilder
+        If TypeOf value Is String Then Return Insert(field, CStr(value))
+        If TypeOf value Is Date Then Return Insert(field, CDate(value))
         If ((value Is DBNull.Value) OrElse (value Is Nothing)) Then
             value = "NULL"
         End If
@@ -127,6 +129,8 @@ Public Class QueryBuilder
 #Region "Update"
 
     Public Function Update(ByVal field As String, ByVal value As Object) As QueryBuilder
+        If TypeOf value Is String Then Return Update(field, CStr(value))
+        If TypeOf value Is Date Then Return Update(field, CDate(value))
         If ((value Is DBNull.Value) OrElse (value Is Nothing)) Then
             value = "NULL"
         End If

@@ -325,7 +325,7 @@ Namespace Data.Dialects
 			qry = qry.Replace("#substr#", "SUBSTR")
 			qry = qry.Replace("#||#", "||")
 			qry = qry.Replace("#TRUNC_TO_DATE#", "TRUNC")
-			qry = qry.Replace("#TTD_FORMAT#", ",'DD-MM-YYY'")
+			qry = qry.Replace("#TTD_FORMAT#", ",'DD-MM-YYYY'")
 			qry = qry.Replace("#trunc_to_date#", "TRUNC")
 			qry = qry.Replace("#SYSDATE#", "SYSDATE")
 			qry = qry.Replace("#sysdate#", "SYSDATE")
