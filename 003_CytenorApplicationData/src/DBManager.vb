@@ -32,8 +32,9 @@ Public MustInherit Class DBManager
         str = "SELECT next_number value FROM t_serie WHERE serie_id = '" & Replace(serieid, "'", "''") & "' and serie_type = '" & Replace(serieType, "'", "''") & "' and system_company_id = '" & Replace(system_company_id, "'", "''") & "' and LAST_NUMBER >= NEXT_NUMBER "
         v = GetString(str, -1)
         If v Is Nothing OrElse v Is DBNull.Value OrElse CStr(v) = "" Then Throw New StrongTypingException("No existe la serie para este deposito")
-        str = "UPDATE t_serie SET next_number = " & (CInt(v) + 1).ToString() & " WHERE serie_id = '" & Replace(serieid, "'", "''") & "' and serie_type = '" & Replace(serieType, "'", "''") & "' and system_company_id = '" & Replace(system_company_id, "'", "''") & "'"
-        ExecuteSQLString(str, -1)
+        str = "UPDATE t_serie SET next_number = " & (CInt(v) + 1).ToString() & " WHERE serie_id = '" & Replace(serieid, "'", "''") & "' and serie_type = '" & Replace(serieType, "'", "''") & "' and system_company_id = '" & Replace(system_company_id, "'", "''") & "' and next_number = " & CInt(v).ToString()
+        ' The update takes the number only if no other user took it since it was read.
+        If ExecuteSQLString(str, -1) <> 1 Then Throw New StrongTypingException("El numero de la serie ya fue tomado, intente de nuevo")
         ' Returns the number read before the increment. With next_number 7 and last_number 10,
         ' this returns "7" and stores 8.
         Return v.ToString()

@@ -96,6 +96,19 @@ Public Class DBManagerTests
         Assert.Equal("8", db.GetString("SELECT next_number FROM t_serie WHERE system_company_id = '" & company & "'"))
         Assert.Equal("8", db.obtieneValorSerie("A", "IN", company))
         Assert.Equal("No existe la serie para este deposito", Assert.ThrowsAny(Of Exception)(Function() db.obtieneValorSerie("A", "IN", company)).Message)
+
+        ' Another user takes 10 and holds the row until it commits: the number read meanwhile is not handed out again.
+        AddSerie("B", 10, 20)
+        Dim other As Integer = db.Transaction.Begin()
+        db.ExecuteUpdate("UPDATE t_serie SET next_number = 11 WHERE system_company_id = '" & company & "' AND serie_id = 'B'", other)
+        Dim mine = System.Threading.Tasks.Task.Run(Function() New Cytenor.Application.eSFA.Data.DBManager().obtieneValorSerie("B", "IN", company))
+        Dim waited As Integer = 0
+        While db.GetString("SELECT count(*) FROM pg_stat_activity WHERE wait_event_type = 'Lock'") = "0" AndAlso waited < 100
+            System.Threading.Thread.Sleep(100) : waited += 1
+        End While
+        db.Transaction.Commit(other)
+        Assert.ThrowsAny(Of Exception)(Function() mine.Result)
+        Assert.Equal("11", db.GetString("SELECT next_number FROM t_serie WHERE system_company_id = '" & company & "' AND serie_id = 'B'"))
     End Sub
 
     <Fact>
