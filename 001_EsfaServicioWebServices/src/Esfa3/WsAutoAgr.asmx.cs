@@ -811,7 +811,7 @@ namespace EsfaServicio.WebServices.Esfa3
             sqlCmd.Append("   barcode, ");
             sqlCmd.Append("'" + DateTime.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) + "' date_created ");
             sqlCmd.Append("   from  t_customers_x_t_route a, t_customer b");
-            sqlCmd.Append("   where a.customer_id = '" + EscaparSql(strRouteId) + "'");
+            sqlCmd.Append("   where a.customer_id = b.customer_id and a.customer_id = '" + EscaparSql(strRouteId) + "'");
             sqlCmd.Append("   and a.system_company_Id ");
             sqlCmd.Append(this.DarEmpresasXRuta(strRouteId,strSystemCompanyId));
             sqlCmd.Append("  and b.system_company_Id = a.system_company_Id ");

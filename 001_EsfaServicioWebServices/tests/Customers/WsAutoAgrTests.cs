@@ -13,7 +13,7 @@ namespace EsfaServicio.Tests.Customers
         {
             Db.Exec("IF NOT EXISTS (select 1 from t_system_company where system_company_id = 'MILAVO') insert into t_system_company(system_company_id, description, user_db) values('MILAVO', 'Milavo', 'esfa.dbo')");
             string k = Db.NewId("AA"), hh = Db.NewId("HH"), i1 = Db.NewId("I"), i2 = Db.NewId("I");
-            Db.Exec($"insert into t_customer(system_company_id, customer_id, name, price_list) values('MILAVO', '{k}', 'Cliente', 'L{k}')");
+            Db.Exec($"insert into t_customer(system_company_id, customer_id, name, price_list) values('MILAVO', '{k}', 'Cliente', 'L{k}'), ('MILAVO', 'O{k}', 'Otro', 'L{k}')");
             foreach (var r in new[] { "RA", "RB" })
                 Db.Exec($"insert into t_customers_x_t_route(system_company_id, route_id, customer_id) values('MILAVO', '{r}{k}', '{k}')");
             foreach (var i in new[] { i1, i2 })
@@ -28,7 +28,7 @@ namespace EsfaServicio.Tests.Customers
             Assert.Equal(new[] { "RA" + k, "RB" + k }, Esfa3Kit.Col(ds, "t_customers_x_t_route", "route_id"));
             Assert.All(cxr.Rows.Cast<DataRow>(), r => Assert.Equal(DateTime.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture), r["date_created"]));
             Assert.Equal(Esfa3Kit.Set(i1, i2), Esfa3Kit.Col(ds, "t_discount_price_date", "part_id").Where(p => p == i1 || p == i2));
-            Assert.Contains(k, Esfa3Kit.Col(ds, "t_customer", "customer_id"));
+            Assert.Equal(new[] { k }, Esfa3Kit.Col(ds, "t_customer", "customer_id"));
         }
 
         [Fact]
