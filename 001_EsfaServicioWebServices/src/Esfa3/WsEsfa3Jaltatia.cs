@@ -585,15 +585,17 @@ namespace EsfaServicio.WebServices.Esfa3
                 string strSerieNcr = EscaparSql(dt.Rows[0]["serie_id"].ToString());
                 //VALIDACIONES PARA QUE NO SE DUPLIQUEN LAS SERIES
                 //VALIDA SERIE DE FACTURAS
-                dt = DBManager.GetDatatable("select * from t_serie where serie_id = '" + strSerieInvoice + "'", false, "t_route");
-                // Only the invoice series id is tested. If that series is missing but any of the
-                // others exists, the inserts below fail on the duplicate, and the catch reports
-                // the failure.
+                dt = DBManager.GetDatatable("select * from t_serie_x_t_route where route_id = '" + strRouteId + "' and serie_type = 'IN' and system_company_id = 'JALTATIA'", false, "t_route");
+                // Only the route's invoice series link is tested. The salesman's invoice and credit
+                // note series may exist already from another route: they are inserted only when
+                // missing. If a route series is missing but any of the others exists, the inserts
+                // below fail on the duplicate, and the catch reports the failure.
                 if (dt.Rows.Count <= 0)
                 {
                     intTransactionIdSerie = DBManager.Transaction.Begin();
                     blnSerieIniciada = true;
                     StringBuilder strSql = new StringBuilder();
+                    strSql.Append("IF NOT EXISTS (select 1 from T_SERIE where SERIE_ID = '" + strSerieInvoice + "' and SERIE_TYPE = 'IN' and SYSTEM_COMPANY_ID = 'JALTATIA') ");
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     // Each series starts at 1 and ends at 99999999. Per-route ids are built from a
                     // prefix plus the route id; for example, route R01 gets CS R01 written
@@ -603,6 +605,7 @@ namespace EsfaServicio.WebServices.Esfa3
                     // inserted are rolled back.
                     DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);
                     strSql.Length = 0;
+                    strSql.Append("IF NOT EXISTS (select 1 from T_SERIE where SERIE_ID = '" + strSerieNcr + "' and SERIE_TYPE = 'NC' and SYSTEM_COMPANY_ID = 'JALTATIA') ");
                     strSql.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSql.Append("VALUES('" + strSerieNcr + "', 'NC', 'JALTATIA', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), '" + strSerieNcr + "') ");
                     DBManager.ExecuteInsert(strSql.ToString(), intTransactionIdSerie);

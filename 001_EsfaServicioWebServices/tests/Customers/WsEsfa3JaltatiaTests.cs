@@ -66,6 +66,14 @@ namespace EsfaServicio.Tests.Customers
             Assert.Equal("PO" + r, links["PO"]);
             Assert.Equal(9L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie where serie_id in ('{sin}', '{snc}') or serie_id like '%{r}'")));
             Assert.Equal("NA", Db.Scalar($"select print_id from t_print_x_route where route_id = '{r}'"));
+
+            // a new route of the same salesman gets its own series and links, beside his invoice series
+            string r2 = Db.NewId("R"), u2 = Db.NewId("U");
+            Db.Exec($"insert into t_route(system_company_id, route_id, sale_employee_id, warehouse_id, location, discount_code, supervisor) values ('{c}', '{r2}', '{u2}', '{w}', 'L', '1', 'S')");
+            Db.Exec($"insert into t_user(user_id, first_name, vendedor_id, user_type) values ('{u2}', 'Eva', '{v}', 'H')");
+            InitialRoute("WsEsfa3Jaltatia", u2);
+            Assert.Equal(Set(sin, snc, "CS" + r2, "PO" + r2, "RC" + r2, "RT" + r2, "DE" + r2, "RL" + r2, "SU" + r2),
+                Col(Db.Table($"select serie_id from t_serie_x_t_route where route_id = '{r2}' and system_company_id = 'JALTATIA'"), "serie_id"));
         }
 
         [Fact]
