@@ -197,6 +197,7 @@ Public Class cls_invoicing
             q.Append("  from vw_resoluciones a where a.serie_id" & SERIE_ID & " AND a.serie_type" & SERIE_TYPE & " AND a.system_company_id" & SYSTEM_COMPANY_ID & " AND a.name" & NAME & " AND #to_char#(a.initial_number) " & INITIAL_NUMBER & " AND #to_char#(a.next_number) " & NEXT_NUMBER & " AND #to_char#(a.last_number) " & LAST_NUMBER & " AND #NVL#(a.prefix_string,'--')  " & PREFIX_STRING & " AND #NVL#(a.suffix_string,'--')  " & SUFFIX_STRING & " AND #NVL#(a.remark,'--')  " & REMARK & " AND #NVL#(a.locked,'--')  " & LOCKED & " AND a.year_end_closing" & YEAR_END_CLOSING & " AND #NVL#(a.company_name1,'--')  " & COMPANY_NAME1 & " AND #NVL#(a.company_name2,'--')  " & COMPANY_NAME2 & " AND #NVL#(a.address,'--')  " & ADDRESS & " AND #NVL#(a.phones,'--')  " & PHONES & " AND #NVL#(a.nit,'--')  " & NIT & " AND #NVL#(a.resolution_number,0) " & RESOLUTION_NUMBER & " AND #NVL#(#string_to_date#(a.resolution_date,#string_to_date_format#),#min_date#)  " & RESOLUTION_DATE & " AND #NVL#(a.patente,'--')  " & PATENTE & " and #TRUNC_TO_DATE#(a.create_date)   ")
             q.Append(START_DATE)
             q.Append(END_DATE)
+            q.Append(" AND #TRUNC_TO_DATE#(#NVL#(a.DUE_DATE,#MIN_DATE#)) " & DUE_DATE)
 
 
             ds_result = dbManager.GetDataset(q.ToString, "ds_serie", "sfa_ixdenex", "t_serie")
@@ -261,7 +262,7 @@ Public Class cls_invoicing
         End If
         Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("es-GT")
         If Not RESOLUTION_DATE.Trim.Equals("") Then
-            Format(CDate(RESOLUTION_DATE), "dd-MM-yyyy")
+            RESOLUTION_DATE = Format(CDate(RESOLUTION_DATE), "dd-MM-yyyy")
         End If
 
         ' get_range gives "MSG|n|n", where n is one more than the highest LAST_NUMBER of this

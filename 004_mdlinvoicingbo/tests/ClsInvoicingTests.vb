@@ -30,7 +30,7 @@ Public Class ClsInvoicingTests
     ' add_new with the numbers and resolution given; the other columns plain.
     Private Function AddNew(ByVal inv As mdl_invoicing_bo.cls_invoicing, ByVal serieId As String, ByVal ini As String, ByVal last As String, ByVal resolution As String, ByVal resolutionDate As Date, ByVal serie As String) As String
         Return inv.add_new(serieId, "IN", company, "Serie " & serieId, ini, ini, last, "", "", "", "N", "N", "Empresa", "", "Zona 1", "", "123-4", resolution,
-                           resolutionDate.ToString("dd/MM/yyyy"), "", serie, "", "", "", "", "")
+                           resolutionDate.ToString("dd/MM/yyyy HH:mm"), "", serie, "", "", "", "", "")
     End Function
 
     <Fact>
@@ -38,8 +38,8 @@ Public Class ClsInvoicingTests
         AddSerie("A", "FAC", 100, 1)
         AddSerie("B", "FAC", 200, 2)
         Dim inv As New mdl_invoicing_bo.cls_invoicing(schemaPath)
-        Assert.Equal("MSG|Proceso Exitoso", AddNew(inv, "C", "201", "300", "3", Today, "FAC"))
-        Assert.Equal("C:201:201:300:3:FAC:" & Today.ToString("yyyy-MM-dd"), Read("SELECT serie_id + ':' + dbo.to_char(initial_number) + ':' + dbo.to_char(next_number) + ':' + dbo.to_char(last_number) + ':' + dbo.to_char(resolution_number) + ':' + serie + ':' + CONVERT(varchar(10), resolution_date, 120) FROM t_serie WHERE system_company_id = @co AND serie_id = 'C'"))
+        Assert.Equal("MSG|Proceso Exitoso", AddNew(inv, "C", "201", "300", "3", Today.AddMinutes(1), "FAC"))
+        Assert.Equal("C:201:201:300:3:FAC:" & Today.ToString("yyyy-MM-dd") & " 00:00:00", Read("SELECT serie_id + ':' + dbo.to_char(initial_number) + ':' + dbo.to_char(next_number) + ':' + dbo.to_char(last_number) + ':' + dbo.to_char(resolution_number) + ':' + serie + ':' + CONVERT(varchar(19), resolution_date, 120) FROM t_serie WHERE system_company_id = @co AND serie_id = 'C'"))
     End Sub
 
     <Fact>
@@ -55,8 +55,8 @@ Public Class ClsInvoicingTests
         Assert.Equal("", Read("SELECT serie_id FROM t_serie WHERE system_company_id = @co AND serie_id = 'C'"))
     End Sub
 
-    Private Function SerieIds(ByVal inv As mdl_invoicing_bo.cls_invoicing, ByVal serieId As String) As String
-        Dim ds As DataSet = inv.select_data(serieId, "", company, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+    Private Function SerieIds(ByVal inv As mdl_invoicing_bo.cls_invoicing, ByVal serieId As String, Optional ByVal dueDate As String = "") As String
+        Dim ds As DataSet = inv.select_data(serieId, "", company, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", dueDate)
         Return ds.DataSetName & ":" & String.Join(",", ds.Tables("t_serie").Select("", "SERIE_ID").Select(Function(r) CStr(r("SERIE_ID")) & "/" & CStr(r("SYSTEM_COMPANY_DESCRIPTION"))))
     End Function
 
@@ -68,6 +68,8 @@ Public Class ClsInvoicingTests
         Assert.Equal("MSG|Proceso Exitoso", AddNew(inv, "F02", "101", "200", "32", Today, "FAC"))
         Assert.Equal("ds_serie:F01/Empresa " & company & ",F02/Empresa " & company, SerieIds(inv, ""))
         Assert.Equal("ds_serie:F02/Empresa " & company, SerieIds(inv, "F02"))
+        db.ExecuteNonQuery("UPDATE t_serie SET due_date = '2026-06-30' WHERE system_company_id = '" & company & "' AND serie_id = 'F01'")
+        Assert.Equal("ds_serie:F01/Empresa " & company, SerieIds(inv, "", "30/06/2026"))
     End Sub
 
     <Fact>
