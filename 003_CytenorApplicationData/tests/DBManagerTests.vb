@@ -103,7 +103,7 @@ Public Class DBManagerTests
         db.ExecuteUpdate("UPDATE t_serie SET next_number = 11 WHERE system_company_id = '" & company & "' AND serie_id = 'B'", other)
         Dim mine = System.Threading.Tasks.Task.Run(Function() New Cytenor.Application.eSFA.Data.DBManager().obtieneValorSerie("B", "IN", company))
         Dim waited As Integer = 0
-        While db.GetString("SELECT count(*) FROM pg_stat_activity WHERE wait_event_type = 'Lock'") = "0" AndAlso waited < 100
+        While db.GetString("SELECT count(*) FROM pg_stat_activity WHERE wait_event_type = 'Lock' AND query LIKE '%" & company & "%'") = "0" AndAlso waited < 100
             System.Threading.Thread.Sleep(100) : waited += 1
         End While
         db.Transaction.Commit(other)
