@@ -181,9 +181,11 @@ namespace EsfaServicio.WebServices.Esfa3
 
             dt = this.DBManager.GetDatatable("select * from t_customer where customer_id = '" + strRouteId + "'", false, "t_customer", -1);
             if (dt.Rows.Count <= 0) throw new Exception(1678.ToString() + " ws_mobile:" + "validate_route" + "acceso denegado!");
+            int transaccion = -1;
             try
             {
                 StringBuilder sqlCmd = new StringBuilder();
+                transaccion = ((Cytenor.Data.DBManager)this.DBManager).Transaction.Begin();
                 sqlCmd.Append("INSERT INTO dbo.T_ROUTE(ROUTE_ID, SYSTEM_COMPANY_ID, KIND_ID, CALENDAR_ID, LEVEL_ID, SALE_EMPLOYEE_ID, GROUP_ID, CHANNEL_ID, DESCRIPTION, SUPERVISOR, WAREHOUSE_ID ");
                 sqlCmd.Append(", LOCATION, MAX_NEW_CUSTOMERS, WEEKS, RECORDS_HISOTRY, AVERAGE_KILOMETRAGE, LAST_INVENTORY_TASK, NAME, DB_WEEKS, DISCOUNT_CODE, HH_ID, VERSION, MAX_CASH) ");
                 sqlCmd.Append("VALUES( ");
@@ -210,77 +212,81 @@ namespace EsfaServicio.WebServices.Esfa3
                 sqlCmd.Append(", null ");
                 sqlCmd.Append(", '' ");
                 sqlCmd.Append(", 0 ) ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 //Series
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('IN" + strRouteId + "', 'IN', 'MILAVO', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), 'IN" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('NC" + strRouteId + "', 'NC', 'MILAVO', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), 'NC" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('CS" + strRouteId + "', 'CS', 'MILAVO', 'Consignacion ', 1, 1, 99999999, 'CS-', GETDATE(), 'CS" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('PO" + strRouteId + "', 'PO', 'MILAVO', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('RC" + strRouteId + "', 'RC', 'MILAVO', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('RT" + strRouteId + "', 'RT', 'MILAVO', 'Devolucion ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('DE" + strRouteId + "', 'DE', 'MILAVO', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('RL" + strRouteId + "', 'RL', 'MILAVO', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 sqlCmd.Append("VALUES('SU" + strRouteId + "', 'SU', 'MILAVO', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', 'IN" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('NC', 'NC" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('CS', 'CS" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', 'MILAVO') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
                 sqlCmd.Length = 0;
                 sqlCmd.Append("INSERT INTO T_PRINT_X_ROUTE(SYSTEM_COMPANY_ID, ROUTE_ID, PRINT_ID) VALUES('MILAVO', '" + strRouteId + "', 'NA') ");
-                this.DBManager.ExecuteInsert(sqlCmd.ToString(), -1);
+                this.DBManager.ExecuteInsert(sqlCmd.ToString(), transaccion);
+                ((Cytenor.Data.DBManager)this.DBManager).Transaction.Commit(transaccion);
+                transaccion = -1;
             }
             catch (Exception ex)
             {
+                if (transaccion != -1)
+                    ((Cytenor.Data.DBManager)this.DBManager).Transaction.Rollback(transaccion);
                 throw new Exception(1677.ToString() + " ws_mobile:" + "insert_route_values" + ex.Message);
             }
         }

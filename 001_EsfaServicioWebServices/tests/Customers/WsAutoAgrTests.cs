@@ -32,6 +32,22 @@ namespace EsfaServicio.Tests.Customers
         }
 
         [Fact]
+        public void A_setup_insert_that_fails_on_the_first_load_leaves_no_route_and_the_next_load_creates_it_whole()
+        {
+            Db.Exec("IF NOT EXISTS (select 1 from t_system_company where system_company_id = 'MILAVO') insert into t_system_company(system_company_id, description, user_db) values('MILAVO', 'Milavo', 'esfa.dbo')");
+            string k = Db.NewId("AF");
+            Db.Exec($"insert into t_customer(system_company_id, customer_id, name, price_list) values('MILAVO', '{k}', 'Cliente', 'L{k}')");
+            Db.Exec($"insert into t_serie_x_t_route(serie_type, serie_id, route_id, system_company_id) values ('NC', 'NC{k}', '{k}', 'MILAVO')");
+
+            Assert.Contains("insert_route_values", Soap.Call("WsAutoAgr", "get_initial_route", "strUserId", k, "strPassword", "x", "strHhId", "H").ToString());
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar($"select count(*) from t_route where route_id = '{k}'")) + Convert.ToInt64(Db.Scalar($"select count(*) from t_serie where serie_id like '%{k}'")));
+
+            Db.Exec($"delete from t_serie_x_t_route where route_id = '{k}'");
+            Soap.Result("WsAutoAgr", "get_initial_route", "strUserId", k, "strPassword", "x", "strHhId", "H");
+            Assert.Equal(9L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie where serie_id like '%{k}'")));
+        }
+
+        [Fact]
         public void An_id_that_is_neither_route_nor_customer_is_refused()
         {
             var fault = Soap.Call("WsAutoAgr", "get_initial_route", "strUserId", Db.NewId("NO"), "strPassword", "x", "strHhId", "H");
