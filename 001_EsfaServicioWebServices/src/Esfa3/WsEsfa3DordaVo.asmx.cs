@@ -836,74 +836,80 @@ namespace EsfaServicio.WebServices.Esfa3
             strRouteId = EscaparSql(strRouteId);
             DataTable dtRoute = DBManager.GetDatatable("select * from t_serie where serie_id = '" + strRouteId + "IN'", false, "t_route");
             if (dtRoute.Rows.Count > 0) return;
+            int transaccion = -1;
             try
             {
+                transaccion = DBManager.Transaction.Begin();
                 StringBuilder strQry = new StringBuilder();
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "IN', 'IN', 'DORDAVO', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), 'IN" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "NC', 'NC', 'DORDAVO', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), 'NC" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "PO', 'PO', 'DORDAVO', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "RC', 'RC', 'DORDAVO', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "RT', 'RT', 'DORDAVO', 'Retornos ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "DE', 'DE', 'DORDAVO', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "RL', 'RL', 'DORDAVO', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "SU', 'SU', 'DORDAVO', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strQry.Append("VALUES('" + strRouteId + "', 'CU', 'DORDAVO', 'Clientes ', 1, 1, 99999, 'CU-', GETDATE(), '" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', '" + strRouteId + "IN', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('NC', '" + strRouteId + "NC', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', '" + strRouteId + "PO', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', '" + strRouteId + "RC', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', '" + strRouteId + "RT', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', '" + strRouteId + "DE', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', '" + strRouteId + "RL', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', '" + strRouteId + "SU', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
                 strQry.Length = 0;
                 strQry.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('CU', '" + strRouteId + "', '" + strRouteId + "', 'DORDAVO') ");
-                DBManager.ExecuteInsert(strQry.ToString());
+                DBManager.ExecuteInsert(strQry.ToString(), transaccion);
+                DBManager.Transaction.Commit(transaccion);
+                transaccion = -1;
             }
             catch (Exception ex)
             {
+                if (transaccion != -1)
+                    DBManager.Transaction.Rollback(transaccion);
                 throw new Exception("1677" + " ws_mobile:insert_route_values" + ex.Message);
             }
         }

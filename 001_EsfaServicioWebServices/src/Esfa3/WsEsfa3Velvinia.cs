@@ -741,86 +741,92 @@ namespace EsfaServicio.WebServices.Esfa3
 			DataTable dtSerie = DBManager.GetDatatable("select * from t_serie where serie_id = 'IN" + strRouteId + "'", false, "t_route", -1);
 			if (dtSerie.Rows.Count > 0)
 				return;
+			int transaccion = -1;
 			try
 			{
+				transaccion = DBManager.Transaction.Begin();
 				StringBuilder sbSQL = new StringBuilder();
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('IN" + strRouteId + "', 'IN', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), 'IN" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('NC" + strRouteId + "', 'NC', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Notas de Credito ', 1, 1, 99999999, 'NC-', GETDATE(), 'NC" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('PO" + strRouteId + "', 'PO', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('RC" + strRouteId + "', 'RC', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('RT" + strRouteId + "', 'RT', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Devolucion ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('DE" + strRouteId + "', 'DE', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('RL" + strRouteId + "', 'RL', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
 				sbSQL.Append("VALUES('SU" + strRouteId + "', 'SU', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', 'IN" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('NC', 'NC" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', '" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
 
 				sbSQL.Length = 0;
 				sbSQL.Append("INSERT INTO T_PRINT_X_ROUTE(SYSTEM_COMPANY_ID, ROUTE_ID, PRINT_ID) VALUES('" + System.Configuration.ConfigurationManager.AppSettings["AD"] + "', '" + strRouteId + "', 'NA') ");
-				DBManager.ExecuteInsert(sbSQL.ToString(), -1);
+				DBManager.ExecuteInsert(sbSQL.ToString(), transaccion);
+				DBManager.Transaction.Commit(transaccion);
+				transaccion = -1;
 			}
 			catch (Exception _e)
 			{
+				if (transaccion != -1)
+					DBManager.Transaction.Rollback(transaccion);
 				throw new Exception(1677 + " ws_mobile:insert_route_values" + _e.Message);
 			}
 		}

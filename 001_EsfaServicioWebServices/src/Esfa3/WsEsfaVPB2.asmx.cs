@@ -1476,8 +1476,10 @@ namespace EsfaServicio.WebServices.Esfa3
             if (dtTestRoute.Rows.Count > 0)
                 return;
 
+            int transaccion = -1;
             try
             {
+                transaccion = DBManager.Transaction.Begin();
                 var strSqlT = new StringBuilder();
 
                 /* INSERT ROUTE */
@@ -1508,93 +1510,97 @@ namespace EsfaServicio.WebServices.Esfa3
                 strSqlT.Append(", '' ");                      /* VERSION */
                 strSqlT.Append(", 0 ) ");                      /* MAX_CASH */
 
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 /* INSERT SERIE */
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('IN" + strRouteId + "', 'IN', 'CERV', 'Facturas ', 1, 1, 999999999, 'IN" + strRouteId + "-', GETDATE(), 'IN" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('RT" + strRouteId + "', 'RT', 'CERV', 'Canjes ', 1, 1, 999999999, 'RT" + strRouteId + "-', GETDATE(), 'RT" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('PO" + strRouteId + "', 'PO', 'CERV', 'Pedidos ', 1, 1, 999999999, 'PO" + strRouteId + "-', GETDATE(), 'PO" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
 
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('RC" + strRouteId + "', 'RC', 'CERV', 'Pagos ', 1, 1, 999999999, 'RC" + strRouteId + "-', GETDATE(), 'RC" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('DE" + strRouteId + "', 'DE', 'CERV', 'Deposito ', 1, 1, 999999999, 'DE" + strRouteId + "-', GETDATE(), 'DE" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('RL" + strRouteId + "', 'RL', 'CERV', 'Inventario ', 1, 1, 999999999, 'RL" + strRouteId + "-', GETDATE(), 'RL" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strSqlT.Append("VALUES('SU" + strRouteId + "', 'SU', 'CERV', 'Encuestas ', 1, 1, 999999999, 'SU" + strRouteId + "-', GETDATE(), 'SU" + strRouteId + "') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 /* INSERT SERIE X ROUTE */
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', 'IN" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 /* INSERT INTO T_PRINT_X_ROUTE */
                 strSqlT.Append("INSERT INTO T_PRINT_X_ROUTE(SYSTEM_COMPANY_ID, ROUTE_ID, PRINT_ID) VALUES('CERV', '" + strRouteId + "', 'NA') ");
-                DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 strSqlT.Length = 0;
 
                 if(IdRol == "PREANDROID")
                 {
                     strSqlT.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                     strSqlT.Append("VALUES('PA" + strRouteId + "', 'PA', 'CERV', 'Pago Minimo ', 1, 1, 999999999, 'PA" + strRouteId + "-', GETDATE(), 'PA" + strRouteId + "') ");
-                    DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                    DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                     strSqlT.Length = 0;
 
                     strSqlT.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PA', 'PA" + strRouteId + "', '" + strRouteId + "', 'CERV') ");
-                    DBManager.ExecuteInsert(strSqlT.ToString(), -1);
+                    DBManager.ExecuteInsert(strSqlT.ToString(), transaccion);
                 }
+                DBManager.Transaction.Commit(transaccion);
+                transaccion = -1;
             }
             catch (Exception ex)
             {
+                if (transaccion != -1)
+                    DBManager.Transaction.Rollback(transaccion);
                 throw new Exception(1677 + " ws_mobile:insert_route_values" + ex.Message);
             }
         }

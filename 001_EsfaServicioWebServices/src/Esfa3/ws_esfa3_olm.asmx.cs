@@ -1236,91 +1236,97 @@ namespace EsfaServicio.WebServices.Esfa3
 
             if (string.IsNullOrEmpty(contingenciaDel) || string.IsNullOrEmpty(contingenciaAL)) throw new Exception("WS_OLW_ERR: No hay correlativos de contingencia FROM: [" + contingenciaDel + "] TO: [" + contingenciaAL + "]");
 
+            int transaccion = -1;
             try
             {
+                transaccion = ((Cytenor.Data.DBManager)base.DBManager).Transaction.Begin();
                 StringBuilder strBuilder = new StringBuilder();
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('IN" + strRouteId + "', 'IN', 'GARDEVO', 'Facturas ', 1, 1, 99999999, 'IN-', GETDATE(), 'IN" + strRouteId + "') ");
 
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('FF" + strRouteId + "', 'FF', 'GARDEVO', 'FEL ', " + contingenciaDel + ", " + contingenciaDel + ", " + contingenciaAL + ", 'FF-', GETDATE(), 'FF" + strRouteId + "') ");
 
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('PO" + strRouteId + "', 'PO', 'GARDEVO', 'Pedidos ', 1, 1, 99999999, 'PO-', GETDATE(), 'PO" + strRouteId + "') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('RC" + strRouteId + "', 'RC', 'GARDEVO', 'Pagos ', 1, 1, 99999999, 'RC-', GETDATE(), 'RC" + strRouteId + "') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('RT" + strRouteId + "', 'RT', 'GARDEVO', 'Devolucion ', 1, 1, 99999999, 'RT-', GETDATE(), 'RT" + strRouteId + "') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('DE" + strRouteId + "', 'DE', 'GARDEVO', 'Deposito ', 1, 1, 99999999, 'DE-', GETDATE(), 'DE" + strRouteId + "') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('RL" + strRouteId + "', 'RL', 'GARDEVO', 'Inventario ', 1, 1, 99999999, 'RL-', GETDATE(), 'RL" + strRouteId + "') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT into T_SERIE(SERIE_ID, SERIE_TYPE, SYSTEM_COMPANY_ID, NAME, INITIAL_NUMBER, NEXT_NUMBER, LAST_NUMBER, PREFIX_STRING, CREATE_DATE, SERIE) ");
                 strBuilder.Append("VALUES('SU" + strRouteId + "', 'SU', 'GARDEVO', 'Encuestas ', 1, 1, 99999999, 'SU-', GETDATE(), 'SU" + strRouteId + "') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('IN', 'IN" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('FF', 'FF" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('PO', 'PO" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RC', 'RC" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RT', 'RT" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('DE', 'DE" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('RL', 'RL" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_SERIE_X_T_ROUTE(SERIE_TYPE, SERIE_ID, ROUTE_ID, SYSTEM_COMPANY_ID) VALUES('SU', 'SU" + strRouteId + "', '" + strRouteId + "', 'GARDEVO') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
                 strBuilder.Append("INSERT INTO T_PRINT_X_ROUTE(SYSTEM_COMPANY_ID, ROUTE_ID, PRINT_ID) VALUES('GARDEVO', '" + strRouteId + "', 'NA') ");
-                base.DBManager.ExecuteInsert(strBuilder.ToString());
+                base.DBManager.ExecuteInsert(strBuilder.ToString(), transaccion);
                 strBuilder.Length = 0;
 
+                ((Cytenor.Data.DBManager)base.DBManager).Transaction.Commit(transaccion);
+                transaccion = -1;
             }
             catch (Exception ex)
             {
+                if (transaccion != -1)
+                    ((Cytenor.Data.DBManager)base.DBManager).Transaction.Rollback(transaccion);
                 throw new Exception(1677 + " ws_mobile:insert_route_values" + ex.Message);
             }
         }

@@ -57,6 +57,16 @@ namespace EsfaServicio.Tests.Customers
         }
 
         [Fact]
+        public void A_series_link_that_fails_on_the_first_load_leaves_none_of_the_routes_series()
+        {
+            Seed();
+            Db.Exec($"insert into t_serie_x_t_route(serie_type, serie_id, route_id, system_company_id) values ('CU', '{r}', '{r}', 'DORDAVO')");
+
+            Assert.Contains("insert_route_values", Soap.Call("WsEsfa3DordaVo", "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", Db.NewId("HH")).Value);
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie where serie_id like '{r}%'")));
+        }
+
+        [Fact]
         public void Get_package_puts_every_customer_on_the_route_and_sends_the_users_company_roles_and_discounts()
         {
             Seed();

@@ -66,6 +66,19 @@ namespace EsfaServicio.Tests.Customers
         }
 
         [Fact]
+        public void A_series_link_that_fails_on_the_first_load_leaves_none_of_the_routes_series()
+        {
+            var (_, r, n, u) = Seed("V");
+            Db.Exec($"insert into t_vw_bodega(vendedor, contingencia_del, contingencia_al) values ('{n}', 100, 200)");
+            Db.Exec($"insert into t_serie_x_t_route(serie_type, serie_id, route_id, system_company_id) values ('SU', 'SU{r}', '{r}', 'GARDEVO')");
+
+            var result = Zip.ReadGzip(Soap.Result(Ws, "get_initial_route", "strUserId", u, "strPassword", "x", "strHhId", "HH1")).Tables["t_result"].Rows[0];
+
+            Assert.Contains("insert_route_values", (string)result["description"]);
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar($"select count(*) from t_serie where serie_id like '%{r}'")));
+        }
+
+        [Fact]
         public void Initial_route_without_contingency_correlatives_creates_no_series()
         {
             var (_, r, n, u) = Seed("V");

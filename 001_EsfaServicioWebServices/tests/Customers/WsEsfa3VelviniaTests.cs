@@ -56,6 +56,16 @@ namespace EsfaServicio.Tests.Customers
         }
 
         [Fact]
+        public void A_series_link_that_fails_on_the_first_load_leaves_none_of_the_routes_series()
+        {
+            var r = Esfa3Kit.NewRoute();
+            Db.Exec("insert into t_serie_x_t_route(serie_type, serie_id, route_id, system_company_id) values ('SU', 'SU" + r.Id + "', '" + r.Id + "', 'localhost')");
+
+            Assert.Contains("insert_route_values", Esfa3Kit.InitialRouteFault(Svc, r));
+            Assert.Equal(0, Convert.ToInt32(Db.Scalar("select count(*) from t_serie where serie_id like '__" + r.Id + "'")));
+        }
+
+        [Fact]
         public void A_DEPANDROID_route_gets_no_route_customers_and_no_ERP_documents()
         {
             var r = Esfa3Kit.NewRoute();

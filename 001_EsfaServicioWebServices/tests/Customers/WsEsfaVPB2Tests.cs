@@ -74,6 +74,18 @@ namespace EsfaServicio.Tests.Customers
         }
 
         [Fact]
+        public void A_series_link_that_fails_on_the_first_load_leaves_no_route()
+        {
+            string r = Db.NewId("RV");
+            Db.Exec($"insert into i_users(routecode) values ('{r}')");
+            Db.Exec($"insert into i_rutasgeneradas(routecode, modalidadruta) values ('{r}', 'eSFA')");
+            Db.Exec($"insert into t_serie_x_t_route(serie_type, serie_id, route_id, system_company_id) values ('SU', 'SU{r}', '{r}', 'CERV')");
+
+            Assert.Contains("insert_route_values", Soap.Call(Ws, "get_initial_route", "strUserId", r, "strPassword", "x", "strHhId", "HH1").Value);
+            Assert.Equal(0L, Convert.ToInt64(Db.Scalar($"select count(*) from t_route where route_id = '{r}'")));
+        }
+
+        [Fact]
         public void Initial_route_builders_give_stock_customers_series_discounts_configuration_and_users()
         {
             InProcess.Context();
